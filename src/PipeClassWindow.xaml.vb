@@ -1,0 +1,3 @@
+Public Class PipeClassWindow
+
+End Class

@@ -1,0 +1,21 @@
+Imports System.ComponentModel
+Imports System.Runtime.CompilerServices
+Imports FlarenetFramework
+Imports Infragistics.Windows.DataPresenter
+Imports System.Windows.Interop
+Imports WpfDialogs.Utilities
+Imports System.Windows
+
+Partial Public Class ReliefValveEditor
+    Inherits FormEditorBase
+    Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector, INotifyPropertyChanged
+
+#Region "Designer generated code"
+
+#Region "Controls"
+
+#End Region
+
+#End Region
+
+End Class
