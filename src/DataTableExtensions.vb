@@ -8,6 +8,7 @@ Public Module DataTableExtensions
     ''' and Not just the schema.
     ''' </summary>
     ''' <returns>The clone of originalTable</returns>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function DeepClone(originalTable As DataTable) As DataTable
         Dim cloneTable As DataTable = originalTable.Clone()
         For Each row As DataRow In originalTable.Rows
