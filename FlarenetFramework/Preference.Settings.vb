@@ -1,0 +1,304 @@
+Imports System.Drawing
+Imports System.IO
+
+Namespace FlarenetFramework
+
+    ''' <summary>
+    ''' The file paths, print and pipe defaults, flowsheet font and number formats of the
+    ''' preferences, and their saving and loading as the defaults for new cases.
+    ''' </summary>
+    Partial Public Class Preference
+
+        Private Const SettingsFile As String = "Preferences.xml"
+
+        Private ReadOnly m_ExportDefXML As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("ExportDefXML", String.Empty))
+        Private ReadOnly m_ExportDefExcel As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("ExportDefExcel", String.Empty))
+        Private ReadOnly m_ExportDefAccess As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("ExportDefAccess", String.Empty))
+        Private ReadOnly m_ImportDefXML As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("ImportDefXML", String.Empty))
+        Private ReadOnly m_ImportDefExcel As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("ImportDefExcel", String.Empty))
+        Private ReadOnly m_ImportDefAccess As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("ImportDefAccess", String.Empty))
+        Private ReadOnly m_DatabaseComponents As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("DatabaseComponents", String.Empty))
+        Private ReadOnly m_DatabaseSchedules As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("DatabaseSchedules", String.Empty))
+        Private ReadOnly m_DatabaseFittings As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("DatabaseFittings", String.Empty))
+        Private ReadOnly m_ReportFormatFile As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("ReportFormatFile", String.Empty))
+        Private ReadOnly m_PrintHeader As SimVarBase(Of Boolean) = AddVar(New SimVarBase(Of Boolean)("PrintHeader", True))
+        Private ReadOnly m_PrintFooter As SimVarBase(Of Boolean) = AddVar(New SimVarBase(Of Boolean)("PrintFooter", True))
+        Private ReadOnly m_ViewPhaseProperties As SimVarBase(Of Boolean) = AddVar(New SimVarBase(Of Boolean)("ViewPhaseProperties", False))
+        Private ReadOnly m_DefaultMaterial As SimVarBase(Of en_Material) = AddVar(New SimVarBase(Of en_Material)("DefaultMaterial", en_Material.CarbonSteel))
+        Private ReadOnly m_DefaultUseClass As SimVarBase(Of en_YesNo) = AddVar(New SimVarBase(Of en_YesNo)("DefaultUseClass", en_YesNo.No))
+        Private ReadOnly m_DefaultCsConductivity As DoubleSimVar = AddVar(New DoubleSimVar("DefaultCsThermalConductivity", en_UnitEnum.Conductivity, 45, 0))
+        Private ReadOnly m_DefaultSsConductivity As DoubleSimVar = AddVar(New DoubleSimVar("DefaultSsThermalConductivity", en_UnitEnum.Conductivity, 16, 0))
+        Private ReadOnly m_PfdFontName As SimVarBase(Of String) = AddVar(New SimVarBase(Of String)("PfdFontName", "Arial"))
+        Private ReadOnly m_PfdFontSize As IntegerSimVar = AddVar(New IntegerSimVar("PfdFontSize", 8, 1))
+        Private ReadOnly m_PfdFontStyle As IntegerSimVar = AddVar(New IntegerSimVar("PfdFontStyle", FontStyle.Regular))
+        Private ReadOnly m_PfdFontColor As IntegerSimVar = AddVar(New IntegerSimVar("PfdFontColor", Color.Black.ToArgb()))
+        Private ReadOnly m_Priority As IntegerSimVar = AddVar(New IntegerSimVar("Priority", 9, 7, 10))
+        Private ReadOnly m_BackupInterval As IntegerSimVar = AddVar(New IntegerSimVar("BackupInterval", 10, 0))
+
+        Public ReadOnly Property DefaultCsRoughness As DoubleSimVar = AddVar(New DoubleSimVar("DefaultCsRoughness", en_UnitEnum.SmallLength, 0.0457, 0))
+        Public ReadOnly Property DefaultSsRoughness As DoubleSimVar = AddVar(New DoubleSimVar("DefaultSsRoughness", en_UnitEnum.SmallLength, 0.0457, 0))
+        ''' <summary>The default tee angle, degrees.</summary>
+        Public ReadOnly Property DefaultTee As DoubleSimVar = AddVar(New DoubleSimVar("DefaultTee", en_UnitEnum.None, 90, 0, 180))
+
+        ''' <summary>Raised by RaiseResultsFormatChanged for the result views.</summary>
+        Public Event ResultsFormatChanged As EventHandler
+
+        ''' <summary>Hooks for the parts of the preferences kept outside sim vars (labels, views).</summary>
+        Partial Private Sub CopyListsFrom(other As Preference)
+        End Sub
+        Partial Private Sub SaveLists(root As XElement)
+        End Sub
+        Partial Private Sub LoadLists(root As XElement)
+        End Sub
+
+        Public Property ExportDefXML As String
+            Get
+                Return m_ExportDefXML.Value
+            End Get
+            Set(value As String)
+                m_ExportDefXML.Value = value
+            End Set
+        End Property
+
+        Public Property ExportDefExcel As String
+            Get
+                Return m_ExportDefExcel.Value
+            End Get
+            Set(value As String)
+                m_ExportDefExcel.Value = value
+            End Set
+        End Property
+
+        Public Property ExportDefAccess As String
+            Get
+                Return m_ExportDefAccess.Value
+            End Get
+            Set(value As String)
+                m_ExportDefAccess.Value = value
+            End Set
+        End Property
+
+        Public Property ImportDefXML As String
+            Get
+                Return m_ImportDefXML.Value
+            End Get
+            Set(value As String)
+                m_ImportDefXML.Value = value
+            End Set
+        End Property
+
+        Public Property ImportDefExcel As String
+            Get
+                Return m_ImportDefExcel.Value
+            End Get
+            Set(value As String)
+                m_ImportDefExcel.Value = value
+            End Set
+        End Property
+
+        Public Property ImportDefAccess As String
+            Get
+                Return m_ImportDefAccess.Value
+            End Get
+            Set(value As String)
+                m_ImportDefAccess.Value = value
+            End Set
+        End Property
+
+        Public Property DatabaseComponents As String
+            Get
+                Return m_DatabaseComponents.Value
+            End Get
+            Set(value As String)
+                m_DatabaseComponents.Value = value
+            End Set
+        End Property
+
+        Public Property DatabaseSchedules As String
+            Get
+                Return m_DatabaseSchedules.Value
+            End Get
+            Set(value As String)
+                m_DatabaseSchedules.Value = value
+            End Set
+        End Property
+
+        Public Property DatabaseFittings As String
+            Get
+                Return m_DatabaseFittings.Value
+            End Get
+            Set(value As String)
+                m_DatabaseFittings.Value = value
+            End Set
+        End Property
+
+        Public Property ReportFormatFile As String
+            Get
+                Return m_ReportFormatFile.Value
+            End Get
+            Set(value As String)
+                m_ReportFormatFile.Value = value
+            End Set
+        End Property
+
+        Public ReadOnly Property PrintHeader As Boolean
+            Get
+                Return m_PrintHeader.Value
+            End Get
+        End Property
+
+        Public ReadOnly Property PrintFooter As Boolean
+            Get
+                Return m_PrintFooter.Value
+            End Get
+        End Property
+
+        Public ReadOnly Property ViewPhaseProperties As Boolean
+            Get
+                Return m_ViewPhaseProperties.Value
+            End Get
+        End Property
+
+        Public ReadOnly Property DefaultMaterial As en_Material
+            Get
+                Return m_DefaultMaterial.Value
+            End Get
+        End Property
+
+        Public ReadOnly Property DefaultUseClass As en_YesNo
+            Get
+                Return m_DefaultUseClass.Value
+            End Get
+        End Property
+
+        Public ReadOnly Property DefaultCsThermalConductivity As Double
+            Get
+                Return m_DefaultCsConductivity.Value
+            End Get
+        End Property
+
+        Public ReadOnly Property DefaultSsThermalConductivity As Double
+            Get
+                Return m_DefaultSsConductivity.Value
+            End Get
+        End Property
+
+        ''' <summary>The flowsheet font.</summary>
+        Public Property PfdFontName As String
+            Get
+                Return m_PfdFontName.Value
+            End Get
+            Set(value As String)
+                m_PfdFontName.Value = value
+            End Set
+        End Property
+
+        Public Property PfdFontSize As Integer
+            Get
+                Return m_PfdFontSize.Value
+            End Get
+            Set(value As Integer)
+                m_PfdFontSize.Value = value
+            End Set
+        End Property
+
+        Public Property PfdFontStyle As FontStyle
+            Get
+                Return CType(m_PfdFontStyle.Value, FontStyle)
+            End Get
+            Set(value As FontStyle)
+                m_PfdFontStyle.Value = value
+            End Set
+        End Property
+
+        Public Property PfdFontColor As Color
+            Get
+                Return Color.FromArgb(m_PfdFontColor.Value)
+            End Get
+            Set(value As Color)
+                m_PfdFontColor.Value = value.ToArgb()
+            End Set
+        End Property
+
+        ''' <summary>The host's dispatcher priority (7 to 10).</summary>
+        Public Property Priority As Integer
+            Get
+                Return m_Priority.Value
+            End Get
+            Set(value As Integer)
+                m_Priority.Value = value
+            End Set
+        End Property
+
+        ''' <summary>Minutes between automatic backups; 0 = none.</summary>
+        Public Property BackupInterval As Integer
+            Get
+                Return m_BackupInterval.Value
+            End Get
+            Set(value As Integer)
+                m_BackupInterval.Value = value
+            End Set
+        End Property
+
+        ''' <summary>The number formats, class → variable → "fN"/"eN": the table XmlUtility.GetFormat reads.</summary>
+        Public ReadOnly Property FormatDictionary As Dictionary(Of String, Dictionary(Of String, String))
+            Get
+                Return XmlUtility.Formats
+            End Get
+        End Property
+
+        ''' <summary>Takes every value of other.</summary>
+        Public Sub CopyFrom(other As Preference)
+            CopyVarValues(other)
+            CopyListsFrom(other)
+        End Sub
+
+        Public Sub RaiseResultsFormatChanged()
+            RaiseEvent ResultsFormatChanged(Me, EventArgs.Empty)
+        End Sub
+
+        ''' <summary>Writes these preferences to the settings folder as the defaults for new cases.</summary>
+        Public Sub SaveSettings()
+            Dim root As New XElement("Preference", Vars.Select(Function(v) New XElement("Var", New XAttribute("name", v.PropertyName), v.WriteRaw())))
+            SaveLists(root)
+            Directory.CreateDirectory(XmlUtility.SettingsFolder)
+            root.Save(Path.Combine(XmlUtility.SettingsFolder, SettingsFile))
+        End Sub
+
+        ''' <summary>Reads the saved defaults and the variable formats; False when nothing was saved.</summary>
+        Public Function LoadSettings() As Boolean
+            XmlUtility.ReadVariableFormatFile()
+            Dim file = Path.Combine(XmlUtility.SettingsFolder, SettingsFile)
+            If Not IO.File.Exists(file) Then Return False
+            Dim root = XElement.Load(file)
+            For Each element In root.Elements("Var")
+                Dim var = PropertyByName(element.@name)
+                If var IsNot Nothing Then var.ReadRaw(element.Value)
+            Next
+            LoadLists(root)
+            Return True
+        End Function
+
+    End Class
+
+    Partial Public Class FlarenetApplication
+
+        Private m_BackupTimer As Timers.Timer
+
+        ''' <summary>Raised every BackupInterval minutes of the open case's preferences; the host saves a backup.</summary>
+        Public Event BackupDue As EventHandler
+
+        ''' <summary>Restarts the backup timer from the current preferences.</summary>
+        Public Sub RefreshBackupTimer()
+            If m_BackupTimer IsNot Nothing Then m_BackupTimer.Dispose()
+            m_BackupTimer = Nothing
+            Dim minutes = GetPreferences().BackupInterval
+            If minutes <= 0 Then Return
+            m_BackupTimer = New Timers.Timer(minutes * 60000.0)
+            AddHandler m_BackupTimer.Elapsed, Sub() RaiseEvent BackupDue(Me, EventArgs.Empty)
+            m_BackupTimer.Start()
+        End Sub
+
+    End Class
+
+End Namespace
