@@ -222,7 +222,7 @@ Partial Public Class LabelsEditor
                 ' "custom1" to "Custom1", is dropped.
                 If String.Compare(tmpName, lableEditor.TextLabel, True) <> 0 Then
                     If tmpLabelNameList.Contains(lableEditor.TextLabel.ToUpper) Then
-                        MessageBox.Show(ResourcesMessage.Message_Duplicate_ObjectName, Resources.Wizard_AspenFlareSystemAnalyzer)
+                        MessageBox.Show(ResourcesMessage.Message_Duplicate_ObjectName, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer)
                     Else
                         _customLabelList(flowsheetLabels.SelectedIndex).LabelName = lableEditor.TextLabel
                         ' Updates the parallel upper-case entry at the same index.
@@ -358,7 +358,7 @@ Partial Public Class LableTextEditor
     Private Sub btn_OK_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btn_OK.Click
         ' Whitespace-only names are rejected, but an accepted name is stored untrimmed.
         If lableText.Text.Trim.Length = 0 Then
-            System.Windows.Forms.MessageBox.Show(ResourcesMessage.Message_EmptyLabelName, Resources.Wizard_AspenFlareSystemAnalyzer, System.Windows.Forms.MessageBoxButtons.OK)
+            System.Windows.Forms.MessageBox.Show(ResourcesMessage.Message_EmptyLabelName, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, System.Windows.Forms.MessageBoxButtons.OK)
         Else
             TextLabel = lableText.Text
             DialogResult = True
