@@ -39,6 +39,7 @@ Public MustInherit Class FormBase
     Public Sub New(node As BaseObject)
 
         Me.DataContext = node
+        m_Object = node
         invalidPropertyNames = New List(Of String)()
         coupledEditBoxGroups = New Dictionary(Of String, IList(Of FlarenetEditBox))
     End Sub
@@ -173,7 +174,7 @@ Public MustInherit Class FormBase
         End If
     End Sub
 
-    Protected Sub MarkPropertyAsValid(propertyName As String, status As Boolean)
+    Protected Sub MarkPropertyAsValid(propertyName As String, Optional status As Boolean = True)
         ' Empty names and "*" bypass the invalid list and set OK directly.
         If String.IsNullOrEmpty(propertyName) OrElse propertyName = "*" Then
             EnableOkButton(status)
