@@ -25,6 +25,16 @@ Public Enum PropertyDiverticalPanelMode
     Outlet
 End Enum
 
+''' <summary>
+''' How a box's value came about, shown by its look: entered by the user, calculated but editable,
+''' or calculated and locked.
+''' </summary>
+Public Enum EditBoxValueStatus
+    SpecifiedValue
+    CalculatedValue
+    ReadOnlyCalculatedValue
+End Enum
+
 Public Delegate Sub ValidatingEventHandler(sender As Object, e As ValidatingEventArgs)
 
 ''' <summary>
@@ -186,6 +196,17 @@ Public Class FlarenetEditBox
         End Get
         Set(value As HorizontalAlignment)
             SetValue(CheckBoxAlignProperty, value)
+        End Set
+    End Property
+
+    Public Shared ReadOnly ValueStatusProperty As DependencyProperty = Register("ValueStatus", GetType(EditBoxValueStatus), EditBoxValueStatus.SpecifiedValue)
+
+    Public Property ValueStatus() As EditBoxValueStatus
+        Get
+            Return CType(GetValue(ValueStatusProperty), EditBoxValueStatus)
+        End Get
+        Set(value As EditBoxValueStatus)
+            SetValue(ValueStatusProperty, value)
         End Set
     End Property
 
