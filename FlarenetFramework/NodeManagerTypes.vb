@@ -11,12 +11,4 @@ Namespace FlarenetFramework
         Inherits SourceBase
     End Class
 
-    Partial Public Class HorizontalSeparator
-        Inherits UnitOperationBase
-    End Class
-
-    Partial Public Class VerticalSeparator
-        Inherits UnitOperationBase
-    End Class
-
 End Namespace

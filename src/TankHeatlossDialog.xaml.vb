@@ -42,7 +42,7 @@ Public Class TankHeatlossDialog
         Set(ByVal value As String)
             If (m_ThickFormat <> value) Then
                 m_ThickFormat = value
-                NotifyPropertychanged("MetalThickFormat")
+                NotifyPropertychanged("ThickFormat")
 
             End If
 

@@ -1,0 +1,157 @@
+Imports FlarenetFramework
+
+''' <summary>Separators' no-vapour compositions, their snapshot and restore, and the tank heat-loss rules.</summary>
+<Collection("FlarenetApplication")>
+Public Class SeparatorsTests
+
+    ''' <summary>A new case with methane (16), ethane (30) and propane (44), all paraffins.</summary>
+    Private Function NewCase() As FlarenetCase
+        Dim c = FlarenetApplication.Instance.NewCase()
+        For Each pair In {("Methane", 16.0), ("Ethane", 30.0), ("Propane", 44.0)}
+            Dim comp As New Component(False, pair.Item1) With {.Type = "Paraffin"}
+            comp.MolWt.InternalValue = pair.Item2
+            c.CompManager.Add(comp)
+        Next
+        Return c
+    End Function
+
+    ''' <summary>A separator's composition as the editors fill it: fraction by fraction in the grid's order.</summary>
+    Private Function NoVapour(sep As SeparatorBase, ParamArray fractions As Double()) As Composition
+        For i = 0 To fractions.Length - 1
+            sep.NoVaporComposition.Fraction(i) = fractions(i)
+        Next
+        Return sep.NoVaporComposition
+    End Function
+
+    Private Shared Function Rounded(values As Double()) As Double()
+        Return values.Select(Function(f) Math.Round(f, 9)).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub Normalise_ScalesTheFractionsToSumOne()
+        NewCase()
+        Dim comp = NoVapour(New VerticalSeparator(), 2, 1, 1)
+        comp.Normalise()
+        Assert.Equal({0.5, 0.25, 0.25}, Rounded(comp.FractionArray))
+        comp = NoVapour(New HorizontalSeparator(), 0, 0, 0)
+        comp.Normalise()
+        Assert.Equal({0.0, 0.0, 0.0}, comp.FractionArray)
+    End Sub
+
+    <Fact>
+    Public Sub Basis_MoleToMassToMole_GivesTheFractionsBack()
+        NewCase()
+        Dim comp = NoVapour(New HorizontalSeparator(), 0.2, 0.3, 0.5)
+        ' The editors' ChangeBasis: Basis.CopyValue(box value, default units).
+        comp.Basis.CopyValue(Common.en_Basis.Mass, Common.en_Units.DEFAULT)
+        Dim total = 0.2 * 16 + 0.3 * 30 + 0.5 * 44
+        Assert.Equal(Rounded({0.2 * 16 / total, 0.3 * 30 / total, 0.5 * 44 / total}), Rounded(comp.FractionArray))
+        comp.Basis.CopyValue(Common.en_Basis.MoleFraction, 0)
+        Assert.Equal({0.2, 0.3, 0.5}, Rounded(comp.FractionArray))
+        Assert.Equal(total, comp.MolWt, 9)
+    End Sub
+
+    <Fact>
+    Public Sub CompositionFromMolWt_ReachesTheTargetWeight()
+        NewCase()
+        Dim comp = NoVapour(New VerticalSeparator(), 1, 0, 0)
+        Assert.Equal(25.0, comp.CompositionFromMolWt(25, Common.en_FluidType.Paraffin, False, True))
+        Assert.Equal(25.0, comp.MolWt, 9)
+        Assert.Equal(40.0, comp.CompositionFromMolWt(40, Common.en_FluidType.Paraffin, True, True))
+        Assert.Equal(40.0, comp.MolWt, 9)
+    End Sub
+
+    <Fact>
+    Public Sub CopyFrom_RestoresTheSnapshotTakenOnOpen()
+        NewCase()
+        Dim sep As New HorizontalSeparator With {.Name = "KO drum", .BodyDimension = en_BodyDimension.Body}
+        sep.Diameter.InternalValue = 3
+        NoVapour(sep, 0.2, 0.3, 0.5)
+        Dim snapshot = DirectCast(sep.Clone(), HorizontalSeparator)
+
+        sep.Name = "Edited"
+        sep.Diameter.InternalValue = 4
+        sep.BodyDimension = en_BodyDimension.Connections
+        sep.NoVaporComposition.Basis.CopyValue(Common.en_Basis.Mass, 0)
+        sep.NoVaporComposition.Fraction(0) = 0.9
+        Assert.Equal({0.2, 0.3, 0.5}, Rounded(snapshot.NoVaporComposition.FractionArray))
+
+        sep.CopyFrom(snapshot)
+        Assert.Equal("KO drum", sep.Name)
+        Assert.Equal(3.0, sep.Diameter.InternalValue)
+        Assert.Equal(en_BodyDimension.Body, sep.BodyDimension)
+        Assert.Equal(Common.en_Basis.MoleFraction, sep.NoVaporComposition.Basis.Value)
+        Assert.Equal({0.2, 0.3, 0.5}, Rounded(sep.NoVaporComposition.FractionArray))
+    End Sub
+
+    <Fact>
+    Public Sub Sizing_NeedsTheInletResultAndSettlesTheDroplet()
+        NewCase()
+        Dim vsep As New VerticalSeparator With {.Name = "V"}
+        Dim message As String = Nothing
+        Assert.False(New Sizing().SizeVerticalSeparator(vsep, message))
+        Assert.Contains("calculate the network first", message)
+
+        ' 3600 kg/h of MW 20 vapour at 200 kPa and 20 C: 1 kg/s at 1.641 kg/m3; water as liquid.
+        Dim inlet As New Pipe()
+        inlet.ResObj.MassFlow = 3600
+        inlet.ResObj.MolWt = 20
+        inlet.ResObj.PresProp(1).InternalValue = 200
+        inlet.ResObj.Temperature(1).InternalValue = 20
+        Dim hsep As New HorizontalSeparator With {.Name = "H"}
+        For Each sep As SeparatorBase In {vsep, hsep}
+            sep.AddConnection(ConnectionPosition.Upstream, New ConnectionInfo(ConnectionPosition.Downstream, inlet))
+        Next
+        Dim rhoV = 200000.0 * 20 / (8314.46 * 293.15)
+        Dim vt = Math.Sqrt(4 * 9.81 * 0.0003 * (1000 - rhoV) / (3 * 0.44 * rhoV))
+        Assert.True(New Sizing().SizeVerticalSeparator(vsep, message))
+        Assert.Equal(vt, vsep.Vsettling.InternalValue, 9)
+        Assert.Equal(Math.Sqrt(4 / rhoV / (Math.PI * vt)), vsep.DesignDiameter.InternalValue, 9)
+
+        ' A 2 m drum half full: the vapour crosses 1 m while it runs along at Q / (π/2).
+        hsep.DesignDiameter.InternalValue = 2
+        hsep.LiquidLevel.InternalValue = 1
+        Assert.True(New Sizing().SizeHorizontalSeparator(hsep, message))
+        Assert.Equal(1 * (1 / rhoV / (Math.PI / 2)) / vt, hsep.DesignLength.InternalValue, 9)
+        hsep.MaxVelocity.InternalValue = 0.1
+        Assert.False(New Sizing().SizeHorizontalSeparator(hsep, message))
+    End Sub
+
+    <Fact>
+    Public Sub TankValues_FollowTheirRules()
+        NewCase()
+        Dim tank = New DynamicSourceBoundaryCondition().DynTank
+        ' Thicknesses: not negative; the insulation may be left out (0), the metal may not.
+        Assert.NotEqual("", tank.PropertyByName("MetalThk").Validate(-1.0))
+        Assert.NotEqual("", tank.PropertyByName("MetalThk").Validate(0.0))
+        Assert.Equal("", tank.PropertyByName("InsulationThk").Validate(0.0))
+        ' Material data: positive numbers, never empty.
+        For Each name In {"MetalConductivity", "MetalDensity", "MetalSpecificHeat", "InsulationConductivity", "InsulationDensity", "InsulationSpecificHeat"}
+            Assert.NotEqual("", tank.PropertyByName(name).Validate(0.0))
+            Assert.NotEqual("", tank.PropertyByName(name).Validate(""))
+            Assert.NotEqual("", tank.PropertyByName(name).Validate("abc"))
+            Assert.Equal("", tank.PropertyByName(name).Validate(12.5))
+        Next
+        ' Convection constants: C not negative, m between 0 and 1.
+        For Each zone In {"VapWall", "LiqWall", "AirWall", "VapLiq"}
+            Assert.NotEqual("", tank.PropertyByName(zone & "C").Validate(-0.1))
+            Assert.Equal("", tank.PropertyByName(zone & "C").Validate(2.0))
+            Assert.NotEqual("", tank.PropertyByName(zone & "m").Validate(1.5))
+            Assert.Equal("", tank.PropertyByName(zone & "m").Validate(0.25))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub TankCopy_IsRestoredThroughTheBoundary()
+        NewCase()
+        Dim boundary As New DynamicSourceBoundaryCondition()
+        Dim snapshot = DirectCast(boundary.Clone(), DynamicSourceBoundaryCondition)
+        boundary.DynTank.MetalThk.InternalValue = 25
+        boundary.DynTank.UOption = Common.en_DynTankDetailedUOption.Overall
+        Assert.Equal(10.0, snapshot.DynTank.MetalThk.InternalValue)
+        boundary.CopyFrom(snapshot)
+        Assert.Equal(10.0, boundary.DynTank.MetalThk.InternalValue)
+        Assert.Equal(Common.en_DynTankDetailedUOption.VaporWall, boundary.DynTank.UOption)
+    End Sub
+
+End Class
