@@ -4,8 +4,8 @@ Imports System.Windows.Data
 Namespace FnetUtilities
 
     ''' <summary>
-    ''' Binds a radio button to one value: checked while the value equals the parameter; checking
-    ''' it gives the parameter back, unchecking changes nothing.
+    ''' Checks a radio button when the bound value equals the button's parameter; checking it
+    ''' writes the parameter back, unchecking writes nothing.
     ''' </summary>
     Public Class ConditionalBooleanConverter
         Implements IValueConverter
@@ -15,9 +15,7 @@ Namespace FnetUtilities
         End Function
 
         Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-            Return If(Object.Equals(value, True), parameter, Binding.DoNothing)
+            Return If(CBool(value), parameter, Binding.DoNothing)
         End Function
-
     End Class
-
 End Namespace
