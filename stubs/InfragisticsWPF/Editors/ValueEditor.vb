@@ -280,7 +280,12 @@ Namespace Infragistics.Windows.Editors
 
         ''' <summary>The .NET number format used to show the value, if any.</summary>
         Protected Overridable Function NumberFormat() As String
-            Dim m = Regex.Match(If(Mask, String.Empty), "^\{double:-?\d*\.(\d+)\}$")
+            Return MaskFormat(Mask)
+        End Function
+
+        ''' <summary>The .NET format of a "{double:-n.d}" mask (d decimals), else Nothing.</summary>
+        Protected Shared Function MaskFormat(mask As String) As String
+            Dim m = Regex.Match(If(mask, String.Empty), "^\{double:-?\d*\.(\d+)\}$")
             Return If(m.Success, "F" & m.Groups(1).Value, Nothing)
         End Function
 
@@ -322,7 +327,7 @@ Namespace Infragistics.Windows.Editors
         End Property
 
         Protected Overrides Function NumberFormat() As String
-            Return If(String.IsNullOrEmpty(Format), MyBase.NumberFormat(), Format)
+            Return If(String.IsNullOrEmpty(Format), MyBase.NumberFormat(), If(MaskFormat(Format), Format))
         End Function
 
         Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
