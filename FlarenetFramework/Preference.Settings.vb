@@ -1,3 +1,4 @@
+Imports System.Collections.ObjectModel
 Imports System.Drawing
 Imports System.IO
 
@@ -5,7 +6,7 @@ Namespace FlarenetFramework
 
     ''' <summary>
     ''' The file paths, print and pipe defaults, flowsheet font and number formats of the
-    ''' preferences, and their saving and loading as the defaults for new cases.
+    ''' preferences, and their saving (with the labels) and loading as the defaults for new cases.
     ''' </summary>
     Partial Public Class Preference
 
@@ -42,14 +43,6 @@ Namespace FlarenetFramework
 
         ''' <summary>Raised by RaiseResultsFormatChanged for the result views.</summary>
         Public Event ResultsFormatChanged As EventHandler
-
-        ''' <summary>Hooks for the parts of the preferences kept outside sim vars (labels, views).</summary>
-        Partial Private Sub CopyListsFrom(other As Preference)
-        End Sub
-        Partial Private Sub SaveLists(root As XElement)
-        End Sub
-        Partial Private Sub LoadLists(root As XElement)
-        End Sub
 
         Public Property ExportDefXML As String
             Get
@@ -247,10 +240,12 @@ Namespace FlarenetFramework
             End Get
         End Property
 
-        ''' <summary>Takes every value of other.</summary>
+        ''' <summary>Takes every value of other, with copies of its labels and views.</summary>
         Public Sub CopyFrom(other As Preference)
             CopyVarValues(other)
-            CopyListsFrom(other)
+            Dim lists = DirectCast(other.Clone(), Preference)
+            m_CustomerLabelList = lists.m_CustomerLabelList
+            m_ViewPortsList = lists.m_ViewPortsList
         End Sub
 
         Public Sub RaiseResultsFormatChanged()
@@ -259,8 +254,13 @@ Namespace FlarenetFramework
 
         ''' <summary>Writes these preferences to the settings folder as the defaults for new cases.</summary>
         Public Sub SaveSettings()
-            Dim root As New XElement("Preference", Vars.Select(Function(v) New XElement("Var", New XAttribute("name", v.PropertyName), v.WriteRaw())))
-            SaveLists(root)
+            Dim root = <Preference>
+                           <%= From v In Vars Select <Var name=<%= v.PropertyName %>><%= v.WriteRaw() %></Var> %>
+                           <%= From l In CustomerLabelList Select
+                               <Label name=<%= l.LabelName %> locked=<%= l.Locked %>>
+                                   <%= From u In If(l.LabelUnitList, New ObservableCollection(Of String)) Select <Unit><%= u %></Unit> %>
+                               </Label> %>
+                       </Preference>
             Directory.CreateDirectory(XmlUtility.SettingsFolder)
             root.Save(Path.Combine(XmlUtility.SettingsFolder, SettingsFile))
         End Sub
@@ -275,7 +275,8 @@ Namespace FlarenetFramework
                 Dim var = PropertyByName(element.@name)
                 If var IsNot Nothing Then var.ReadRaw(element.Value)
             Next
-            LoadLists(root)
+            Dim labels = root.<Label>.Select(Function(l) New CustomerLabel(l.@name, CBool(l.@locked), l.<Unit>.Select(Function(u) u.Value))).ToList()
+            If labels.Count > 0 Then m_CustomerLabelList = New ObservableCollection(Of CustomerLabel)(labels)
             Return True
         End Function
 

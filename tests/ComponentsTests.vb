@@ -179,6 +179,8 @@ Public Class ComponentsTests
                 p.PfdFontStyle = FontStyle.Bold Or FontStyle.Italic
                 p.PfdFontColor = Color.Red
                 p.DefaultCsRoughness.InternalValue = 0.05
+                p.CustomerLabelList.Add(New CustomerLabel() With {.LabelName = "Mine"})
+                p.CustomerLabelList.Last().LabelUnitList.Add("Pressure")
                 p.SaveSettings()
                 Dim formats = p.FormatDictionary("Composition")
                 formats("Fraction") = "e3"
@@ -192,12 +194,15 @@ Public Class ComponentsTests
                 Assert.Equal(FontStyle.Bold Or FontStyle.Italic, q.PfdFontStyle)
                 Assert.Equal(Color.Red.ToArgb(), q.PfdFontColor.ToArgb())
                 Assert.Equal(0.05, q.DefaultCsRoughness.InternalValue)
+                Assert.Equal({"Pressure"}, q.CustomerLabelList.Single(Function(l) l.LabelName = "Mine").LabelUnitList)
                 Assert.Equal("e3", XmlUtility.GetFormat("Composition", "Fraction"))
                 formats("Fraction") = "f4"
 
                 Dim r As New Preference()
                 r.CopyFrom(q)
                 Assert.Equal("components.mdb", r.DatabaseComponents)
+                Assert.NotSame(q.CustomerLabelList, r.CustomerLabelList)
+                Assert.Equal(q.CustomerLabelList.Count, r.CustomerLabelList.Count)
             End Sub)
     End Sub
 
