@@ -110,10 +110,10 @@ Partial Public Class ComponentEditor
 
         ' NotEnoughData is shown only when saving raised no error of its own.
         If (String.IsNullOrEmpty(errorString) And sucessOrNot = False) Then
-            errorString = Resources.NotEnoughData
+            errorString = FnetResources.Resources.NotEnoughData
         End If
         If (Not String.IsNullOrEmpty(errorString)) Then
-            MessageBox.Show(errorString, Resources.Wizard_AspenFlareSystemAnalyzer,
+            MessageBox.Show(errorString, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer,
                              MessageBoxButton.OK, MessageBoxImage.Error)
         End If
 
@@ -193,7 +193,7 @@ Partial Public Class ComponentEditor
             Close()
             RaiseEvent btnOKClicked()
         Else
-            MessageBox.Show(errorString, Resources.Wizard_AspenFlareSystemAnalyzer,
+            MessageBox.Show(errorString, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer,
                              MessageBoxButton.OK, MessageBoxImage.Error)
         End If
 
