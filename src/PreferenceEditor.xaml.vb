@@ -27,8 +27,8 @@ Partial Public Class PreferenceEditor
 
     Private _preference As Preference
     ''' <summary>
-    ''' Captured once in the constructor, before any edit, and never updated. On save it is both the
-    ''' test for a unit change and the source unit set for converting logged values.
+    ''' Captured in the constructor, before any edit, and renewed once logged values are converted. On
+    ''' save it is both the test for a unit change and the source unit set for converting logged values.
     ''' </summary>
     Private oldUnits As en_Units
     Private _hasCase As Boolean
@@ -194,6 +194,7 @@ Partial Public Class PreferenceEditor
             ' refresh with values already in the new unit set.
             If oldUnits <> UnitsFlareNetEditBox.Value Then
                 UpdateDynamicData()
+                oldUnits = CType(UnitsFlareNetEditBox.Value, en_Units)
                 Me.MainWindow.EventAggregator.GetEvent(Of UpdateDataLoggerUIEvent)().Publish(New EventArgs())
             End If
 
@@ -300,7 +301,7 @@ Partial Public Class PreferenceEditor
 
     Private Sub ChangeFont_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         Dim aFontDialog As New Forms.FontDialog
-        aFontDialog.Font = New Drawing.Font(_preference.PfdFontName, _preference.PfdFontSize, _preference.PfdFontStyle)
+        aFontDialog.Font = New System.Drawing.Font(_preference.PfdFontName, _preference.PfdFontSize, _preference.PfdFontStyle)
         aFontDialog.Color = _preference.PfdFontColor
         aFontDialog.ShowColor = True
         If aFontDialog.ShowDialog() = Forms.DialogResult.OK Then
@@ -310,7 +311,7 @@ Partial Public Class PreferenceEditor
             _preference.PfdFontSize = CType(aFontDialog.Font.Size, Integer)
             ' Red needs explicit confirmation. Cancel is the default button, and it keeps the
             ' previous colour while the new name, style and size are still applied.
-            If aFontDialog.Color <> Drawing.Color.Red OrElse
+            If aFontDialog.Color <> System.Drawing.Color.Red OrElse
              Forms.MessageBox.Show(ResourcesMessage.Message_Reserved_Color, "Contoso Flare System Analyzer V12", Forms.MessageBoxButtons.OKCancel, Forms.MessageBoxIcon.Question, Forms.MessageBoxDefaultButton.Button2) = Forms.DialogResult.OK Then
                 _preference.PfdFontColor = aFontDialog.Color
             End If
