@@ -59,10 +59,10 @@ Namespace FlarenetFramework
         ''' <summary>The mean mol wt, Σ xᵢ·MWᵢ over the (normalised) mole fractions; 0 when all are 0.</summary>
         Public ReadOnly Property MolWt As Double
             Get
-                Dim x = FractionsOn(en_Basis.MoleFraction)
+                Dim x = FractionsOn(en_Basis.MoleFraction), mw = MolWts()
                 Dim total = x.Sum()
                 If total = 0 Then Return 0
-                Return x.Select(Function(f, i) f * MolWts()(i)).Sum() / total
+                Return x.Select(Function(f, i) f * mw(i)).Sum() / total
             End Get
         End Property
 
