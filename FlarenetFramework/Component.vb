@@ -96,7 +96,7 @@ Namespace FlarenetFramework
 
         ''' <summary>Takes every value of other.</summary>
         Public Sub CopyFrom(other As Component)
-            CopyVarValues(other)
+            CopyValuesFrom(other)
             Hypothetical = other.Hypothetical
         End Sub
 

@@ -111,7 +111,7 @@ Namespace FlarenetFramework
 
         ''' <summary>Takes other's values; the composition's values are copied into this table's composition.</summary>
         Public Sub CopyFrom(other As PVTTable)
-            CopyVarValues(other)
+            CopyValuesFrom(other)
             AssociatedSourceName = other.AssociatedSourceName
             BasisComposition.CopyFrom(other.BasisComposition)
         End Sub

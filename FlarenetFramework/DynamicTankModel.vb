@@ -84,7 +84,7 @@ Namespace FlarenetFramework
         End Property
 
         Public Sub CopyFrom(source As DynamicTankModel)
-            CopyVarValues(source)
+            CopyValuesFrom(source)
         End Sub
 
         ''' <summary>A wall layer's datum: not negative, and positive where positive is set.</summary>

@@ -242,7 +242,7 @@ Namespace FlarenetFramework
 
         ''' <summary>Takes every value of other, with copies of its labels and views.</summary>
         Public Sub CopyFrom(other As Preference)
-            CopyVarValues(other)
+            CopyValuesFrom(other)
             Dim lists = DirectCast(other.Clone(), Preference)
             m_CustomerLabelList = lists.m_CustomerLabelList
             m_ViewPortsList = lists.m_ViewPortsList

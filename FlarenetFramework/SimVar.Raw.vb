@@ -2,7 +2,6 @@ Imports System.Globalization
 
 Namespace FlarenetFramework
 
-    ''' <summary>Copying and writing out the values of the registered sim vars.</summary>
     Partial Public Class BaseObject
 
         ''' <summary>The registered sim vars.</summary>
@@ -12,15 +11,9 @@ Namespace FlarenetFramework
             End Get
         End Property
 
-        ''' <summary>Gives every var the value of the var of the same name in source (quantities as internal values).</summary>
-        Protected Sub CopyVarValues(source As BaseObject)
-            For Each var In Vars
-                var.CopyRaw(source.PropertyByName(var.PropertyName))
-            Next
-        End Sub
-
     End Class
 
+    ''' <summary>A var's value as text for the settings files.</summary>
     Partial Public MustInherit Class SimVarBase
 
         ''' <summary>The value as text that ReadRaw reads back: quantities as internal values, invariant culture.</summary>
@@ -39,16 +32,6 @@ Namespace FlarenetFramework
                 CopyValue(Integer.Parse(text, CultureInfo.InvariantCulture), Common.en_Units.DEFAULT)
             Else
                 CopyValue(text, Common.en_Units.DEFAULT)
-            End If
-        End Sub
-
-        ''' <summary>Takes the value of another var of the same kind.</summary>
-        Friend Overridable Sub CopyRaw(source As SimVarBase)
-            Dim quantity = TryCast(Me, DoubleSimVar)
-            If quantity IsNot Nothing Then
-                quantity.InternalValue = DirectCast(source, DoubleSimVar).InternalValue
-            Else
-                CopyValue(source.ValueAsObject, Common.en_Units.DEFAULT)
             End If
         End Sub
 
