@@ -95,7 +95,12 @@ Public Class FlarenetEditBox
 
     Private Shared Sub OnValuePropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim box = CType(d, FlarenetEditBox)
-        If Not box.m_Updating Then box.RefreshEditor()
+        If box.m_Updating Then Return
+        ' An enum value given by code to a box with no list brings its enum's list.
+        If box.m_DataSource Is Nothing AndAlso e.NewValue IsNot Nothing AndAlso e.NewValue.GetType().IsEnum AndAlso Not TypeOf e.NewValue Is Common.en_YesNo Then
+            PopulateCombo(box, e.NewValue.GetType())
+        End If
+        box.RefreshEditor()
     End Sub
 
     ''' <summary>The model value itself, bound two-way, for a box with no PropertyName.</summary>
@@ -471,11 +476,23 @@ Public Class FlarenetEditBox
 #Region "Load, validate and save"
 
     ''' <summary>
+    ''' The object the box edits: its DataContext, or the form's object where the view binds the
+    ''' DataContext to something else (the window itself, say).
+    ''' </summary>
+    Private ReadOnly Property EditedObject As Object
+        Get
+            Dim form = TryCast(Window.GetWindow(Me), FormBase)
+            If TypeOf DataContext Is BaseObject OrElse form Is Nothing Then Return DataContext
+            Return form.EditedObject
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Walks the dotted PropertyName from the DataContext; gives the last segment's property and
     ''' its owner, or Nothing when the path does not resolve.
     ''' </summary>
     Private Function ResolveProperty(ByRef owner As Object) As PropertyInfo
-        owner = DataContext
+        owner = EditedObject
         Dim names = PropertyName.Split("."c)
         For i = 0 To names.Length - 2
             owner = owner?.GetType().GetProperty(names(i))?.GetValue(owner, Nothing)
@@ -506,7 +523,7 @@ Public Class FlarenetEditBox
         Dim simVar = TryCast(raw, SimVarBase)
         Dim inner = If(simVar Is Nothing, raw, simVar.ValueAsObject)
         If simVar IsNot Nothing Then m_ValueType = If(inner Is Nothing, Nothing, inner.GetType())
-        Dim context = TryCast(DataContext, BaseObject)
+        Dim context = TryCast(EditedObject, BaseObject)
         Dim isNumber = TypeOf inner Is Double OrElse TypeOf inner Is Single OrElse TypeOf inner Is Integer
         Dim shown = inner
         If context IsNot Nothing AndAlso Not String.IsNullOrEmpty(PropertyName) Then

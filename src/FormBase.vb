@@ -23,6 +23,13 @@ Public MustInherit Class FormBase
 
     Protected m_Nodes As List(Of BaseObject)
     Protected m_Object As BaseObject
+
+    ''' <summary>The object this form edits (the first one in multiple edit).</summary>
+    Friend ReadOnly Property EditedObject As BaseObject
+        Get
+            Return m_Object
+        End Get
+    End Property
     ''' <summary>
     ''' Each key maps to its edit boxes in the same order as the key's property names, so group
     ''' validation results can be matched to boxes by index.
