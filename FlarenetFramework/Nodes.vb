@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 Namespace FlarenetFramework
 
     ''' <summary>How a fitting's loss coefficient is found: a plain K, or Miller's charts.</summary>
@@ -39,20 +37,6 @@ Namespace FlarenetFramework
         Public ReadOnly Property OfftakeMaximum As DoubleSimVar = AddVar(New DoubleSimVar("OfftakeMaximum", en_UnitEnum.MassFlow, EmptyValue, 0))
         Public ReadOnly Property PressureDrop As DoubleSimVar = AddVar(New DoubleSimVar("PressureDrop", en_UnitEnum.DeltaPressure, 0, 0))
         Public ReadOnly Property CustomAIVAttenuation As DoubleSimVar = AddVar(New DoubleSimVar("CustomAIVAttenuation", en_UnitEnum.Noise, 0))
-
-        Public Sub New()
-            AddCoupledRule("Offtake", {"OfftakeMinimum", "OfftakeMaximum"}, AddressOf CheckOfftakeRange)
-        End Sub
-
-        ''' <summary>The minimum must not exceed a given maximum.</summary>
-        Private Shared Function CheckOfftakeRange(values As Object()) As String()
-            Dim low, high As Double
-            If Double.TryParse(Convert.ToString(values(0), CultureInfo.CurrentCulture), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.CurrentCulture, low) AndAlso
-               Double.TryParse(Convert.ToString(values(1), CultureInfo.CurrentCulture), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.CurrentCulture, high) AndAlso low > high Then
-                Return {"OfftakeMinimum must not be more than OfftakeMaximum.", "OfftakeMaximum must not be less than OfftakeMinimum."}
-            End If
-            Return {String.Empty, String.Empty}
-        End Function
 
     End Class
 

@@ -253,11 +253,11 @@ Namespace FlarenetFramework
         End Sub
 
         Private Sub SetPositionOnNode(pos As ConnectionPosition, value As Object)
-            Dim node = GetConnectionObjectByPosition(pos)
+            Dim info = GetConnectionInfoByPosition(pos)
             If value Is Nothing OrElse IsDBNull(value) Then
                 RemoveConnectionAt(pos)
-            ElseIf node IsNot Nothing Then
-                AddConnection(pos, New ConnectionInfo(CType(CInt(value), ConnectionPosition), node))
+            ElseIf info IsNot Nothing AndAlso CInt(info.Position) <> CInt(value) Then
+                AddConnection(pos, New ConnectionInfo(CType(CInt(value), ConnectionPosition), info.ParentUnitOperation))
             End If
         End Sub
 

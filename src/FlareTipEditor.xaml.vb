@@ -34,8 +34,8 @@ Public Class FlareTipEditor
 #Region "Constructor"
     Public Sub New(ByVal p_Nodes As List(Of UnitOperationBase))
         MyBase.New(p_Nodes)
-        InitializeComponent()
         _Tip = CType(m_UnitOperationObject, FlareTip)
+        InitializeComponent()
         ' Dirty tracking is off while the backup tip is created and filled, so building the copy
         ' does not mark the case as changed. It is switched back on before the constructor
         ' returns.
@@ -255,12 +255,10 @@ Public Class FlareTipEditor
         Dim index As Integer = CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Record.DataItemIndex
         Dim point As DpCurvePt = ActiveCurve.Points(index)
 
-        Dim fieldLableString As String = CType(CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Field, Infragistics.Windows.DataPresenter.FieldItem).Label.ToString()
         Dim doubleVal As Double = CDbl(CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Editor.Value)
-        ' The target property is chosen by field label. An empty label writes pressure drop and
-        ' any other label writes mass flow, so changing the labels in PropertyLabels changes which
-        ' value gets written.
-        If String.IsNullOrEmpty(fieldLableString) Then
+        ' The target property is chosen by the field's name: PresDrop writes pressure drop, the
+        ' other field writes mass flow.
+        If CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Field.Name = "PresDrop" Then
             point.PresDrop.Value = doubleVal
         Else
             point.MassFlow.Value = doubleVal

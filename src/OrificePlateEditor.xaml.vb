@@ -94,7 +94,7 @@ Partial Public Class OrificePlateEditor
         ' DialogResult True.
         If Not String.IsNullOrEmpty(validationMsg) Then
 
-            MessageBox.Show(validationMsg, Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Stop)
+            MessageBox.Show(validationMsg, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Stop)
 
         Else
 

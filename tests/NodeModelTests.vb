@@ -284,15 +284,6 @@ Public Class NodeModelTests
     End Sub
 
     <Fact>
-    Public Sub FlowBleed_MinimumNotAboveMaximum()
-        Dim bleed As New FlowBleed()
-        Assert.Equal({"OfftakeMinimum", "OfftakeMaximum"}, bleed.CoupledProperties("Offtake"))
-        Assert.Equal({"", ""}, bleed.Validate("Offtake", New Object() {"100", ""}, 0))
-        Assert.Equal({"", ""}, bleed.Validate("Offtake", New Object() {100.0, 200.0}, 0))
-        Assert.NotEqual("", bleed.Validate("Offtake", New Object() {300.0, 200.0}, 0)(0))
-    End Sub
-
-    <Fact>
     Public Sub FlareTip_HeatingValueNeedsAResult()
         Dim tip As New FlareTip()
         Assert.Equal(NHVCalcStatus.NoCompositionResult, tip.GetNHVCalcStatus())
