@@ -1,3 +1,4 @@
+Imports System.ComponentModel
 Imports System.Windows.Input
 
 Namespace FnetUtilities
@@ -33,6 +34,33 @@ Namespace FnetUtilities
         Public Sub Execute(parameter As Object) Implements ICommand.Execute
             m_Execute(parameter)
         End Sub
+
+    End Class
+
+    ''' <summary>A key and a value that can change, raising PropertyChanged.</summary>
+    Public Class UpdatableKeyValuePair(Of TKey, TValue)
+        Implements INotifyPropertyChanged
+
+        Private m_Value As TValue
+
+        Public Sub New(key As TKey, value As TValue)
+            Me.Key = key
+            m_Value = value
+        End Sub
+
+        Public ReadOnly Property Key As TKey
+
+        Public Property Value As TValue
+            Get
+                Return m_Value
+            End Get
+            Set(value As TValue)
+                m_Value = value
+                RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Value"))
+            End Set
+        End Property
+
+        Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     End Class
 
