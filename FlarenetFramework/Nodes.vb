@@ -100,7 +100,7 @@ Namespace FlarenetFramework
         Private ReadOnly m_BodyDimension As SimVarBase(Of en_BodyDimension) = AddVar(New SimVarBase(Of en_BodyDimension)("BodyDimension", en_BodyDimension.Connections))
 
         ''' <summary>The branch angle in degrees; a new tee takes the preferences' DefaultTee.</summary>
-        Public ReadOnly Property Theta As DoubleSimVar = AddVar(New DoubleSimVar("Theta", en_UnitEnum.None, 90, 0, 90))
+        Public ReadOnly Property Theta As DoubleSimVar = AddVar(New DoubleSimVar("Theta", en_UnitEnum.None, 90, 0, 180))
         ''' <summary>The body diameter; -32767 = none given.</summary>
         Public ReadOnly Property Body As DoubleSimVar = AddVar(New DoubleSimVar("Body", en_UnitEnum.SmallLength, EmptyValue, 0))
 

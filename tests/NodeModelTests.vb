@@ -280,7 +280,7 @@ Public Class NodeModelTests
     Public Sub Tee_TakesItsAngleFromThePreferences()
         m_App.GetPreferences().DefaultTee.Value = 60
         Assert.Equal(60, New Tee().Theta.Value, 9)
-        Assert.NotEqual("", New Tee().Validate("Theta", 120.0, 0))
+        Assert.NotEqual("", New Tee().Validate("Theta", 200.0, 0))
     End Sub
 
     <Fact>
