@@ -1,0 +1,113 @@
+Imports System.IO
+Imports FlarenetFramework
+Imports Simulator
+
+''' <summary>The source importers: the .prn text report, import sets, and the simulator importers over the simulator stub.</summary>
+<Collection("FlarenetApplication")>
+Public Class SourceImportTests
+
+    Private Shared Function TempFile(extension As String) As String
+        Return Path.Combine(Path.GetTempPath(), "fnet_" & Guid.NewGuid().ToString("N") & extension)
+    End Function
+
+    Private Shared Function Column(table As DataTable, name As String, unitType As String) As DataColumn
+        Dim c = table.Columns.Add(name, GetType(String))
+        If unitType IsNot Nothing Then c.ExtendedProperties("UnitType") = unitType
+        Return c
+    End Function
+
+    ''' <summary>A report written by the program's fixed-width printer: source data and mole fractions of one scenario.</summary>
+    Private Shared Function WriteReport() As String
+        FlarenetApplication.Instance.NewCase()
+        Dim sources As New DataTable("Scenario 1_Source Data")
+        Column(sources, "Name", Nothing)
+        Column(sources, "Type", Nothing)
+        Column(sources, "Mass Flow", "MassFlow")
+        Column(sources, "Temperature", "Temperature")
+        Column(sources, "Pressure", "Pressure")
+        Column(sources, "Mol Wt", Nothing)
+        sources.Rows.Add("PSV-100", "Relief Valve", "12000.5", "150", "1200", "18.02")
+        sources.Rows.Add("CV-7", "Control Valve", "800", "", "900", "44.1")
+        Dim fractions As New DataTable("Scenario 1_Mole Fractions")
+        Column(fractions, "Name", Nothing)
+        Column(fractions, "Methane", Nothing)
+        Column(fractions, "Ethane", Nothing)
+        fractions.Rows.Add("PSV-100", "0.75", "0.25")
+        Dim fileName = TempFile(".prn")
+        Using writer As New StreamWriter(fileName)
+            Dim printer As New WpfDialogs.FixedLengthTextPrinter(20)
+            For Each table In {sources, fractions}
+                printer.WriteFileHeader(writer, table)
+                printer.WriteTableColumn(writer, table)
+                printer.WriteTableContent(writer, table)
+            Next
+        End Using
+        Return fileName
+    End Function
+
+    <Fact>
+    Public Sub ImportText_ReadsSourceRowsUnitsAndFractions()
+        Dim importer As New FlarenetFramework.ImportText With {.ModelFileName = WriteReport()}
+        Dim table = importer.ConstructTable(0)
+        Assert.True(importer.ReadData())
+        Assert.Equal(2, table.Rows.Count)
+        Assert.Equal("PSV-100", table.Rows(0)(0))
+        Assert.Equal(1, table.Rows(0)(2))
+        Assert.Equal(0, table.Rows(1)(2))
+        Assert.Equal({"12000.50", "150.00", "1200.00", "18.02"}, Enumerable.Range(3, 4).Select(Function(i) CStr(table.Rows(0)(i))).ToArray())
+        Assert.Equal("", table.Rows(1)(4))
+    End Sub
+
+    <Fact>
+    Public Sub ImportSet_SavedAndLoaded_RestoresLinks()
+        Dim fileName = WriteReport()
+        Dim importer As New FlarenetFramework.ImportText With {.ModelFileName = fileName}
+        importer.ConstructTable(0)
+        importer.ReadData()
+        importer.ChangeSourceAndType("Flare PSV", 1, 0)
+        Assert.False(importer.IsUniqueSource("flare psv"))
+        Dim setFile = TempFile(".xml")
+        importer.CreateXML(setFile, String.Empty)
+
+        Dim other As New FlarenetFramework.ImportText With {.ModelFileName = fileName}
+        Dim table = other.ConstructTable(0)
+        other.ReadData()
+        Assert.True(other.AnalyzeXML(setFile))
+        Assert.Equal("Flare PSV", table.Rows(0)(1))
+        Assert.False(other.IsUniqueSource("Flare PSV"))
+        File.WriteAllText(setFile, "<Other/>")
+        Assert.False(other.AnalyzeXML(setFile))
+    End Sub
+
+    <Fact>
+    Public Sub SimulatorImporters_ReadStreamsReliefBlocksAndSnapshots()
+        FlarenetApplication.Instance.NewCase()
+        Dim fileName = TempFile(".apw")
+        Dim simCase = SimulatorApplication.AddCase(fileName)
+        Dim stream = simCase.AddStream("Main", New SimulatorStream("S1", 5000, 80, 300, 30))
+        stream.Compositions.Add(New Dictionary(Of String, Double) From {{"Methane", 1.0}})
+        simCase.ReliefBlocks.Add(New SimulatorStream("PRB-1", 9000, 120, 700, 20))
+        simCase.Snapshots.Add("t=10", New List(Of SimulatorStream) From {New SimulatorStream("S1", 4000, 70, 250, 30)})
+
+        Dim steady As New FlarenetFramework.ImportAspenPlus With {.ModelFileName = fileName}
+        Dim table = steady.ConstructTable(0)
+        Assert.True(steady.ReadData())
+        Assert.True(steady.HasSourceObject)
+        Assert.Equal("S1", table.Rows(0)(0))
+        steady.StreamsOrPRBIndex = 1
+        Assert.True(steady.ReadData())
+        Assert.Equal("PRB-1", table.Rows.Cast(Of DataRow)().Single()(0))
+
+        Dim dynamics As New FlarenetFramework.ImportAspenDynamics With {.ModelFileName = fileName, .PropertiesFileName = fileName}
+        Assert.True(dynamics.ReadData())
+        Assert.Equal({"t=10"}, dynamics.SnapShotList.ToArray())
+        dynamics.SnapShotIndex = 0
+        Dim snapshotTable = dynamics.ConstructTable(0)
+        Assert.True(dynamics.ReadSnapshot())
+        Assert.Equal("4000.00", snapshotTable.Rows(0)(3))
+
+        Dim missing As New ImportHysysDDU With {.ModelFileName = TempFile(".hsc")}
+        Assert.Throws(Of FlarenetFramework.Exceptions.ApplicationException)(Function() missing.ReadData())
+    End Sub
+
+End Class
