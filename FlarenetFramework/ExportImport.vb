@@ -186,21 +186,25 @@ Namespace FlarenetFramework
                 Dim kind = kinds.FirstOrDefault(Function(k) k.Name = kindEl.Name.LocalName)
                 If kind Is Nothing Then Continue For
                 OnProgress("Exporting " & kind.Group)
-                root.Add(New XElement(GroupTag(kindEl), kind.Items(Nothing).Select(Function(o) ItemData(kind, kindEl, o))))
+                root.Add(New XElement(GroupTag(kindEl), kind.Items(Nothing).Select(Function(o) ItemData(kind, kindEl, Nothing, o))))
             Next
             Return New XDocument(root)
         End Function
 
-        Private Function ItemData(kind As ExportKind, kindEl As XElement, item As BaseObject) As XElement
-            OnItem(kind.KeyOf(item))
+        Private Function ItemData(kind As ExportKind, kindEl As XElement, parent As BaseObject, item As BaseObject) As XElement
+            OnItem(kind.KeyOf(parent, item))
             Dim el As New XElement(ItemTag(kindEl))
             For Each field In FieldsOf(kindEl).Where(Function(f) IsFlagged(f))
                 Dim var = item.PropertyByName(field.Name.LocalName)
-                If var IsNot Nothing Then el.Add(New XElement(FieldTag(field), ExportKind.ValueText(var)))
+                If var IsNot Nothing Then
+                    el.Add(New XElement(FieldTag(field), ExportKind.ValueText(var)))
+                ElseIf field.Name.LocalName = kind.KeyField Then
+                    el.Add(New XElement(FieldTag(field), kind.KeyOf(parent, item)))
+                End If
             Next
             For Each childEl In ChildKindsOf(kindEl).Where(Function(e) IsFlagged(e))
                 Dim child = kind.Children.FirstOrDefault(Function(k) k.Name = childEl.Name.LocalName)
-                If child IsNot Nothing Then el.Add(child.Items(item).Select(Function(o) ItemData(child, childEl, o)))
+                If child IsNot Nothing Then el.Add(child.Items(item).Select(Function(o) ItemData(child, childEl, item, o)))
             Next
             Return el
         End Function
@@ -327,44 +331,69 @@ Namespace FlarenetFramework
     End Class
 
     ''' <summary>
-    ''' One kind of exportable object: its fields (the sim vars of a sample), the objects of the
-    ''' open case, the field naming an object, how a missing one is created, and the kinds it contains.
+    ''' One kind of exportable object: its fields (the key, then the sim vars of a sample), the
+    ''' objects of the open case, the key naming an object, how a missing one is created, and
+    ''' the kinds it contains.
     ''' </summary>
     Friend Class ExportKind
 
         Public Property Name As String
         Public Property Group As String
+        ''' <summary>The field naming an object: a sim var, or a field of its own when Key computes it.</summary>
         Public Property KeyField As String = "Name"
         Public Property Sample As BaseObject
         ''' <summary>Parent object (Nothing for top-level kinds) → its objects of this kind.</summary>
         Public Property Items As Func(Of BaseObject, IEnumerable(Of BaseObject))
+        ''' <summary>Parent, object → its key; Nothing: the KeyField var.</summary>
+        Public Property Key As Func(Of BaseObject, BaseObject, String)
         ''' <summary>Parent, key → a new object; Nothing when objects of the kind cannot be created.</summary>
         Public Property Create As Func(Of BaseObject, String, BaseObject)
         Public ReadOnly Property Children As New List(Of ExportKind)
 
         Public ReadOnly Property Fields As IEnumerable(Of String)
             Get
-                Return Sample.SimVars.Select(Function(v) v.PropertyName)
+                Dim names = Sample.SimVars.Select(Function(v) v.PropertyName).ToList()
+                If Not names.Contains(KeyField) Then names.Insert(0, KeyField)
+                Return names
             End Get
         End Property
 
-        Public Function KeyOf(item As BaseObject) As String
+        Public Function KeyOf(parent As BaseObject, item As BaseObject) As String
+            If Key IsNot Nothing Then Return Key(parent, item)
             Dim var = item.PropertyByName(KeyField)
             Return If(var Is Nothing, String.Empty, var.ToString())
         End Function
 
         Public Function Find(parent As BaseObject, key As String) As BaseObject
-            Return Items(parent).FirstOrDefault(Function(i) String.Equals(KeyOf(i).Trim(), key, StringComparison.OrdinalIgnoreCase))
+            Return Items(parent).FirstOrDefault(Function(i) String.Equals(KeyOf(parent, i).Trim(), key, StringComparison.OrdinalIgnoreCase))
         End Function
 
-        ''' <summary>The kinds of the open case, scenarios first (source data refer to them).</summary>
+        ''' <summary>
+        ''' The kinds of the open case: scenarios first (source data refer to them), then one kind
+        ''' per node class, sources with their data in each scenario.
+        ''' </summary>
         Public Shared Function Catalog() As List(Of ExportKind)
-            Dim theCase = FlarenetApplication.Instance.CurrentCase
+            Dim app = FlarenetApplication.Instance
             Dim kinds As New List(Of ExportKind)
             kinds.Add(New ExportKind With {
-                .Name = "Scenario", .Group = "Scenarios", .Sample = theCase.ScenManager.CreateScenario(Nothing, True),
-                .Items = Function(p) FlarenetApplication.Instance.CurrentCase.GetScenarios(),
-                .Create = Function(p, key) NewScenario(key)})
+                .Name = "Scenario", .Group = "Scenarios", .Sample = app.CurrentCase.ScenManager.CreateScenario(Nothing, True),
+                .Items = Function(p) app.GetScenarios(), .Create = Function(p, key) NewScenario(key)})
+            Dim nodeTypes = GetType(UnitOperationBase).Assembly.GetTypes().Where(Function(t) t.IsSubclassOf(GetType(UnitOperationBase)) AndAlso
+                Not t.IsAbstract AndAlso t.IsPublic AndAlso t.GetConstructor(Type.EmptyTypes) IsNot Nothing).OrderBy(Function(t) t.Name)
+            For Each nodeType In nodeTypes
+                Dim type = nodeType
+                Dim kind As New ExportKind With {
+                    .Name = type.Name, .Group = type.Name & "s", .Sample = DirectCast(Activator.CreateInstance(type), BaseObject),
+                    .Items = Function(p) app.GetUnitOps().Where(Function(n) n.GetType() Is type).ToList(),
+                    .Create = Function(p, key) NewNode(type, key)}
+                If GetType(SourceBase).IsAssignableFrom(type) Then
+                    kind.Children.Add(New ExportKind With {
+                        .Name = "SourceData", .Group = "SourceData", .KeyField = "Scenario", .Sample = New SourceData(),
+                        .Items = Function(p) app.GetScenarios().Select(Function(s) DirectCast(s.GetSourceData(DirectCast(p, UnitOperationBase).UID), BaseObject)).ToList(),
+                        .Key = Function(p, sd) app.GetScenarios().First(Function(s) s.GetSourceData(DirectCast(p, UnitOperationBase).UID) Is sd).Name})
+                End If
+                kinds.Add(kind)
+            Next
             Return kinds
         End Function
 
@@ -373,6 +402,12 @@ Namespace FlarenetFramework
             Dim s = list.CreateScenario(name, False)
             list.AddScenario(s)
             Return s
+        End Function
+
+        Private Shared Function NewNode(type As Type, name As String) As UnitOperationBase
+            Dim node = DirectCast(FlarenetApplication.Instance.CreateNewUnitOperationObject(Nothing, type, True, False), UnitOperationBase)
+            node.Name = name
+            Return node
         End Function
 
         ''' <summary>The stored text of a value: quantities in internal (SI) units, all in the invariant culture.</summary>

@@ -15,6 +15,12 @@ Public Class ImportExportTests
         Dim s = c.ScenManager.CreateScenario("Fire", False)
         s.Pressure.InternalValue = 250
         c.ScenManager.AddScenario(s)
+        Dim bleed = DirectCast(FlarenetApplication.Instance.CreateNewUnitOperationObject(Nothing, GetType(FlowBleed), True, False), FlowBleed)
+        bleed.Name = "FB1"
+        bleed.OfftakeOffset.InternalValue = 5
+        Dim source = DirectCast(FlarenetApplication.Instance.CreateNewUnitOperationObject(Nothing, GetType(SourceBase), True, False), SourceBase)
+        source.Name = "SRC1"
+        s.GetSourceData(source.UID).Ignored = True
         Return c
     End Function
 
@@ -31,6 +37,11 @@ Public Class ImportExportTests
         Assert.False(importer.SkippedInCompleteData())
         Assert.Equal({"Scenario 1", "Fire"}, c.GetScenarios().Select(Function(s) s.Name).ToArray())
         Assert.Equal(250.0, c.GetScenarios()(1).Pressure.InternalValue)
+        Dim bleed = FlarenetApplication.Instance.GetUnitOps().OfType(Of FlowBleed)().Single()
+        Assert.Equal("FB1", bleed.Name)
+        Assert.Equal(5.0, bleed.OfftakeOffset.InternalValue)
+        Dim source = FlarenetApplication.Instance.GetUnitOps().OfType(Of SourceBase)().Single()
+        Assert.Equal({False, True}, c.GetScenarios().Select(Function(sc) sc.GetSourceData(source.UID).Ignored).ToArray())
     End Sub
 
     <Fact>
