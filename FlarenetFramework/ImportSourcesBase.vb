@@ -8,7 +8,7 @@ Namespace FlarenetFramework
     ''' each row to a flare source and its type; ExtractData writes the linked rows into the
     ''' source data of the chosen scenarios. An import set (XML) saves and restores the links.
     ''' </summary>
-    Public MustInherit Class ImportSourcesBase
+    Partial Public MustInherit Class ImportSourcesBase
 
         Public Event ProgressEvent(value As String)
         Public Event AddUOToPFD(type As Integer, valveName As String)

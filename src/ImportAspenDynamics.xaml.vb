@@ -51,7 +51,7 @@ Public Class ImportAspenDynamics
 
         Dim filter As String = String.Format(CultureInfo.InvariantCulture, "Aspen Dynamics Files (*.dynf,*.dynd)|*.dynf;*.dynd|Aspen Dynamics Files (*.dynf)|*.dynf|Aspen Dynamics Documents (*.dynd)|*.dynd")
 
-        Dim sCaption As String = Resources.ImportAspenDynamcis_AspenDynamicsModelFile
+        Dim sCaption As String = FnetResources.Resources.ImportAspenDynamcis_AspenDynamicsModelFile
         Dim fileName As String = Me.UCAspenDynamics.GetFileName(sCaption, filter, True)
 
         If (String.IsNullOrEmpty(fileName) = False) Then
@@ -103,7 +103,7 @@ Public Class ImportAspenDynamics
 
             Catch aex As FlarenetFramework.Exceptions.ApplicationException
 
-                MessageBox.Show(aex.Message, Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Error)
+                MessageBox.Show(aex.Message, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Error)
 
             Catch ex As Exception
 
@@ -121,7 +121,7 @@ Public Class ImportAspenDynamics
         Else
 
 
-            MessageBox.Show(Resources.ADynNotInstalled, "Aspen Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(FnetResources.Resources.ADynNotInstalled, "Aspen Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
 
         End If
     End Sub
@@ -174,7 +174,7 @@ Public Class ImportAspenDynamics
     Private Sub UltraButtonPropertiesBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles UltraButtonPropertiesBrowse.Click
 
         Dim filter As String = String.Format(CultureInfo.InvariantCulture, "Aspen Plus Files (*.apw,*.bkp)|*.apw;*.bkp|Aspen Plus Files (*.apw)|*.apw|Aspen Plus Backup Files (*.bkp)|*.bkp")
-        Dim sCaption As String = Resources.ImportAspenDynamics_AspenPlusPropertiesFile
+        Dim sCaption As String = FnetResources.Resources.ImportAspenDynamics_AspenPlusPropertiesFile
         Dim fileName As String = Me.UCAspenDynamics.GetFileName(sCaption, filter, True)
 
         If (String.IsNullOrEmpty(fileName) = False) Then

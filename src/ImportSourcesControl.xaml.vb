@@ -18,7 +18,7 @@ Partial Public Class ImportSourcesControl
 
 #Region "Private Variables"
 
-    Public importSources As ImportSourcesBase
+    Public importSources As FlarenetFramework.ImportSourcesBase
     Dim prevName As String = String.Empty
 
     Private m_closeFromCancel As Boolean = True
@@ -209,7 +209,7 @@ Partial Public Class ImportSourcesControl
 
     Private Sub SaveImportSet()
         Dim filter As String = String.Format(CultureInfo.InvariantCulture, "Import Set Files (*.xml)|*.xml")
-        Dim title As String = Resources.ImportSource_FileNameForImportSet
+        Dim title As String = FnetResources.Resources.ImportSource_FileNameForImportSet
         Dim fileName As String = GetFileName(title, filter)
         If (Not String.IsNullOrEmpty(fileName)) Then
             Me.importSources.CreateXML(fileName, String.Empty)
@@ -218,13 +218,13 @@ Partial Public Class ImportSourcesControl
 
     Private Sub LoadImportSet()
         Dim filter As String = String.Format(CultureInfo.InvariantCulture, "Import Set Files (*.xml)|*.xml")
-        Dim title As String = Resources.ImportSource_FileNameForImportSet
+        Dim title As String = FnetResources.Resources.ImportSource_FileNameForImportSet
         Dim fileName As String = GetFileName(title, filter, True)
         If (Not String.IsNullOrEmpty(fileName)) Then
             ' A False result means the file was rejected as an invalid import set, and the user is
             ' warned.
             If (Not Me.importSources.AnalyzeXML(fileName)) Then
-                MessageBox.Show(ResourcesMessage.Message_ImportHysys_InvalidFileFormat, Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+                MessageBox.Show(ResourcesMessage.Message_ImportHysys_InvalidFileFormat, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             End If
         End If
     End Sub
@@ -234,7 +234,7 @@ Partial Public Class ImportSourcesControl
         dlgOpen.Title = strTitle
         ' The load dialog opens in the model file's folder. The save dialog opens in the current
         ' directory.
-        dlgOpen.InitialDirectory = Path.GetDirectoryName(Me.importSources.ModelFileName)
+        dlgOpen.InitialDirectory = IO.Path.GetDirectoryName(Me.importSources.ModelFileName)
         dlgOpen.Filter = strFilter
         dlgOpen.RestoreDirectory = False
         dlgOpen.CheckFileExists = bCheckFileExists
