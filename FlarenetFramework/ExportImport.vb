@@ -378,7 +378,7 @@ Namespace FlarenetFramework
             kinds.Add(New ExportKind With {
                 .Name = "Scenario", .Group = "Scenarios", .Sample = app.CurrentCase.ScenManager.CreateScenario(Nothing, True),
                 .Items = Function(p) app.GetScenarios(), .Create = Function(p, key) NewScenario(key)})
-            Dim nodeTypes = GetType(UnitOperationBase).Assembly.GetTypes().Where(Function(t) t.IsSubclassOf(GetType(UnitOperationBase)) AndAlso
+            Dim nodeTypes = ModelTypes().Where(Function(t) t.IsSubclassOf(GetType(UnitOperationBase)) AndAlso
                 Not t.IsAbstract AndAlso t.IsPublic AndAlso t.GetConstructor(Type.EmptyTypes) IsNot Nothing).OrderBy(Function(t) t.Name)
             For Each nodeType In nodeTypes
                 Dim type = nodeType
@@ -395,6 +395,15 @@ Namespace FlarenetFramework
                 kinds.Add(kind)
             Next
             Return kinds
+        End Function
+
+        ''' <summary>The model's classes that load (those tied to WPF do not load where WPF is missing).</summary>
+        Private Shared Function ModelTypes() As IEnumerable(Of Type)
+            Try
+                Return GetType(UnitOperationBase).Assembly.GetTypes()
+            Catch ex As Reflection.ReflectionTypeLoadException
+                Return ex.Types.Where(Function(t) t IsNot Nothing)
+            End Try
         End Function
 
         Private Shared Function NewScenario(name As String) As Scenario

@@ -6,7 +6,7 @@ Namespace FlarenetFramework
         Public Function GetAllSourceNames() As Dictionary(Of String, Integer)
             Dim names As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
             For Each source In FlarenetApplication.Instance.GetUnitOps().OfType(Of SourceBase)()
-                names(source.Name) = If(source.GetType().Name = "ReliefValve", 1, 0)
+                names(source.Name) = If(TypeOf source Is ReliefValve, 1, 0)
             Next
             Return names
         End Function
@@ -18,7 +18,7 @@ Namespace FlarenetFramework
 
         ''' <summary>A new relief valve (type 1) or control valve of that name, with its data in every scenario, announced to the flowsheet.</summary>
         Friend Function CreateSource(name As String, type As Integer) As SourceBase
-            Dim valveType = GetType(SourceBase).Assembly.GetType("FlarenetFramework." & If(type = 1, "ReliefValve", "ControlValve"))
+            Dim valveType = If(type = 1, GetType(ReliefValve), GetType(ControlValve))
             Dim source = DirectCast(FlarenetApplication.Instance.CreateNewUnitOperationObject(Me, valveType, True, True), SourceBase)
             source.Name = name
             OnAddUOToPFD(type, name)

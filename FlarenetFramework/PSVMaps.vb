@@ -48,7 +48,7 @@ Namespace FlarenetFramework
     Public Class SimulatorFntPSVMap
 
         Public Sub New(simulatorPsvName As String)
-            SimulatorPSVName = simulatorPsvName
+            Me.SimulatorPSVName = simulatorPsvName
         End Sub
 
         Public ReadOnly Property SimulatorPSVName As String
