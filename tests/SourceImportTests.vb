@@ -106,6 +106,15 @@ Public Class SourceImportTests
         Assert.True(dynamics.ReadSnapshot())
         Assert.Equal("4000.00", snapshotTable.Rows(0)(3))
 
+        Dim added As New List(Of String)
+        AddHandler steady.AddUOToPFD, Sub(type, name) added.Add(type & ":" & name)
+        steady.ChangeSourceAndType("RV-PRB", 1, 0)
+        steady.ScenarioSelected.Add(FlarenetApplication.Instance.GetCurrentScenario())
+        Assert.False(steady.ExtractData())
+        Assert.Equal({"1:RV-PRB"}, added.ToArray())
+        Assert.IsType(Of ReliefValve)(FlarenetApplication.Instance.GetUnitOps().Single())
+        Assert.Equal(1, steady.GetAllSourceNames()("rv-prb"))
+
         Dim missing As New ImportHysysDDU With {.ModelFileName = TempFile(".hsc")}
         Assert.Throws(Of FlarenetFramework.Exceptions.ApplicationException)(Function() missing.ReadData())
     End Sub
