@@ -31,7 +31,7 @@ Namespace FlarenetFramework
                     Dim relief = simScenario.Relief
                     Dim scenarioMap As New SimulatorFntPSVScenarioMap(simScenario.Name, simScenario.ScenarioType, simScenario.IsSizingCase) With {
                         .MassFlow = relief.MassFlow, .RelievingPressure = relief.Pressure, .RelievingTemperature = relief.Temperature, .MolWt = relief.MolecularWeight}
-                    Dim fractions = Composition(relief, ComponentDataIndex)
+                    Dim fractions = StreamComposition(relief, ComponentDataIndex)
                     If fractions IsNot Nothing Then
                         For Each pair In fractions
                             scenarioMap.Components(pair.Key) = pair.Value

@@ -155,11 +155,4 @@ Namespace FlarenetFramework
 
     End Class
 
-    Partial Public Class Preference
-
-        ''' <summary>The branch angle (degrees) new tees take.</summary>
-        Public ReadOnly Property DefaultTee As DoubleSimVar = AddVar(New DoubleSimVar("DefaultTee", en_UnitEnum.None, 90, 0, 90))
-
-    End Class
-
 End Namespace

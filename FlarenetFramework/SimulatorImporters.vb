@@ -22,7 +22,7 @@ Namespace FlarenetFramework
         End Function
 
         ''' <summary>The composition set at index (-1: the first) of a simulator stream, or Nothing.</summary>
-        Public Function Composition(stream As Object, index As Integer) As IEnumerable(Of KeyValuePair(Of String, Double))
+        Public Function StreamComposition(stream As Object, index As Integer) As IEnumerable(Of KeyValuePair(Of String, Double))
             Dim sets = stream.Compositions
             If sets.Count = 0 Then Return Nothing
             Return sets(Math.Min(Math.Max(index, 0), sets.Count - 1))
@@ -53,7 +53,7 @@ Namespace FlarenetFramework
             For Each stream In streams
                 OnProgress("Reading " & stream.Name)
                 Dim row As New ImportedSource(stream.Name) With {.MassFlow = stream.MassFlow, .Temperature = stream.Temperature, .Pressure = stream.Pressure, .MolWt = stream.MolecularWeight}
-                Dim fractions = Composition(stream, ComponentDataIndex)
+                Dim fractions = StreamComposition(stream, ComponentDataIndex)
                 If fractions IsNot Nothing Then
                     For Each pair In fractions
                         row.Components(pair.Key) = pair.Value
