@@ -158,7 +158,7 @@ Namespace FlarenetFramework
     Public MustInherit Class Export
         Inherits ExportImportBase
 
-        ''' <summary>Kept for the writers; the stored values are internal (SI) whatever the display set.</summary>
+        ''' <summary>The wizard's option; the data are written in internal (SI) units, independent of the display set.</summary>
         Public Property ForceDefaultBasis As Boolean
         ''' <summary>True: replace the file; False: keep the groups of an existing file that this export does not write.</summary>
         Public Property Clear As Boolean = True

@@ -50,7 +50,33 @@ Namespace FlarenetFramework
                 If var Is Nothing OrElse pair.Item2 = EmptyValue Then Continue For
                 errors = Not String.IsNullOrEmpty(ExportKind.SetValueText(var, pair.Item2.ToString("R", Globalization.CultureInfo.InvariantCulture))) OrElse errors
             Next
+            Return WriteComposition(data, row) OrElse errors
+        End Function
+
+        ''' <summary>
+        ''' Sets the source data's composition (its Composition, once the source model has one)
+        ''' from the row's fractions, normalised, matching the case's components by name. An
+        ''' unknown component is offered to the host, which may add it; True when one stays unknown.
+        ''' </summary>
+        Private Function WriteComposition(data As SourceData, row As ImportedSource) As Boolean
+            Dim info = GetType(SourceData).GetProperty("Composition")
+            Dim composition = If(info Is Nothing OrElse row.Components.Count = 0, Nothing, TryCast(info.GetValue(data, Nothing), Composition))
+            If composition Is Nothing Then Return False
+            Dim errors = False
+            For Each name In row.Components.Keys.Where(Function(n) ComponentIndex(n) < 0)
+                If Not OnUnrecognizedPureComponent(name) AndAlso ComponentIndex(name) < 0 Then errors = True
+            Next
+            Dim fractions(FlarenetApplication.Instance.GetComponents().Count - 1) As Double
+            For Each pair In row.Components.Where(Function(p) ComponentIndex(p.Key) >= 0)
+                fractions(ComponentIndex(pair.Key)) = pair.Value
+            Next
+            composition.SetFractionsOn(fractions, If(row.MassBasis, Common.en_Basis.Mass, Common.en_Basis.MoleFraction))
+            composition.Normalise()
             Return errors
+        End Function
+
+        Private Shared Function ComponentIndex(name As String) As Integer
+            Return FlarenetApplication.Instance.GetComponents().FindIndex(Function(c) String.Equals(c.Name, name, StringComparison.OrdinalIgnoreCase))
         End Function
 
     End Class
