@@ -17,7 +17,7 @@ Public Class SourceImportTests
     End Function
 
     ''' <summary>A report written by the program's fixed-width printer: source data and mole fractions of one scenario.</summary>
-    Private Shared Function WriteReport() As String
+    Private Shared Function WriteReport(Optional printer As WpfDialogs.ITextPrinter = Nothing) As String
         FlarenetApplication.Instance.NewCase()
         Dim sources As New DataTable("Scenario 1_Source Data")
         Column(sources, "Name", Nothing)
@@ -35,7 +35,7 @@ Public Class SourceImportTests
         fractions.Rows.Add("PSV-100", "0.75", "0.25")
         Dim fileName = TempFile(".prn")
         Using writer As New StreamWriter(fileName)
-            Dim printer As New WpfDialogs.FixedLengthTextPrinter(20)
+            printer = If(printer, New WpfDialogs.FixedLengthTextPrinter(20))
             For Each table In {sources, fractions}
                 printer.WriteFileHeader(writer, table)
                 printer.WriteTableColumn(writer, table)
@@ -56,6 +56,15 @@ Public Class SourceImportTests
         Assert.Equal(0, table.Rows(1)(2))
         Assert.Equal({"12000.50", "150.00", "1200.00", "18.02"}, Enumerable.Range(3, 4).Select(Function(i) CStr(table.Rows(0)(i))).ToArray())
         Assert.Equal("", table.Rows(1)(4))
+    End Sub
+
+    <Fact>
+    Public Sub ImportText_ReadsDelimitedReport()
+        Dim importer As New FlarenetFramework.ImportText With {.ModelFileName = WriteReport(New WpfDialogs.DelimitedTextPrinter(","))}
+        Dim table = importer.ConstructTable(0)
+        Assert.True(importer.ReadData())
+        Assert.Equal({"PSV-100", "CV-7"}, table.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToArray())
+        Assert.Equal("900.00", table.Rows(1)(5))
     End Sub
 
     <Fact>
