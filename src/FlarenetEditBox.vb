@@ -392,7 +392,7 @@ Public Class FlarenetEditBox
 
     Private Sub UpdateEditorType()
         Dim hint As String = If(VariableType IsNot Nothing, VariableType.Name, If(FlarenetUnitType, ""))
-        Dim type As Type = If(m_ValueType, If(Value Is Nothing, Nothing, Value.GetType()))
+        Dim type As Type = If(m_ValueType, If(BoundType(), If(Value Is Nothing, Nothing, Value.GetType())))
         Dim kind = Editor.Label
         If hint = "IBoolean" OrElse hint = "Boolean" OrElse ToggleButtonVisibility OrElse type Is GetType(Boolean) OrElse type Is GetType(Common.en_YesNo) Then
             kind = Editor.CheckBox
@@ -400,6 +400,25 @@ Public Class FlarenetEditBox
             kind = Editor.Combobox
         End If
         SetValue(EditorTypePropertyKey, kind)
+    End Sub
+
+    ''' <summary>The bound property's value type (a sim var's value type), or Nothing when unbound.</summary>
+    Private Function BoundType() As Type
+        If String.IsNullOrEmpty(PropertyName) Then Return Nothing
+        Dim owner As Object = Nothing
+        Dim info = ResolveProperty(owner)
+        Dim t = info?.PropertyType
+        Do While t IsNot Nothing
+            If t.IsGenericType AndAlso t.GetGenericTypeDefinition() Is GetType(SimVarBase(Of )) Then Return t.GetGenericArguments()(0)
+            t = t.BaseType
+        Loop
+        Return info?.PropertyType
+    End Function
+
+    ''' <summary>The editor kind follows the bound property as soon as the box has its object.</summary>
+    Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
+        MyBase.OnPropertyChanged(e)
+        If e.Property Is DataContextProperty Then UpdateEditorType()
     End Sub
 
     ''' <summary>Rebuilds the combo items from DataSource, DisplayMember and ValueMember.</summary>
