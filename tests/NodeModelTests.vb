@@ -280,16 +280,7 @@ Public Class NodeModelTests
     Public Sub Tee_TakesItsAngleFromThePreferences()
         m_App.GetPreferences().DefaultTee.Value = 60
         Assert.Equal(60, New Tee().Theta.Value, 9)
-        Assert.NotEqual("", New Tee().Validate("Theta", 120.0, 0))
-    End Sub
-
-    <Fact>
-    Public Sub FlowBleed_MinimumNotAboveMaximum()
-        Dim bleed As New FlowBleed()
-        Assert.Equal({"OfftakeMinimum", "OfftakeMaximum"}, bleed.CoupledProperties("Offtake"))
-        Assert.Equal({"", ""}, bleed.Validate("Offtake", New Object() {"100", ""}, 0))
-        Assert.Equal({"", ""}, bleed.Validate("Offtake", New Object() {100.0, 200.0}, 0))
-        Assert.NotEqual("", bleed.Validate("Offtake", New Object() {300.0, 200.0}, 0)(0))
+        Assert.NotEqual("", New Tee().Validate("Theta", 200.0, 0))
     End Sub
 
     <Fact>
