@@ -143,7 +143,7 @@ Public Class PipeClassWindowViewModel
 
     Private Sub PopulateDisplayPipesList(pipeSizeInfos As IList(Of PipeSizeInfo))
         ' Find all the values in the Material enumeration and populate the (Material: PipeSizeInfo List) dictionary
-        For Each material As en_Material In System.Enum.GetValues(GetType(en_Material))
+        For Each material As en_Material In System.Enum.GetValues(GetType(en_Material)).Cast(Of en_Material)().Distinct()
             Dim p As en_Material = material
             ' Get just the PipeSizeInfo in the given list that are of this Material
             Dim list = pipeSizeInfos.Where(Function(p1) p1.Material = p).ToLookup(Function(p1) p1.Nominal, Function(p1) p1.Schedule)
