@@ -35,7 +35,7 @@ Namespace FlarenetFramework
                 number += 1
                 result = baseName & " " & number
             End While
-            Return New Scenario(Me, result)
+            Return WithSourceData(New Scenario(Me, result))
         End Function
 
         ''' <summary>Appends a scenario; the first one becomes current.</summary>

@@ -31,7 +31,7 @@ Namespace FlarenetFramework
                 CurrentCase.UnitOps.Add(node)
                 If TypeOf node Is SourceBase Then
                     For Each scen In GetScenarios()
-                        scen.SourceDataMap(node.UID) = New SourceData()
+                        scen.SourceDataMap(node.UID) = New SourceData() With {.ScenarioName = scen.Name}
                     Next
                 End If
             End If

@@ -7,8 +7,6 @@ Imports Infragistics.Documents.Excel
 Imports Infragistics.Controls.Editors
 Imports System.Windows
 Imports System.Windows.Controls
-Imports WpfDialogs.SDUIinfoButton
-Imports WpfDialogs.ValveSizingDialog
 Imports FlarenetFramework
 Imports FlarenetFramework.Common
 Imports Infragistics.Windows
@@ -96,6 +94,11 @@ Partial Public Class ReliefValveEditor
             Return
         End If
         _contentLoaded = True
+        ' A window built in code is Initialized (OnInitialized runs) only at EndInit.
+        Me.BeginInit()
+        Resources.Add("comboStyle", New Style(GetType(WPD.XamComboEditor)))
+        Resources.Add("realFieldStyle", New Style(GetType(WPD.XamTextEditor)))
+        Resources.Add("compositionStyle", New Style(GetType(WPD.XamTextEditor)))
 
         UltraButtonCopyTo = New Button With {.Name = "UltraButtonCopyTo", .Content = "Copy To..."}
         UltraButtonCloneFrom = New Button With {.Name = "UltraButtonCloneFrom", .Content = "Clone From..."}
@@ -105,25 +108,25 @@ Partial Public Class ReliefValveEditor
 
         tabControl = New System.Windows.Controls.TabControl With {.Name = "tabControl"}
 
-        FlarenetEditBoxName = New FlarenetEditBox With {.Name = "FlarenetEditBoxName"}
-        FlarenetEditBoxLocation = New FlarenetEditBox With {.Name = "FlarenetEditBoxLocation"}
-        FlarenetEditBoxOutlet = New FlarenetEditBox With {.Name = "FlarenetEditBoxOutlet"}
-        FlarenetEditBoxOutletAt = New FlarenetEditBox With {.Name = "FlarenetEditBoxOutletAt"}
-        FlarenetEditBoxIgnore = New FlarenetEditBox With {.Name = "FlarenetEditBoxIgnore"}
+        FlarenetEditBoxName = New FlarenetEditBox With {.Name = "FlarenetEditBoxName", .PropertyName = "Name", .Caption = "Name"}
+        FlarenetEditBoxLocation = New FlarenetEditBox With {.Name = "FlarenetEditBoxLocation", .PropertyName = "Location", .Caption = "Location"}
+        FlarenetEditBoxOutlet = New FlarenetEditBox With {.Name = "FlarenetEditBoxOutlet", .Caption = "Outlet"}
+        FlarenetEditBoxOutletAt = New FlarenetEditBox With {.Name = "FlarenetEditBoxOutletAt", .Caption = "At"}
+        FlarenetEditBoxIgnore = New FlarenetEditBox With {.Name = "FlarenetEditBoxIgnore", .PropertyName = "SrcData.Ignored", .Caption = "Ignore"}
         AddTab("Connections", FlarenetEditBoxName, FlarenetEditBoxLocation, FlarenetEditBoxOutlet, FlarenetEditBoxOutletAt, FlarenetEditBoxIgnore)
 
-        FlarenetEditBoxMAWP = New FlarenetEditBox With {.Name = "FlarenetEditBoxMAWP"}
-        FlarenetEditBoxContingency = New FlarenetEditBox With {.Name = "FlarenetEditBoxContingency"}
-        FlarenetEditBoxRelievingPressure = New FlarenetEditBox With {.Name = "FlarenetEditBoxRelievingPressure"}
-        FlarenetEditBoxInletTempSpec = New FlarenetEditBox With {.Name = "FlarenetEditBoxInletTempSpec"}
-        FlarenetEditBoxMABP = New FlarenetEditBox With {.Name = "FlarenetEditBoxMABP"}
-        FlarenetEditBoxOutletTemperature = New FlarenetEditBox With {.Name = "FlarenetEditBoxOutletTemperature"}
-        FlarenetEditBoxMassFlow = New FlarenetEditBox With {.Name = "FlarenetEditBoxMassFlow"}
-        FlarenetEditBoxRatedFlow = New FlarenetEditBox With {.Name = "FlarenetEditBoxRatedFlow"}
-        FlarenetEditBoxRelievingPressureAuto = New FlarenetEditBox With {.Name = "FlarenetEditBoxRelievingPressureAuto"}
-        FlarenetEditBoxInletTempSpecType = New FlarenetEditBox With {.Name = "FlarenetEditBoxInletTempSpecType"}
-        FlarenetEditBoxMABPAuto = New FlarenetEditBox With {.Name = "FlarenetEditBoxMABPAuto"}
-        FlarenetEditBoxRatedFlowAuto = New FlarenetEditBox With {.Name = "FlarenetEditBoxRatedFlowAuto"}
+        FlarenetEditBoxMAWP = New FlarenetEditBox With {.Name = "FlarenetEditBoxMAWP", .PropertyName = "MAWP", .Caption = "MAWP"}
+        FlarenetEditBoxContingency = New FlarenetEditBox With {.Name = "FlarenetEditBoxContingency", .PropertyName = "SrcData.Contingency", .Caption = "Contingency"}
+        FlarenetEditBoxRelievingPressure = New FlarenetEditBox With {.Name = "FlarenetEditBoxRelievingPressure", .PropertyName = "SrcData.InletPressure", .Caption = "Relieving Pressure"}
+        FlarenetEditBoxInletTempSpec = New FlarenetEditBox With {.Name = "FlarenetEditBoxInletTempSpec", .PropertyName = "SrcData.InletTemperature", .Caption = "Inlet Temperature"}
+        FlarenetEditBoxMABP = New FlarenetEditBox With {.Name = "FlarenetEditBoxMABP", .PropertyName = "MABP", .Caption = "MABP"}
+        FlarenetEditBoxOutletTemperature = New FlarenetEditBox With {.Name = "FlarenetEditBoxOutletTemperature", .PropertyName = "SrcData.OutletTemperature", .Caption = "Outlet Temperature"}
+        FlarenetEditBoxMassFlow = New FlarenetEditBox With {.Name = "FlarenetEditBoxMassFlow", .PropertyName = "SrcData.MassFlow", .Caption = "Mass Flow"}
+        FlarenetEditBoxRatedFlow = New FlarenetEditBox With {.Name = "FlarenetEditBoxRatedFlow", .PropertyName = "SrcData.RatedFlow", .Caption = "Rated Flow"}
+        FlarenetEditBoxRelievingPressureAuto = New FlarenetEditBox With {.Name = "FlarenetEditBoxRelievingPressureAuto", .PropertyName = "SrcData.UserSpecifiedRelievingPressure", .Caption = "Specify Relieving Pressure"}
+        FlarenetEditBoxInletTempSpecType = New FlarenetEditBox With {.Name = "FlarenetEditBoxInletTempSpecType", .PropertyName = "SrcData.InletTempSpecType", .Caption = "Inlet Temperature Given As"}
+        FlarenetEditBoxMABPAuto = New FlarenetEditBox With {.Name = "FlarenetEditBoxMABPAuto", .PropertyName = "UserSpecifiedMABP", .Caption = "Specify MABP"}
+        FlarenetEditBoxRatedFlowAuto = New FlarenetEditBox With {.Name = "FlarenetEditBoxRatedFlowAuto", .PropertyName = "SrcData.UserSpecifiedRatedFlow", .Caption = "Specify Rated Flow"}
         UltraButtonSetRelievingPressure = New Button With {.Name = "UltraButtonSetRelievingPressure", .Content = "Set"}
         UltraButtonSetMABP = New Button With {.Name = "UltraButtonSetMABP", .Content = "Set"}
         UltraButtonSetOutTemperature = New Button With {.Name = "UltraButtonSetOutTemperature", .Content = "Set"}
@@ -133,22 +136,22 @@ Partial Public Class ReliefValveEditor
                FlarenetEditBoxRelievingPressureAuto, FlarenetEditBoxInletTempSpecType, FlarenetEditBoxMABPAuto, FlarenetEditBoxRatedFlowAuto,
                UltraButtonSetRelievingPressure, UltraButtonSetMABP, UltraButtonSetOutTemperature, UltraButtonSetRatedFlow)
 
-        FlarenetEditBoxCpCv = New FlarenetEditBox With {.Name = "FlarenetEditBoxCpCv"}
-        FlarenetEditBoxCompressibility = New FlarenetEditBox With {.Name = "FlarenetEditBoxCompressibility"}
-        FlarenetEditBoxFlangeDiameter = New FlarenetEditBox With {.Name = "FlarenetEditBoxFlangeDiameter"}
-        FlarenetEditBoxValveCount = New FlarenetEditBox With {.Name = "FlarenetEditBoxValveCount"}
-        FlarenetEditBoxOrificeAreaPerValve = New FlarenetEditBox With {.Name = "FlarenetEditBoxOrificeAreaPerValve"}
-        FlarenetEditBoxValveType = New FlarenetEditBox With {.Name = "FlarenetEditBoxValveType"}
-        FlarenetEditBoxMechPres = New FlarenetEditBox With {.Name = "FlarenetEditBoxMechPres"}
-        FlarenetEditBoxOrificeAreaPerValveType = New FlarenetEditBox With {.Name = "FlarenetEditBoxOrificeAreaPerValveType"}
-        FlarenetEditBoxCustomAIVAttenuation = New FlarenetEditBox With {.Name = "FlarenetEditBoxCustomAIVAttenuation"}
+        FlarenetEditBoxCpCv = New FlarenetEditBox With {.Name = "FlarenetEditBoxCpCv", .PropertyName = "SrcData.CpCv", .Caption = "Cp/Cv"}
+        FlarenetEditBoxCompressibility = New FlarenetEditBox With {.Name = "FlarenetEditBoxCompressibility", .PropertyName = "SrcData.Compressibility", .Caption = "Compressibility"}
+        FlarenetEditBoxFlangeDiameter = New FlarenetEditBox With {.Name = "FlarenetEditBoxFlangeDiameter", .PropertyName = "FlangeDiameter", .Caption = "Flange Diameter"}
+        FlarenetEditBoxValveCount = New FlarenetEditBox With {.Name = "FlarenetEditBoxValveCount", .PropertyName = "ValveCount", .Caption = "Number of Valves"}
+        FlarenetEditBoxOrificeAreaPerValve = New FlarenetEditBox With {.Name = "FlarenetEditBoxOrificeAreaPerValve", .PropertyName = "OrificeAreaPerValve", .Caption = "Orifice Area per Valve (mm2)"}
+        FlarenetEditBoxValveType = New FlarenetEditBox With {.Name = "FlarenetEditBoxValveType", .PropertyName = "ValveType", .Caption = "Valve Type"}
+        FlarenetEditBoxMechPres = New FlarenetEditBox With {.Name = "FlarenetEditBoxMechPres", .PropertyName = "MechPres", .Caption = "Mechanical Design Pressure"}
+        FlarenetEditBoxOrificeAreaPerValveType = New FlarenetEditBox With {.Name = "FlarenetEditBoxOrificeAreaPerValveType", .PropertyName = "OrificeAreaPerValveType", .Caption = "Orifice"}
+        FlarenetEditBoxCustomAIVAttenuation = New FlarenetEditBox With {.Name = "FlarenetEditBoxCustomAIVAttenuation", .PropertyName = "CustomAIVAttenuation", .Caption = "Custom AIV Attenuation"}
         AddTab("Sizing", FlarenetEditBoxCpCv, FlarenetEditBoxCompressibility, FlarenetEditBoxFlangeDiameter, FlarenetEditBoxValveCount,
                FlarenetEditBoxOrificeAreaPerValve, FlarenetEditBoxValveType, FlarenetEditBoxMechPres, FlarenetEditBoxOrificeAreaPerValveType,
                FlarenetEditBoxCustomAIVAttenuation)
 
-        FlarenetEditBoxBasis = New FlarenetEditBox With {.Name = "FlarenetEditBoxBasis"}
-        FlarenetEditBoxMolWt = New FlarenetEditBox With {.Name = "FlarenetEditBoxMolWt"}
-        FlarenetEditBoxFluidType = New FlarenetEditBox With {.Name = "FlarenetEditBoxFluidType"}
+        FlarenetEditBoxBasis = New FlarenetEditBox With {.Name = "FlarenetEditBoxBasis", .PropertyName = "SrcData.Composition.Basis", .Caption = "Basis"}
+        FlarenetEditBoxMolWt = New FlarenetEditBox With {.Name = "FlarenetEditBoxMolWt", .PropertyName = "SrcData.MolWt", .Caption = "Mol Wt"}
+        FlarenetEditBoxFluidType = New FlarenetEditBox With {.Name = "FlarenetEditBoxFluidType", .PropertyName = "SrcData.Composition.FluidType", .Caption = "Fluid Type"}
         UltraGridComposition = New WpdDataPresenter.XamDataGrid With {.Name = "UltraGridComposition"}
         UltraButtonClone = New Button With {.Name = "UltraButtonClone", .Content = "Clone"}
         txtTotal = New WPD.XamTextEditor With {.Name = "txtTotal"}
@@ -156,35 +159,41 @@ Partial Public Class ReliefValveEditor
         AddTab("Composition", FlarenetEditBoxBasis, FlarenetEditBoxMolWt, FlarenetEditBoxFluidType, UltraGridComposition,
                UltraButtonClone, txtTotal, UltraButtonNormalise)
 
-        FlarenetEditBoxVLEMethod = New FlarenetEditBox With {.Name = "FlarenetEditBoxVLEMethod"}
-        FlarenetEditBoxFittingLossMethod = New FlarenetEditBox With {.Name = "FlarenetEditBoxFittingLossMethod"}
-        FlarenetEditBoxIsothermalPressureDrop = New FlarenetEditBox With {.Name = "FlarenetEditBoxIsothermalPressureDrop"}
-        FlarenetEditBoxTwoPhaseCorrection = New FlarenetEditBox With {.Name = "FlarenetEditBoxTwoPhaseCorrection"}
-        FlarenetEditBoxMethod = New FlarenetEditBox With {.Name = "FlarenetEditBoxMethod"}
-        FlarenetEditBoxCompressibleTransition = New FlarenetEditBox With {.Name = "FlarenetEditBoxCompressibleTransition"}
-        FlarenetEditBoxIsentropicFlash = New FlarenetEditBox With {.Name = "FlarenetEditBoxIsentropicFlash"}
-        FlarenetEditBoxIsentropicEfficiency = New FlarenetEditBox With {.Name = "FlarenetEditBoxIsentropicEfficiency"}
+        FlarenetEditBoxVLEMethod = New FlarenetEditBox With {.Name = "FlarenetEditBoxVLEMethod", .PropertyName = "VLEMethod", .Caption = "VLE Method"}
+        FlarenetEditBoxFittingLossMethod = New FlarenetEditBox With {.Name = "FlarenetEditBoxFittingLossMethod", .PropertyName = "FittingLossMethod", .Caption = "Fitting Loss Method"}
+        FlarenetEditBoxIsothermalPressureDrop = New FlarenetEditBox With {.Name = "FlarenetEditBoxIsothermalPressureDrop", .PropertyName = "IsothermalPressureDrop", .Caption = "Isothermal Pressure Drop"}
+        FlarenetEditBoxTwoPhaseCorrection = New FlarenetEditBox With {.Name = "FlarenetEditBoxTwoPhaseCorrection", .PropertyName = "TwoPhaseCorrection", .Caption = "Two-Phase Correction"}
+        FlarenetEditBoxMethod = New FlarenetEditBox With {.Name = "FlarenetEditBoxMethod", .PropertyName = "Method", .Caption = "Pressure Loss Method"}
+        FlarenetEditBoxCompressibleTransition = New FlarenetEditBox With {.Name = "FlarenetEditBoxCompressibleTransition", .PropertyName = "CompressibleTransition", .Caption = "Compressible Above Mach"}
+        FlarenetEditBoxIsentropicFlash = New FlarenetEditBox With {.Name = "FlarenetEditBoxIsentropicFlash", .PropertyName = "IsentropicFlash", .Caption = "Isentropic Flash"}
+        FlarenetEditBoxIsentropicEfficiency = New FlarenetEditBox With {.Name = "FlarenetEditBoxIsentropicEfficiency", .PropertyName = "IsentropicEfficiency", .Caption = "Isentropic Efficiency"}
         AddTab("Methods", FlarenetEditBoxVLEMethod, FlarenetEditBoxFittingLossMethod, FlarenetEditBoxIsothermalPressureDrop,
                FlarenetEditBoxTwoPhaseCorrection, FlarenetEditBoxMethod, FlarenetEditBoxCompressibleTransition,
                FlarenetEditBoxIsentropicFlash, FlarenetEditBoxIsentropicEfficiency)
 
-        FlarenetEditBoxCalculationCode = New FlarenetEditBox With {.Name = "FlarenetEditBoxCalculationCode"}
-        FlarenetEditBoxFluidState = New FlarenetEditBox With {.Name = "FlarenetEditBoxFluidState"}
-        FlarenetEditBoxSizingMethod = New FlarenetEditBox With {.Name = "FlarenetEditBoxSizingMethod"}
-        FlarenetEditBoxBackPressure = New FlarenetEditBox With {.Name = "FlarenetEditBoxBackPressure"}
-        FlarenetEditBoxVaporkd = New FlarenetEditBox With {.Name = "FlarenetEditBoxVaporkd"}
-        FlarenetEditBoxMultiPhaseKd = New FlarenetEditBox With {.Name = "FlarenetEditBoxMultiPhaseKd"}
-        FlarenetEditBoxLiquidKd = New FlarenetEditBox With {.Name = "FlarenetEditBoxLiquidKd"}
-        FlarenetEditBoxKb = New FlarenetEditBox With {.Name = "FlarenetEditBoxKb"}
-        FlarenetEditBoxRuptureDisk = New FlarenetEditBox With {.Name = "FlarenetEditBoxRuptureDisk"}
-        FlarenetEditBoxRestrictedLiftCheck = New FlarenetEditBox With {.Name = "FlarenetEditBoxRestrictedLiftCheck"}
-        FlarenetEditBoxRestrictedLiftFrac = New FlarenetEditBox With {.Name = "FlarenetEditBoxRestrictedLiftFrac"}
-        FlarenetEditBoxVapourFraction = New FlarenetEditBox With {.Name = "FlarenetEditBoxVapourFraction"}
-        FlarenetEditBoxVapourMolWt = New FlarenetEditBox With {.Name = "FlarenetEditBoxVapourMolWt"}
+        FlarenetEditBoxCalculationCode = New FlarenetEditBox With {.Name = "FlarenetEditBoxCalculationCode", .PropertyName = "CalculationCode", .Caption = "Calculation Code"}
+        FlarenetEditBoxFluidState = New FlarenetEditBox With {.Name = "FlarenetEditBoxFluidState", .PropertyName = "SrcData.RatingPhase", .Caption = "Fluid State"}
+        FlarenetEditBoxSizingMethod = New FlarenetEditBox With {.Name = "FlarenetEditBoxSizingMethod", .PropertyName = "SrcData.SizingMethod", .Caption = "Rating Method"}
+        FlarenetEditBoxBackPressure = New FlarenetEditBox With {.Name = "FlarenetEditBoxBackPressure", .PropertyName = "SrcData.BackPressure", .Caption = "Back Pressure"}
+        FlarenetEditBoxVaporkd = New FlarenetEditBox With {.Name = "FlarenetEditBoxVaporkd", .PropertyName = "Vaporkd", .Caption = "Vapour Kd"}
+        FlarenetEditBoxMultiPhaseKd = New FlarenetEditBox With {.Name = "FlarenetEditBoxMultiPhaseKd", .PropertyName = "MultiPhaseKd", .Caption = "Multiphase Kd"}
+        FlarenetEditBoxLiquidKd = New FlarenetEditBox With {.Name = "FlarenetEditBoxLiquidKd", .PropertyName = "SrcData.LiquidCd", .Caption = "Liquid Kd"}
+        FlarenetEditBoxKb = New FlarenetEditBox With {.Name = "FlarenetEditBoxKb", .PropertyName = "Kb", .Caption = "Kb"}
+        FlarenetEditBoxRuptureDisk = New FlarenetEditBox With {.Name = "FlarenetEditBoxRuptureDisk", .PropertyName = "RuptureDisk", .Caption = "Rupture Disk"}
+        FlarenetEditBoxRestrictedLiftCheck = New FlarenetEditBox With {.Name = "FlarenetEditBoxRestrictedLiftCheck", .PropertyName = "RestrictedLiftCheck", .Caption = "Restricted Lift"}
+        FlarenetEditBoxRestrictedLiftFrac = New FlarenetEditBox With {.Name = "FlarenetEditBoxRestrictedLiftFrac", .PropertyName = "RestrictedLiftFrac", .Caption = "Lift Fraction"}
+        FlarenetEditBoxVapourFraction = New FlarenetEditBox With {.Name = "FlarenetEditBoxVapourFraction", .PropertyName = "SrcData.VapourFraction", .Caption = "Vapour Fraction"}
+        FlarenetEditBoxVapourMolWt = New FlarenetEditBox With {.Name = "FlarenetEditBoxVapourMolWt", .PropertyName = "SrcData.VapourMolWt", .Caption = "Vapour Mol Wt"}
         AddTab("Rated Flow", FlarenetEditBoxCalculationCode, FlarenetEditBoxFluidState, FlarenetEditBoxSizingMethod,
                FlarenetEditBoxBackPressure, FlarenetEditBoxVaporkd, FlarenetEditBoxMultiPhaseKd, FlarenetEditBoxLiquidKd,
                FlarenetEditBoxKb, FlarenetEditBoxRuptureDisk, FlarenetEditBoxRestrictedLiftCheck, FlarenetEditBoxRestrictedLiftFrac,
                FlarenetEditBoxVapourFraction, FlarenetEditBoxVapourMolWt)
+        AddHandler FlarenetEditBoxFluidType.ValueChanged, AddressOf FlarenetEditBoxFluidType_ValueChanged
+        AddHandler FlarenetEditBoxRelievingPressure.ValueChanged, AddressOf FlarenetEditBoxRelievingPressure_ValueChanged
+        AddHandler FlarenetEditBoxMABP.ValueChanged, AddressOf FlarenetEditBoxMABP_ValueChanged
+        AddHandler FlarenetEditBoxOutletTemperature.ValueChanged, AddressOf FlarenetEditBoxOutletTemperature_ValueChanged
+        AddHandler FlarenetEditBoxRatedFlow.ValueChanged, AddressOf FlarenetEditBoxRatedFlow_ValueChanged
+        AddHandler FlarenetEditBoxCalculationCode.ValueChanged, AddressOf FlarenetEditBoxCalculationCode_ValueChanged
 
         pipeGrid = New WpdDataPresenter.XamDataGrid With {.Name = "pipeGrid"}
         AddHandler pipeGrid.InitializeRecord, AddressOf pipeGrid_InitializeRecord
@@ -192,10 +201,26 @@ Partial Public Class ReliefValveEditor
         Dim cellStyle As New System.Windows.Style(GetType(WpdDataPresenter.CellValuePresenter))
         cellStyle.Setters.Add(New System.Windows.EventSetter(System.Windows.UIElement.MouseEnterEvent, New MouseEventHandler(AddressOf cvp_OnMouseEnter)))
         pipeGrid.FieldSettings.CellValuePresenterStyle = cellStyle
-        btnAddSegment = New Button With {.Name = "btnAddSegment", .Content = "Add Segment"}
-        btnInsert = New Button With {.Name = "btnInsert", .Content = "Insert"}
-        btnDelete = New Button With {.Name = "btnDelete", .Content = "Delete"}
-        btnFitting = New Button With {.Name = "btnFitting", .Content = "Fittings..."}
+        ' The code reaches the fields by index (2 Length, 3 EleChange, 7 Sizeable, 10 Material, 11 Roughness,
+        ' 12 ND, 13 Schedule, 14 ID, 15 UsePipeClass); the others are kept out of sight.
+        Dim pipeLayout As New WpdDataPresenter.FieldLayout
+        For Each fieldName In {"Name", "InletPipe", "Length", "EleChange", "K1", "K2", "ScheduleSource", "Sizeable", "NDSource", "Spacer",
+                               "Material", "Roughness", "ND", "Schedule", "ID", "UsePipeClass"}
+            Dim field = If(fieldName = "Spacer", New WpdDataPresenter.UnboundField, New WpdDataPresenter.Field)
+            field.Name = fieldName
+            If {"InletPipe", "ScheduleSource", "NDSource", "Spacer"}.Contains(fieldName) Then field.Visibility = Visibility.Collapsed
+            pipeLayout.Fields.Add(field)
+        Next
+        pipeGrid.FieldLayouts.Add(pipeLayout)
+        pipeGrid.FieldLayoutSettings.AutoGenerateFields = False
+        pipeGrid.SetBinding(WpdDataPresenter.DataPresenterBase.DataSourceProperty, New System.Windows.Data.Binding("PipeSegments"))
+        Dim sizableStyle As New Style(GetType(WPD.XamComboEditor))
+        sizableStyle.Setters.Add(New Setter(FrameworkElement.TagProperty, "Sizeable"))
+        pipeGrid.Resources.Add("sizableStyle", sizableStyle)
+        btnAddSegment = New Button With {.Name = "btnAddSegment", .Content = "Add Segment", .Command = ValveFormBase.InsertCommand}
+        btnInsert = New Button With {.Name = "btnInsert", .Content = "Insert", .Command = ValveFormBase.InsertBeforeCommand}
+        btnDelete = New Button With {.Name = "btnDelete", .Content = "Delete", .Command = ValveFormBase.DeleteCommand}
+        btnFitting = New Button With {.Name = "btnFitting", .Content = "Fittings...", .Command = ValveFormBase.FittingCommand}
         AddTab("Inlet Piping", pipeGrid, btnAddSegment, btnInsert, btnDelete, btnFitting)
 
         UltraGridOverallSummary = New WpdDataPresenter.XamDataGrid With {.Name = "UltraGridOverallSummary"}
@@ -207,13 +232,23 @@ Partial Public Class ReliefValveEditor
         buttonPanel.Children.Add(UltraButtonCloneFrom)
         buttonPanel.Children.Add(UltraButtonOK)
         buttonPanel.Children.Add(btnSizing)
+        buttonPanel.Children.Add(New Button With {.Name = "UltraButtonCancel", .Content = "Cancel", .IsCancel = True})
         DockPanel.SetDock(buttonPanel, Dock.Bottom)
 
         Dim root As New DockPanel
         root.Children.Add(buttonPanel)
         root.Children.Add(tabControl)
         Content = root
+        GenerateStylesForGrid()
+        Me.EndInit()
     End Sub
+
+    ''' <summary>The code-built UI has no name scope for FindName, so OK is given directly.</summary>
+    Protected Overrides ReadOnly Property OkButton As Button
+        Get
+            Return UltraButtonOK
+        End Get
+    End Property
 
     ''' <summary>
     ''' A WPF element can have only one parent panel, so each control may be passed to only one

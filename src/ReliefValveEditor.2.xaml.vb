@@ -1,5 +1,4 @@
 Imports System.Collections.Generic
-Imports System.ComponentModel
 Imports System.Data
 Imports System.Windows
 Imports System.Windows.Controls
@@ -296,7 +295,7 @@ Partial Public Class ReliefValveEditor
             If Not srcData Is Nothing AndAlso Not srcData.UserSpecifiedRelievingPressure AndAlso Integer.TryParse(srcData.Contingency, inputCont) Then
                 Dim MAWP As Double = UnitConversion.GetValueInSpecifiedUnit(en_Units.Pressure, mReliefValve.MAWP.InternalValue, en_UnitEnum.bar)
                 ' update pressure of the connect pipe/stream
-                Dim inputPres As Double = Sizing.UpdatePsvReliefPressure(mReliefValve.MAWP.Value, mReliefValve.ValveCount.Value, inputCont)
+                Dim inputPres As Double = Sizing.UpdatePsvReliefPressure(MAWP, mReliefValve.ValveCount.Value, inputCont)
                 ' The result is treated as bar and stored as an internal pressure value.
                 srcData.InletPressure.InternalValue = UnitConversion.SetValueInSpecifiedUnit(en_Units.Pressure, inputPres, en_UnitEnum.bar)
                 ' SuppressDirtyFlag is cleared so scen.Dirty = True takes effect, and the caller's

@@ -307,7 +307,7 @@ Partial Public Class ReliefValveEditor
         Dim valveCnt As String
         Dim MAWP As String
         Dim valveCount As Integer
-        Dim valveMAWP As Int32
+        Dim valveMAWP As Double
         Dim errMsg As String
 
         errMsg = String.Empty
@@ -326,7 +326,7 @@ Partial Public Class ReliefValveEditor
 
         MAWP = CStr(FlarenetEditBoxMAWP.Value)
 
-        'If the MAWP is not a positive integer, alert and return 
+        'If the MAWP is not a positive number, alert and return 
         If Not Double.TryParse(MAWP, NumberStyles.Any, CultureInfo.CurrentCulture, valveMAWP) OrElse valveMAWP <= 0 Then
             MarkPropertyAsValid(FlarenetEditBoxMAWP.PropertyName, False)
             Return

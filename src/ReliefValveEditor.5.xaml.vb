@@ -3,12 +3,11 @@ Imports System.Runtime.CompilerServices
 Imports FlarenetFramework
 Imports Infragistics.Windows.DataPresenter
 Imports System.Windows.Interop
-Imports WpfDialogs.Utilities
 Imports System.Windows
 
 Partial Public Class ReliefValveEditor
     Inherits FormEditorBase
-    Implements System.Windows.Markup.IComponentConnector, System.Windows.Markup.IStyleConnector, INotifyPropertyChanged
+    Implements INotifyPropertyChanged
 
 #Region "Designer generated code"
 

@@ -7,7 +7,6 @@ Imports System.Windows.Media
 Imports DataServices
 Imports FlarenetFramework
 Imports FlarenetFramework.Common
-Imports FlarenetFramework.CommonTypes
 Imports Infragistics.Windows.DataPresenter
 Imports Infragistics.Windows.DataPresenter.Events
 Imports Infragistics.Windows.Editors

@@ -1,0 +1,11 @@
+Namespace FlarenetFramework
+
+    ''' <summary>
+    ''' A control valve letting fluid down into the network. Its per-scenario data (inlet pressure
+    ''' and temperature, flow, allowable back pressure, fluid) is its SrcData.
+    ''' </summary>
+    Partial Public Class ControlValve
+        Inherits SourceBase
+    End Class
+
+End Namespace
