@@ -101,15 +101,6 @@ Namespace FlarenetFramework
             Return copy
         End Function
 
-        ''' <summary>Also takes copies of source's inlet segments and its dynamic boundary (not its source data).</summary>
-        Public Overrides Sub CopyFrom(source As UnitOperationBase, Optional keepIdentity As Boolean = True)
-            MyBase.CopyFrom(source, keepIdentity)
-            Dim other = TryCast(source, SourceBase)
-            If other Is Nothing OrElse other Is Me Then Return
-            m_InletPipes = CopyOf(other.m_InletPipes)
-            DynamicBoundary.CopyFrom(other.DynamicBoundary)
-        End Sub
-
     End Class
 
     ''' <summary>A point of a dynamic source's pressure or flow curve over time.</summary>

@@ -176,8 +176,7 @@ Public Class ValveModelTests
         other.CopyFrom(rv, False)
         Assert.Equal(name, other.Name)
         Assert.Equal(500, other.MAWP.InternalValue)
-        Assert.Equal(1, other.InletPipesCount())
-        Assert.NotSame(rv.GetInletPipe(0), other.GetInletPipe(0))
+        Assert.Equal(0, other.InletPipesCount())
     End Sub
 
     ' --- Integrator ---
