@@ -10,7 +10,7 @@ Imports System.Reflection
 Public Class ResourceHelper
 
     ''' <summary>The tables whose Shared String properties are looked up by their names.</summary>
-    Private Shared ReadOnly m_Tables As Type() = {GetType(Resources), GetType(ResourcesMessage), GetType(ResourcesXaml), GetType(ResourcesProperty), GetType(OneInstanceAppForSonarResource)}
+    Private Shared ReadOnly m_Tables As Type() = {GetType(Resources), GetType(ResourcesMessage), GetType(ResourcesXaml), GetType(ResourcesProperty), GetType(OneInstanceAppForSonarResource), GetType(ResourcesColumn)}
 
     Private Shared m_Strings As Dictionary(Of String, String)
 
