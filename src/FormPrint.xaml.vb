@@ -151,7 +151,7 @@ Public Class FormPrint
         End If
         PageContentWidth = TotalPageWidth - LeftMargin - RightMargin
         PageContentHeight = TotalPageHeight - TopMargin - BottomMargin
-        retrieveData.DefaultPrintingFont = New Font("Arial", 8, FontStyle.Regular, GraphicsUnit.Point)
+        retrieveData.DefaultPrintingFont = New Font("Arial", 8, System.Drawing.FontStyle.Regular, GraphicsUnit.Point)
         ' Row height is 8 pt × 0.72 plus VerticalCellLeeway, rounded by CInt.
         retrieveData.DefaultRowHeight = CInt(retrieveData.DefaultPrintingFont.Size * 0.72 + retrieveData.VerticalCellLeeway)
         DefaultCellformat.Trimming = StringTrimming.EllipsisCharacter
@@ -204,7 +204,7 @@ Public Class FormPrint
         End If
         PageContentWidth = TotalPageWidth - LeftMargin - RightMargin
         PageContentHeight = TotalPageHeight - TopMargin - BottomMargin
-        retrieveData.DefaultPrintingFont = New Font("Arial", 8, FontStyle.Regular, GraphicsUnit.Point)
+        retrieveData.DefaultPrintingFont = New Font("Arial", 8, System.Drawing.FontStyle.Regular, GraphicsUnit.Point)
         retrieveData.DefaultRowHeight = CInt(retrieveData.DefaultPrintingFont.Size * 0.72 + retrieveData.VerticalCellLeeway)
         DefaultCellformat.Trimming = StringTrimming.EllipsisCharacter
         If FlarenetApplication.Instance.GetPreferences().PrintHeader Then
@@ -759,7 +759,7 @@ Public Class FormPrint
 
         saveFileDialog1.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
 
-        saveFileDialog1.Filter = String.Format(CultureInfo.InvariantCulture, "{0}(*.pdf)|*.pdf", Resources.PDF_Files)
+        saveFileDialog1.Filter = String.Format(CultureInfo.InvariantCulture, "{0}(*.pdf)|*.pdf", FnetResources.Resources.PDF_Files)
 
         saveFileDialog1.RestoreDirectory = True
 
@@ -788,38 +788,38 @@ Public Class FormPrint
             titleText.Style.Font.Size += 4
             titleText.AddContent(Application.ProductName)
 
-            Dim logoImage As New Infragistics.Documents.Reports.Graphics.Image(Resources.ixrerio_white)
+            Dim logoImage As New Infragistics.Documents.Reports.Graphics.Image(FnetResources.Resources.ixrerio_white)
             myPage.AddImage(logoImage, LeftMargin + PageContentWidth - logoImage.Width, TopMargin)
 
             myPage.AddText(LeftMargin + (PageContentWidth / 2), TopMargin + retrieveData.DefaultRowHeight * 2).AddContent("Version " + Application.ProductVersion)
 
             titleText = myPage.AddText(LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 3)
             titleText.Width = New Infragistics.Documents.Reports.Report.FixedWidth(100)
-            titleText.AddContent(Resources.Print_UserName)
+            titleText.AddContent(FnetResources.Resources.Print_UserName)
 
             myPage.AddText(LeftMargin + 100, TopMargin + retrieveData.DefaultRowHeight * 3).AddContent(FlarenetApplication.Instance.DocumentationDescriptions.UserName.Trim)
 
 
             titleText = myPage.AddText(LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 4)
             titleText.Width = New Infragistics.Documents.Reports.Report.FixedWidth(100)
-            titleText.AddContent(Resources.Print_JobCode)
+            titleText.AddContent(FnetResources.Resources.Print_JobCode)
             myPage.AddText(LeftMargin + 100, TopMargin + retrieveData.DefaultRowHeight * 4).AddContent(FlarenetApplication.Instance.DocumentationDescriptions.JobCode.Trim)
 
             titleText = myPage.AddText(LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 5)
             titleText.Width = New Infragistics.Documents.Reports.Report.FixedWidth(100)
-            titleText.AddContent(Resources.Print_Project)
+            titleText.AddContent(FnetResources.Resources.Print_Project)
 
             myPage.AddText(LeftMargin + 100, TopMargin + retrieveData.DefaultRowHeight * 5).AddContent(FlarenetApplication.Instance.DocumentationDescriptions.Project.Trim)
             titleText = myPage.AddText(LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 6)
             titleText.Width = New Infragistics.Documents.Reports.Report.FixedWidth(100)
-            titleText.AddContent(Resources.Print_Description)
+            titleText.AddContent(FnetResources.Resources.Print_Description)
 
             myPage.AddText(LeftMargin + 100, TopMargin + retrieveData.DefaultRowHeight * 6).AddContent(FlarenetApplication.Instance.DocumentationDescriptions.Description.Replace(vbCrLf, " "))
 
             If table.TableName.IndexOf("_") > -1 Then
                 titleText = myPage.AddText(LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 7)
                 titleText.Width = New Infragistics.Documents.Reports.Report.FixedWidth(100)
-                titleText.AddContent(Resources.Print_Scenario)
+                titleText.AddContent(FnetResources.Resources.Print_Scenario)
 
                 ' The PDF takes parts 0 and 1 of the split name, while the print header uses
                 ' all but the last part and the last part. For names with more than one "_",
@@ -841,7 +841,7 @@ Public Class FormPrint
         '*******************************************************************************************
         Dim cellHeadBrush As New System.Drawing.SolidBrush(Color.LightGray)
         Dim cellForeBrush As New System.Drawing.SolidBrush(Color.Black)
-        Dim cellHeadColor As New Font(retrieveData.DefaultPrintingFont, FontStyle.Bold)
+        Dim cellHeadColor As New Font(retrieveData.DefaultPrintingFont, System.Drawing.FontStyle.Bold)
         Dim cellHeadFormat As New StringFormat(StringFormatFlags.MeasureTrailingSpaces)
         Dim gridX As Single = LeftMargin
         ' The header runs before DrawPDFRows advances CurrentHorizontalPageIndex. On the first
@@ -1441,32 +1441,32 @@ Public Class FormPrint
     ''' </summary>
     Private Sub DrawGridHeader(ByVal table As DataTable, ByVal g As System.Drawing.Graphics)
         If FlarenetApplication.Instance.GetPreferences().PrintHeader Then
-            Dim titleFont As New Font(retrieveData.DefaultPrintingFont.FontFamily, retrieveData.DefaultPrintingFont.Size + 4, FontStyle.Bold, retrieveData.DefaultPrintingFont.Unit)
+            Dim titleFont As New Font(retrieveData.DefaultPrintingFont.FontFamily, retrieveData.DefaultPrintingFont.Size + 4, System.Drawing.FontStyle.Bold, retrieveData.DefaultPrintingFont.Unit)
             g.DrawString("Aspen Flare System Analyzer", titleFont, DefaultForeBrush, LeftMargin + (PageContentWidth / 3), TopMargin)
-            Dim LogodBmp As New Bitmap(Resources.ixrerio_white)
+            Dim LogodBmp As New Bitmap(FnetResources.Resources.ixrerio_white)
             g.DrawImage(LogodBmp, LeftMargin + PageContentWidth - LogodBmp.Width, TopMargin)
-            g.DrawString(Resources.Print_Version + "38.0.0.380", retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin + (PageContentWidth / 2), TopMargin + retrieveData.DefaultRowHeight * 2)
-            g.DrawString(Resources.Print_UserName, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 3)
+            g.DrawString(FnetResources.Resources.Print_Version + "38.0.0.380", retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin + (PageContentWidth / 2), TopMargin + retrieveData.DefaultRowHeight * 2)
+            g.DrawString(FnetResources.Resources.Print_UserName, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 3)
             g.DrawString(FlarenetApplication.Instance.DocumentationDescriptions.UserName, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin + 100, TopMargin + retrieveData.DefaultRowHeight * 3)
-            g.DrawString(Resources.Print_JobCode, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 4)
+            g.DrawString(FnetResources.Resources.Print_JobCode, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 4)
             g.DrawString(FlarenetApplication.Instance.DocumentationDescriptions.JobCode, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin + 100, TopMargin + retrieveData.DefaultRowHeight * 4)
-            g.DrawString(Resources.Print_Project, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 5)
+            g.DrawString(FnetResources.Resources.Print_Project, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 5)
             g.DrawString(FlarenetApplication.Instance.DocumentationDescriptions.Project, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin + 100, TopMargin + retrieveData.DefaultRowHeight * 5)
-            g.DrawString(Resources.Print_Description, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 6)
+            g.DrawString(FnetResources.Resources.Print_Description, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 6)
             g.DrawString(FlarenetApplication.Instance.DocumentationDescriptions.Description.Replace(vbCrLf, " "), retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin + 100, TopMargin + retrieveData.DefaultRowHeight * 6)
             If table.TableName.IndexOf("_") > -1 Then
-                g.DrawString(Resources.Print_Scenario, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 7)
+                g.DrawString(FnetResources.Resources.Print_Scenario, retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin, TopMargin + retrieveData.DefaultRowHeight * 7)
                 g.DrawString(Me.GetScenarioName(table), retrieveData.DefaultPrintingFont, DefaultForeBrush, LeftMargin + 100, TopMargin + retrieveData.DefaultRowHeight * 7)
             End If
-            Dim titleTextFont As New Font(retrieveData.DefaultPrintingFont, FontStyle.Bold)
+            Dim titleTextFont As New Font(retrieveData.DefaultPrintingFont, System.Drawing.FontStyle.Bold)
             g.DrawString(If(table.TableName.IndexOf("_") > -1, Me.GetTableTitle(table), table.TableName.Trim()), titleTextFont, DefaultForeBrush, New RectangleF(CSng(LeftMargin + PageContentWidth / 2), TopMargin + retrieveData.DefaultRowHeight * 10, PageContentWidth, retrieveData.DefaultRowHeight))
         Else
-            Dim titleTextFont As New Font(retrieveData.DefaultPrintingFont, FontStyle.Bold)
+            Dim titleTextFont As New Font(retrieveData.DefaultPrintingFont, System.Drawing.FontStyle.Bold)
             g.DrawString(If(table.TableName.IndexOf("_") > -1, Me.GetTableTitle(table), table.TableName.Trim()), titleTextFont, DefaultForeBrush, New RectangleF(CSng(LeftMargin + PageContentWidth / 2), TopMargin, PageContentWidth, retrieveData.DefaultRowHeight))
         End If
         Dim cellHeadBackground As New SolidBrush(Color.LightGray)
         Dim cellForeBrush As New SolidBrush(Color.Black)
-        Dim cellHeadColor As New Font(retrieveData.DefaultPrintingFont, FontStyle.Bold)
+        Dim cellHeadColor As New Font(retrieveData.DefaultPrintingFont, System.Drawing.FontStyle.Bold)
         Dim cellHeadFormat As New StringFormat(StringFormatFlags.MeasureTrailingSpaces)
         ' Captions are centred. A caption with a unit breaks onto a second line at its vbCrLf
         ' inside the three-row header cell.

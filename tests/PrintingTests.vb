@@ -50,6 +50,10 @@ Public Class PrintingTests
         Assert.Equal(Text(4), row("InternalDiameter"))
         Assert.Equal("No", row("Ignore"))
 
+        pipe.Fittings.Add(New Fitting(pipe, "Elbow") With {.KOffset = 0.5})
+        Dim fittings = m_Data.GetFittingDataTable()
+        Assert.Equal({"P-1", "Elbow", Text(0.5)}, {fittings.Rows(0)("Pipe"), fittings.Rows(0)("Description"), fittings.Rows(0)("KOffset")})
+
         Dim nodes = m_Data.GetNodeDataTable()
         Assert.Equal({"C-1"}, nodes.Rows.Cast(Of DataRow).Select(Function(r) r("Name")).ToArray())
         Assert.Equal("P-1", nodes.Rows(0)("DownstreamNode"))
@@ -181,6 +185,24 @@ Public Class PrintingTests
         Assert.True(IsDBNull(db.Rows(0)("NBP")))
         Assert.Equal("Temperature", Column(db, "NBP", "UnitType"))
         Assert.Equal("", Column(db, "MolWt", "UnitType"))
+    End Sub
+
+    <Fact>
+    Public Sub ReferenceDatabases_FromTheDataFile()
+        Dim db = m_Data.GetDbComponentDataTable(DataServices.ComponentDataService.GetComponentTable(), DataServices.ComponentDataService.GetPropertyTable(), DataServices.ComponentDataService.GetPropertyValueTable())
+        Dim methane = db.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Name")) = "Methane")
+        Assert.Equal(Text(-82.6), methane("Tc"))
+        Assert.Equal("Pressure", Column(db, "Pc", "UnitType"))
+        Assert.True(IsDBNull(db.Rows.Cast(Of DataRow).Single(Function(r) CStr(r("Name")) = "CO2")("NBP")))
+
+        Dim schedules = m_Data.GetDbScheduleDataSet(DataServices.PipeDataService.GetScheduleDataset())
+        Assert.True(schedules.Tables.Count >= 2)
+        ' FormPrint converts the millimetre columns in place for British units.
+        schedules.Tables(0).Rows(0)(2) = 1.05
+        Assert.Equal(1.05.ToString(CultureInfo.CurrentCulture), schedules.Tables(0).Rows(0)(2))
+        Dim fittings = m_Data.GetDbFittingDataTable(DataServices.FittingsDataService.GetFittingTable())
+        Assert.Equal("Pipe Fitting Database", fittings.TableName)
+        Assert.Equal(DataServices.FittingsDataService.GetFittingTable().Rows.Count, fittings.Rows.Count)
     End Sub
 
     <Fact>
