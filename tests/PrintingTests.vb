@@ -237,6 +237,16 @@ Public Class PrintingTests
         Assert.Contains("""(" & XmlUtility.GetUnitString("SmallLength") & ")""", lines(index + 2))
         Assert.StartsWith("""P-1"",", lines(index + 3))
         Assert.Contains("""" & Text(154.06) & """", lines(index + 3))
+
+        Using writer As New StreamWriter(path)
+            Dim printer As ITextPrinter = New FixedLengthTextPrinter(20)
+            printer.WriteTableContent(writer, table)
+        End Using
+        Dim fixedRow = File.ReadAllLines(path)(0)
+        File.Delete(path)
+        Assert.Equal(20 * columns, fixedRow.Length)
+        Assert.StartsWith("P-1".PadRight(20), fixedRow)
+        Assert.Contains(Text(154.06).PadRight(20), fixedRow)
     End Sub
 
     <Fact>
