@@ -23,6 +23,13 @@ Public MustInherit Class FormBase
 
     Protected m_Nodes As List(Of BaseObject)
     Protected m_Object As BaseObject
+
+    ''' <summary>The object this form edits (the first one in multiple edit).</summary>
+    Friend ReadOnly Property EditedObject As BaseObject
+        Get
+            Return m_Object
+        End Get
+    End Property
     ''' <summary>
     ''' Each key maps to its edit boxes in the same order as the key's property names, so group
     ''' validation results can be matched to boxes by index.
@@ -39,6 +46,7 @@ Public MustInherit Class FormBase
     Public Sub New(node As BaseObject)
 
         Me.DataContext = node
+        m_Object = node
         invalidPropertyNames = New List(Of String)()
         coupledEditBoxGroups = New Dictionary(Of String, IList(Of FlarenetEditBox))
     End Sub
@@ -173,7 +181,7 @@ Public MustInherit Class FormBase
         End If
     End Sub
 
-    Protected Sub MarkPropertyAsValid(propertyName As String, status As Boolean)
+    Protected Sub MarkPropertyAsValid(propertyName As String, Optional status As Boolean = True)
         ' Empty names and "*" bypass the invalid list and set OK directly.
         If String.IsNullOrEmpty(propertyName) OrElse propertyName = "*" Then
             EnableOkButton(status)
