@@ -205,6 +205,20 @@ Namespace FlarenetFramework
         Public ReadOnly Property FittingsLossMultiply As DoubleSimVar = AddVar(New DoubleSimVar("FittingsLossMultiply", en_UnitEnum.None, 0, 0))
         Public ReadOnly Property Fittings As New List(Of Fitting)
 
+        ''' <summary>A copy with its own copies of the fittings.</summary>
+        Public Overrides Function Clone() As Object
+            Dim copy = DirectCast(MyBase.Clone(), Pipe)
+            copy._Fittings = Fittings.Select(Function(f) DirectCast(f.Clone(copy), Fitting)).ToList()
+            Return copy
+        End Function
+
+        ''' <summary>Also takes copies of source's fittings.</summary>
+        Public Overrides Sub CopyFrom(source As UnitOperationBase, Optional keepIdentity As Boolean = True)
+            MyBase.CopyFrom(source, keepIdentity)
+            Fittings.Clear()
+            Fittings.AddRange(DirectCast(source, Pipe).Fittings.Select(Function(f) DirectCast(f.Clone(Me), Fitting)))
+        End Sub
+
 #End Region
 
 #Region "Heat transfer"

@@ -170,6 +170,10 @@ Public Class PipeTests
         Assert.NotEqual("", pipe.Validate("Emissivity", 2.0, 0))
         Assert.True(pipe.ShouldDisableHTX(Common.en_HorizontalPressureMethod.Homogeneous, Common.en_VerticalPressureMethod.BeggsBrill, Common.en_InclinedPressureMethod.BeggsBrill))
         Assert.False(pipe.ShouldDisableHTX(Common.en_HorizontalPressureMethod.BeggsBrill, Common.en_VerticalPressureMethod.BeggsBrill, Common.en_InclinedPressureMethod.BeggsBrill))
+        pipe.Fittings.Add(New Fitting(pipe, "Elbow") With {.KMultipler = 30})
+        Dim copy = DirectCast(pipe.Clone(), Pipe)
+        Assert.NotSame(pipe.Fittings(0), copy.Fittings(0))
+        Assert.Same(copy, copy.Fittings(0).Owner)
     End Sub
 
     ' --- The case's pipes (J87, J88) ---
