@@ -47,11 +47,6 @@ Namespace FlarenetFramework
         Private ReadOnly m_HoldUpCorrForBBPresDrop As SimVarBase(Of en_YesNo) = AddVar(New SimVarBase(Of en_YesNo)("HoldUpCorrForBBPresDrop", en_YesNo.No))
         Private ReadOnly m_StaticHeadContribution As SimVarBase(Of en_YesNo) = AddVar(New SimVarBase(Of en_YesNo)("StaticHeadContribution", en_YesNo.Yes))
 
-        ''' <summary>A new pipe has the default size: its nominal size, schedule, inside diameter and wall.</summary>
-        Public Sub New()
-            InternalDiameter.InternalValue = PipeSizeList.DefaultSize.InternalDiameter.InternalValue
-        End Sub
-
 #Region "Dimensions and size"
 
         Public ReadOnly Property Length As DoubleSimVar = AddVar(New DoubleSimVar("Length", en_UnitEnum.Length, 100, 0))
@@ -60,6 +55,8 @@ Namespace FlarenetFramework
         Public ReadOnly Property ThermalConductivity As DoubleSimVar = AddVar(New DoubleSimVar("ThermalConductivity", en_UnitEnum.Conductivity, 45, 0))
         Public ReadOnly Property AllowableMinTemperature As DoubleSimVar = AddVar(New DoubleSimVar("AllowableMinTemperature", en_UnitEnum.Temperature, -29, -273.15))
         Public ReadOnly Property AllowableMaxTemperature As DoubleSimVar = AddVar(New DoubleSimVar("AllowableMaxTemperature", en_UnitEnum.Temperature, 200, -273.15))
+        ''' <summary>Looked up from the size tables, or typed when the nominal size is "-".</summary>
+        Public ReadOnly Property InternalDiameter As DoubleSimVar = AddVar(New DoubleSimVar("InternalDiameter", en_UnitEnum.SmallLength, PipeSizeList.DefaultSize.InternalDiameter.InternalValue, 0))
         Public ReadOnly Property WallThickness As DoubleSimVar = AddVar(New DoubleSimVar("WallThickness", en_UnitEnum.SmallLength, PipeSizeList.DefaultSize.Thickness.InternalValue, 0))
 
         ''' <summary>The pipe ends at the flare or in the atmosphere.</summary>

@@ -1,6 +1,6 @@
 Namespace FlarenetFramework
 
-    ''' <summary>The results only a pipe has: pressure drop, noise, friction, heat transfer, flow regime and their flags.</summary>
+    ''' <summary>The results only a pipe has: pressure drop, noise, friction, heat transfer and flow regime.</summary>
     Partial Public Class Result
 
         Private ReadOnly m_dP As DoubleSimVar = AddVar(New DoubleSimVar("dP", en_UnitEnum.DeltaPressure, EmptyValue))
@@ -143,15 +143,6 @@ Namespace FlarenetFramework
                 Return m_FlowRegime(index)
             End Get
         End Property
-
-        ''' <summary>The noise is above the limit.</summary>
-        Public Property ProbNoise As Boolean
-
-        ''' <summary>The flow is in the slug regime.</summary>
-        Public Property ProbSlugs As Boolean
-
-        ''' <summary>The outcome of the AIV screening; NoScreening before a solve.</summary>
-        Public Property ProbAIV As en_ScreeningResult = en_ScreeningResult.NoScreening
 
     End Class
 
