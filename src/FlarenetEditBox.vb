@@ -96,6 +96,8 @@ Public Class FlarenetEditBox
     Private Shared Sub OnValuePropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim box = CType(d, FlarenetEditBox)
         If box.m_Updating Then Return
+        ' A value given by code (a looked-up size, a fittings sum) is saved like a user edit.
+        box.m_IsDirty = True
         ' An enum value given by code to a box with no list brings its enum's list.
         If box.m_DataSource Is Nothing AndAlso e.NewValue IsNot Nothing AndAlso e.NewValue.GetType().IsEnum AndAlso Not TypeOf e.NewValue Is Common.en_YesNo Then
             PopulateCombo(box, e.NewValue.GetType())
@@ -326,7 +328,7 @@ Public Class FlarenetEditBox
         End Get
     End Property
 
-    ''' <summary>True after a user edit, until the next load.</summary>
+    ''' <summary>True after a user edit or a value given by code, until the next load.</summary>
     Public ReadOnly Property IsDirty() As Boolean
         Get
             Return m_IsDirty

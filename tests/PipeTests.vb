@@ -170,6 +170,36 @@ Public Class PipeTests
         Assert.NotEqual("", pipe.Validate("Emissivity", 2.0, 0))
         Assert.True(pipe.ShouldDisableHTX(Common.en_HorizontalPressureMethod.Homogeneous, Common.en_VerticalPressureMethod.BeggsBrill, Common.en_InclinedPressureMethod.BeggsBrill))
         Assert.False(pipe.ShouldDisableHTX(Common.en_HorizontalPressureMethod.BeggsBrill, Common.en_VerticalPressureMethod.BeggsBrill, Common.en_InclinedPressureMethod.BeggsBrill))
+        pipe.Fittings.Add(New Fitting(pipe, "Elbow") With {.KMultipler = 30})
+        Dim copy = DirectCast(pipe.Clone(), Pipe)
+        Assert.NotSame(pipe.Fittings(0), copy.Fittings(0))
+        Assert.Same(copy, copy.Fittings(0).Owner)
+    End Sub
+
+    ' --- The case's pipes (J87, J88) ---
+
+    <Fact>
+    Public Sub Case_AddAndRemovePipes_AsThePipeManagerDoes()
+        Dim app = FlarenetApplication.Instance
+        Dim c = app.NewCase()
+        Dim pipe = CType(app.CreateNewUnitOperationObject(Me, GetType(Pipe), True, True), Pipe)
+        Dim second = CType(app.CreateNewUnitOperationObject(Me, GetType(Pipe), True, True), Pipe)
+        Assert.Equal({pipe, second}, app.GetUnitOps().OfType(Of Pipe)())
+        Assert.NotEqual(pipe.Name, second.Name)
+        Assert.True(c.IsDirty)
+        Assert.False(pipe.Tailpipe)
+        Dim changed As New List(Of String)
+        AddHandler pipe.PropertyChanged, Sub(sender, e) changed.Add(e.PropertyName)
+        pipe.Tailpipe = True
+        pipe.Name = "Header"
+        Assert.Equal({"Tailpipe", "Name"}, changed)
+        Dim node = CType(app.CreateNewUnitOperationObject(Me, GetType(Connector), True, True), Connector)
+        pipe.UpstreamNodeValue = node
+        pipe.SaveConnectionsFromEditingToSaved()
+        Assert.Same(pipe, node.GetAllConnectedConnections().Single().ParentUnitOperation)
+        app.RemoveUnitOperationObject(Me, pipe, False, False)
+        Assert.DoesNotContain(pipe, app.GetUnitOps())
+        Assert.Empty(node.GetAllConnectedConnections())
     End Sub
 
 End Class
