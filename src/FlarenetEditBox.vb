@@ -440,8 +440,9 @@ Public Class FlarenetEditBox
         RefreshEditor()
     End Sub
 
+    ''' <summary>The item's named property, or the item itself when none is named or it has no such property.</summary>
     Private Shared Function MemberOf(item As Object, member As String) As Object
-        Return If(String.IsNullOrEmpty(member), item, CallByName(item, member, CallType.Get))
+        Return If(String.IsNullOrEmpty(member) OrElse item?.GetType().GetProperty(member) Is Nothing, item, CallByName(item, member, CallType.Get))
     End Function
 
     ''' <summary>Shows Value in the editor part; "*" or no value shows as no selection.</summary>
