@@ -111,7 +111,8 @@ Public MustInherit Class FormBase
     ''' </summary>
     Protected Overrides Sub OnInitialized(e As EventArgs)
         MyBase.OnInitialized(e)
-        Dim baseObject = TryCast(DataContext, BaseObject)
+        ' Where the view rebinds the DataContext (CalculationOptionsEditor), the edited object is used.
+        Dim baseObject = If(TryCast(DataContext, BaseObject), m_Object)
         If baseObject IsNot Nothing Then
             For Each kvp In baseObject.CoupledProperties
                 Dim edtList = New List(Of FlarenetEditBox)()
@@ -306,7 +307,7 @@ Public MustInherit Class FormBase
 
 
     Protected Overridable Sub OnFlarenetEditBoxValidating(sender As Object, e As ValidatingEventArgs)
-        Dim baseObject As BaseObject = TryCast(DataContext, BaseObject)
+        Dim baseObject As BaseObject = If(TryCast(DataContext, BaseObject), m_Object)
         If baseObject IsNot Nothing Then
             Dim editBox As FlarenetEditBox = DirectCast(e.Source, FlarenetEditBox)
             Dim msg As String = ValidateData(baseObject, editBox)
