@@ -315,11 +315,6 @@ Partial Public Class CalculationOptionsEditor
                 Me._solver.MaxTemp(Common.en_Phase.F00_Vapor).Value = csMaxTemp.Value
                 Me._solver.MinTemp(Common.en_Phase.F01_Liquid).Value = ssMinTemp.Value
                 Me._solver.MaxTemp(Common.en_Phase.F01_Liquid).Value = ssMaxTemp.Value
-                ' Code sets these boxes too (the rated-flow rule, enthalpy forced by an ideal-gas
-                ' VLE), while SaveValues writes only the boxes the user changed.
-                Me._solver.CalculateRatedFlowTailPipes = RatedFlowTailPipeCheckBox.Value
-                Me._solver.CalculateRatedFlowNodes = RatedFlowNodesCheckBox.Value
-                Me._solver.EnthalpyOption = enthalpyEditBox.Value
 
 
                 ' Exactly one radio is checked from OnInitialized, so this covers every case.
