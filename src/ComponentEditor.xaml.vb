@@ -69,9 +69,7 @@ Partial Public Class ComponentEditor
         UltraButtonHypothetical.Visibility = Visibility.Hidden
         ' Example: "Methane " becomes "Methane*".
         FlarenetEditBoxName.Value = FlarenetEditBoxName.Value.ToString.Trim & "*"
-        ' A value set by code is neither saved by SaveValues nor enables OK; closing without OK
-        ' restores the snapshot.
-        m_Component.Name = CStr(FlarenetEditBoxName.Value)
+        ' A value set by code does not enable OK.
         OkButton.IsEnabled = True
         UltraButtonEstimate.IsEnabled = True
         EnabledFlarenetEditBox(True)
