@@ -442,8 +442,8 @@ Public Class HorizontalSeparatorEditor
         If (ret) Then
             ' Only design length and settling velocity are pushed back into the dialog after a
             ' successful sizing.
-            Me.FlarenetEditBoxDesignLength.Value = FlarenetEditBox.ProcessValue(mHorizontalSeparator.DesignLength.ToString)
-            Me.FlarenetEditBoxSettlingVelocity.Value = FlarenetEditBox.ProcessValue(mHorizontalSeparator.Vsettling.ToString)
+            Me.FlarenetEditBoxDesignLength.Value = FlarenetEditBox.ProcessValue(mHorizontalSeparator.DesignLength.Value)
+            Me.FlarenetEditBoxSettlingVelocity.Value = FlarenetEditBox.ProcessValue(mHorizontalSeparator.Vsettling.Value)
         Else
             MessageBox.Show(errMess, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer)
         End If

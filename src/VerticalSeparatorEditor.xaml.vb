@@ -443,8 +443,8 @@ Partial Public Class VerticalSeparatorEditor
         ' On failure the box shows the validation and save messages gathered above.
         If lResult Then
             'get value after doing the design
-            FlarenetEditBoxDesignDesignDiameter.Value = FlarenetEditBox.ProcessValue(CType(m_UnitOperationObject, VerticalSeparator).DesignDiameter.ToString)
-            FlarenetEditBoxSettlingVelocity.Value = FlarenetEditBox.ProcessValue(CType(m_UnitOperationObject, VerticalSeparator).Vsettling.ToString)
+            FlarenetEditBoxDesignDesignDiameter.Value = FlarenetEditBox.ProcessValue(CType(m_UnitOperationObject, VerticalSeparator).DesignDiameter.Value)
+            FlarenetEditBoxSettlingVelocity.Value = FlarenetEditBox.ProcessValue(CType(m_UnitOperationObject, VerticalSeparator).Vsettling.Value)
         Else
             MessageBox.Show(lMessage, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer)
         End If
