@@ -19,7 +19,7 @@ Namespace FlarenetFramework
         Public Event OptionChanged As EventHandler
 
         Public Sub New()
-            AddCoupledRule("Steps", {"MinStep", "Step"}, Function(v) If(ToNumber(v(0)) <= ToNumber(v(1)), {"", ""}, {"The minimum step must not exceed the step.", "The step must not be below the minimum step."}))
+            AddCoupledRule("Steps", {"MinStep", "Step"}, Function(v) If(Not IsNumeric(v(0)) OrElse Not IsNumeric(v(1)) OrElse ToNumber(v(0)) <= ToNumber(v(1)), {"", ""}, {"The minimum step must not exceed the step.", "The step must not be below the minimum step."}))
         End Sub
 
         ''' <summary>Takes the five times of other.</summary>
@@ -37,7 +37,7 @@ Namespace FlarenetFramework
         End Sub
 
         Private Shared Function ToNumber(value As Object) As Double
-            Return Double.Parse(Convert.ToString(value, CultureInfo.CurrentCulture), NumberStyles.Float, CultureInfo.CurrentCulture)
+            Return Double.Parse(Convert.ToString(value, CultureInfo.CurrentCulture), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.CurrentCulture)
         End Function
 
     End Class

@@ -193,6 +193,8 @@ Public Class ValveModelTests
         Assert.Equal(1, live.Step.InternalValue)
         Assert.Equal({"", ""}, live.Validate("Steps", New Object() {"0.5", "1"}, 0))
         Assert.NotEqual("", live.Validate("Steps", New Object() {"2", "1"}, 0)(0))
+        Assert.Equal({"", ""}, live.Validate("Steps", New Object() {"", "1"}, 0))
+        Assert.Equal({"", ""}, live.Validate("Steps", New Object() {"1", "1,000"}, 0))
     End Sub
 
 End Class
