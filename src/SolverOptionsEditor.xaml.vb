@@ -412,6 +412,7 @@ Public Class SolverOptionsEditor
             Me.lstCompositionSource.SelectedIndex = 1 'select user defined
             Me.lstCompositionSource.IsEnabled = False 'disable list
             Me.m_PVTTable.CompositionSource = Common.en_PVTTableCompositionSource.UserDefined
+            m_composition = m_PVTTable.BasisComposition
         Else
             If Me.m_PVTTable.CompositionSource = Common.en_PVTTableCompositionSource.Valve Then
                 Me.lstCompositionSource.SelectedIndex = 0 'select valve
