@@ -246,6 +246,7 @@ Partial Public Class ControlValveEditor
 
     Protected Overrides Sub OnInitialized(ByVal e As EventArgs)
         MyBase.OnInitialized(e)
+        GenerateStylesForGrid()
 
         If IsMultipleEdit Then
             Me.FlarenetEditBoxName.Visibility = Visibility.Hidden
