@@ -27,17 +27,17 @@ Public Class PipeSegment
         ' The fittings list is taken from the model as-is, not copied into a new list.
         _fittings = m_inletpipe.Fittings
 
-        _pipeLength = m_inletpipe.Length.ToString()
-        _pipeEleChange = m_inletpipe.ElevationChange.ToString()
+        _pipeLength = m_inletpipe.Length.Value.ToString()
+        _pipeEleChange = m_inletpipe.ElevationChange.Value.ToString()
         _pipeMaterial = m_inletpipe.Material
-        _pipeRoughness = m_inletpipe.Roughness.ToString
+        _pipeRoughness = m_inletpipe.Roughness.Value.ToString
         _pipeSchedule = m_inletpipe.Schedule
         _pipeND = m_inletpipe.NominalDiameter
         _pipeID = GetFormattedIDString(m_inletpipe.InternalDiameter.Value)
         _usePipeClass = m_inletpipe.UsePipeClass
 
-        _pipeK2 = m_inletpipe.KMultiply.ToString()
-        _pipeK1 = m_inletpipe.KOffset.ToString()
+        _pipeK2 = m_inletpipe.KMultiply.Value.ToString()
+        _pipeK1 = m_inletpipe.KOffset.Value.ToString()
 
         ' Sizeable is loaded only for relief valves, matching the conditional write in
         ' WriteValueToFramework.

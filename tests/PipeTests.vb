@@ -137,6 +137,22 @@ Public Class PipeTests
         Assert.Equal(Common.en_YesNo.Yes, pipe.Sizeable)
     End Sub
 
+    <Fact>
+    Public Sub PipeSegment_CommaDecimalCulture_WritesBackTheValuesItShows()
+        Dim saved = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            FlarenetApplication.Instance.NewCase()
+            Dim pipe As New InletPipe("P1", True)
+            pipe.Length.Value = 12.5
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            NewSegment(pipe).WriteValueToFramework()
+            Assert.Equal(12.5, pipe.Length.Value)
+            Assert.Equal(0.0457, pipe.Roughness.Value, 6)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
+    End Sub
+
     ' --- Fittings (J33, J84) ---
 
     <Fact>
