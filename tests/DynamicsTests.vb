@@ -1,3 +1,4 @@
+Imports System.ComponentModel
 Imports System.Xml
 Imports FlarenetFramework
 
@@ -8,6 +9,22 @@ Public Class DynamicsTests
     Private Shared Function PipeTemperature(objectName As String, streamEnd As Integer) As Variable
         Return New Variable(objectName, GetType(String), "Temperature", "Temperature") With {.PropertyClass = "ResObj.", .PropertyIndex = streamEnd, .UnitType = Common.en_UnitEnum.Temperature}
     End Function
+
+    <Fact>
+    Public Sub NewLogger_NameMustBeGivenAndUnlikeTheOtherLoggers()
+        FlarenetApplication.Instance.NewCase()
+        Dim loggers = FlarenetApplication.Instance.GetSolver().Dynamic.ListDataLoggerObjects
+        loggers.Add(New DataLoggerObject With {.Name = "Data Logger 1"})
+        Dim dl As New DataLoggerObject With {.Name = "Data Logger 1"}
+        Dim errors As IDataErrorInfo = dl
+        Assert.NotEqual("", errors("Name"))
+        dl.Name = "Data Logger 2"
+        Assert.Equal("", errors("Name"))
+        loggers.Add(dl)
+        Assert.Equal("", errors.Error)
+        dl.Name = " "
+        Assert.NotEqual("", errors.Error)
+    End Sub
 
     <Fact>
     Public Sub LoggedVariable_AddedOnceAndDeletedWithItsHistory()
