@@ -624,7 +624,7 @@ Public Class VariablesNavigator
                 ' The new history is padded with -32767 for time already logged so it starts level
                 ' with TimeArray. With an empty TimeArray it starts empty.
                 If (Me.DataLogger.TimeArray.Count > 0) Then
-                    For i As Integer = 0 To Me.DataLogger.TimeArray.Count
+                    For i As Integer = 0 To Me.DataLogger.TimeArray.Count - 1
                         history.Histrory.Add(-32767)
                     Next
                 End If
