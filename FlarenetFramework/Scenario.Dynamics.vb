@@ -8,6 +8,13 @@ Namespace FlarenetFramework
         ''' <summary>A steady-state solve keeps the detailed results a dynamic run starts from.</summary>
         Public Property CollectDetailedResults As Boolean
 
+        ''' <summary>Some source of the case is not ignored in this scenario (every source has its dynamic boundary).</summary>
+        Public ReadOnly Property HasActiveDynamicSources As Boolean
+            Get
+                Return FlarenetApplication.Instance.GetUnitOps().OfType(Of SourceBase)().Any(Function(src) Not GetSourceData(src.UID).Ignored)
+            End Get
+        End Property
+
     End Class
 
 End Namespace

@@ -85,4 +85,14 @@ Public Class DynamicsTests
         Assert.False(s.IsReadyForDynamics)
     End Sub
 
+    <Fact>
+    Public Sub Scenario_HasActiveDynamicSources_WhenASourceIsNotIgnored()
+        Dim s = FlarenetApplication.Instance.NewCase().CurrentScenario
+        Assert.False(s.HasActiveDynamicSources)
+        Dim src = DirectCast(FlarenetApplication.Instance.CreateNewUnitOperationObject(Nothing, GetType(SourceBase), True, False), SourceBase)
+        Assert.True(s.HasActiveDynamicSources)
+        s.GetSourceData(src.UID).Ignored = True
+        Assert.False(s.HasActiveDynamicSources)
+    End Sub
+
 End Class
