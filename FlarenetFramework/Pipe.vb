@@ -6,8 +6,6 @@ Namespace FlarenetFramework
 
         Private m_EditIsMultiple As Boolean
 
-        Public ReadOnly Property InternalDiameter As DoubleSimVar = AddVar(New DoubleSimVar("InternalDiameter", en_UnitEnum.SmallLength, EmptyValue, 0))
-
         ''' <summary>The pipe's results; all -32767 before a solve.</summary>
         Public ReadOnly Property ResObj As New Result()
 

@@ -96,6 +96,8 @@ Public Class FlarenetEditBox
     Private Shared Sub OnValuePropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim box = CType(d, FlarenetEditBox)
         If box.m_Updating Then Return
+        ' A value given by code (a looked-up size, a fittings sum) is saved like a user edit.
+        box.m_IsDirty = True
         ' An enum value given by code to a box with no list brings its enum's list.
         If box.m_DataSource Is Nothing AndAlso e.NewValue IsNot Nothing AndAlso e.NewValue.GetType().IsEnum AndAlso Not TypeOf e.NewValue Is Common.en_YesNo Then
             PopulateCombo(box, e.NewValue.GetType())
@@ -326,7 +328,7 @@ Public Class FlarenetEditBox
         End Get
     End Property
 
-    ''' <summary>True after a user edit, until the next load.</summary>
+    ''' <summary>True after a user edit or a value given by code, until the next load.</summary>
     Public ReadOnly Property IsDirty() As Boolean
         Get
             Return m_IsDirty
@@ -392,7 +394,7 @@ Public Class FlarenetEditBox
 
     Private Sub UpdateEditorType()
         Dim hint As String = If(VariableType IsNot Nothing, VariableType.Name, If(FlarenetUnitType, ""))
-        Dim type As Type = If(m_ValueType, If(Value Is Nothing, Nothing, Value.GetType()))
+        Dim type As Type = If(m_ValueType, If(BoundType(), If(Value Is Nothing, Nothing, Value.GetType())))
         Dim kind = Editor.Label
         If hint = "IBoolean" OrElse hint = "Boolean" OrElse ToggleButtonVisibility OrElse type Is GetType(Boolean) OrElse type Is GetType(Common.en_YesNo) Then
             kind = Editor.CheckBox
@@ -400,6 +402,25 @@ Public Class FlarenetEditBox
             kind = Editor.Combobox
         End If
         SetValue(EditorTypePropertyKey, kind)
+    End Sub
+
+    ''' <summary>The bound property's value type (a sim var's value type), or Nothing when unbound.</summary>
+    Private Function BoundType() As Type
+        If String.IsNullOrEmpty(PropertyName) Then Return Nothing
+        Dim owner As Object = Nothing
+        Dim info = ResolveProperty(owner)
+        Dim t = info?.PropertyType
+        Do While t IsNot Nothing
+            If t.IsGenericType AndAlso t.GetGenericTypeDefinition() Is GetType(SimVarBase(Of )) Then Return t.GetGenericArguments()(0)
+            t = t.BaseType
+        Loop
+        Return info?.PropertyType
+    End Function
+
+    ''' <summary>The editor kind follows the bound property as soon as the box has its object.</summary>
+    Protected Overrides Sub OnPropertyChanged(e As DependencyPropertyChangedEventArgs)
+        MyBase.OnPropertyChanged(e)
+        If e.Property Is DataContextProperty Then UpdateEditorType()
     End Sub
 
     ''' <summary>Rebuilds the combo items from DataSource, DisplayMember and ValueMember.</summary>
