@@ -7,7 +7,7 @@ Imports FlarenetFramework
 Public Class DynamicsTests
 
     Private Shared Function PipeTemperature(objectName As String, streamEnd As Integer) As Variable
-        Return New Variable(objectName, GetType(String), "Temperature", "Temperature") With {.PropertyClass = "ResObj.", .PropertyIndex = streamEnd, .UnitType = Common.en_UnitEnum.Temperature}
+        Return New Variable(objectName, GetType(Pipe), "Temperature", "Temperature") With {.PropertyClass = "ResObj.", .PropertyIndex = streamEnd, .UnitType = Common.en_UnitEnum.Temperature}
     End Function
 
     <Fact>
