@@ -33,10 +33,12 @@ Namespace FlarenetFramework
         ''' <summary>The tank behind the valve in a dynamic run.</summary>
         Public ReadOnly Property DynamicBoundary As New DynamicSourceBoundaryCondition()
 
-        ''' <summary>This source's data in the current scenario.</summary>
+        ''' <summary>This source's data in the current scenario; its composition carries the source's name.</summary>
         Public ReadOnly Property SrcData As SourceData
             Get
-                Return FlarenetApplication.Instance.GetCurrentScenario().GetSourceData(UID)
+                Dim data = FlarenetApplication.Instance.GetCurrentScenario().GetSourceData(UID)
+                data.Composition.SourceName = Name
+                Return data
             End Get
         End Property
 
