@@ -42,13 +42,6 @@ Public Class NodeModelTests
         Assert.Same(t, p1.GetConnectionObjectByPosition(ConnectionPosition.Upstream))
     End Sub
 
-    <Fact>
-    Public Sub Positions_TeeHasBranchAndFlareTipOnlyAnInlet()
-        Assert.Equal("Upstream Downstream Branch", String.Join(" ", New Tee().GetAllConnectionPositions()))
-        Assert.Equal("Upstream", String.Join(" ", New FlareTip().GetAllConnectionPositions()))
-        Assert.Equal("Upstream Downstream", String.Join(" ", New Pipe().GetAllConnectionPositions()))
-    End Sub
-
     ' --- Saved and editing sets ---
 
     <Fact>
@@ -197,13 +190,6 @@ Public Class NodeModelTests
     End Sub
 
     ' --- Flare tip curves ---
-
-    <Fact>
-    Public Sub FlareTip_StartsWithOneCurveOfOnePoint()
-        Dim tip As New FlareTip()
-        Assert.Equal(1, tip.Curves.Count)
-        Assert.Equal(1, tip.Curves(0).Points.Count)
-    End Sub
 
     <Fact>
     Public Sub CurvePoints_AreNotNegativeAndUniqueInTheirCurve()

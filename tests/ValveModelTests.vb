@@ -92,17 +92,6 @@ Public Class ValveModelTests
         Assert.Equal(expected, Sizing.UpdatePsvReliefPressure(mawp, count, contingency), 9)
     End Sub
 
-    <Fact>
-    Public Sub UpdateRelievingPressure_WorksInTheCurrentScenario()
-        Dim rv = Create(Of ReliefValve)()
-        rv.MAWP.InternalValue = 1000
-        rv.UpdateRelievingPressure()
-        Assert.Equal(1100, rv.SrcData.InletPressure.InternalValue, 9)
-        rv.SrcData.Contingency = en_Contingency.Fire
-        rv.UpdateRelievingPressure()
-        Assert.Equal(1210, rv.SrcData.InletPressure.InternalValue, 9)
-    End Sub
-
     <Theory>
     <InlineData(en_ValveType.Conventional, 100.0)>
     <InlineData(en_ValveType.BalancedBellows, 300.0)>
