@@ -8,6 +8,12 @@ Namespace FlarenetFramework
     Public Class ReliefValve
         Inherits SourceBase
 
+        ''' <summary>Copying another relief valve (Clone From) takes its current source data too.</summary>
+        Public Overrides Sub CopyFrom(source As UnitOperationBase, Optional keepIdentity As Boolean = True)
+            MyBase.CopyFrom(source, keepIdentity)
+            If Not keepIdentity Then SrcData.CopyFrom(DirectCast(source, SourceBase).SrcData)
+        End Sub
+
         Public ReadOnly Property MAWP As DoubleSimVar = AddVar(New DoubleSimVar("MAWP", en_UnitEnum.Pressure, EmptyValue, 0))
         Public ReadOnly Property ValveCount As IntegerSimVar = AddVar(New IntegerSimVar("ValveCount", 1, 1))
         Public ReadOnly Property ValveType As SimVarBase(Of en_ValveType) = AddVar(New SimVarBase(Of en_ValveType)("ValveType", en_ValveType.Conventional))

@@ -162,9 +162,12 @@ Public Class ValveModelTests
 
         Dim other = Create(Of ReliefValve)()
         Dim name = other.Name
+        rv.SrcData.MassFlow.InternalValue = 1234
         other.CopyFrom(rv, False)
         Assert.Equal(name, other.Name)
         Assert.Equal(500, other.MAWP.InternalValue)
+        Assert.Equal(1234, other.SrcData.MassFlow.InternalValue)
+        Assert.NotSame(rv.SrcData, other.SrcData)
         Assert.Equal(0, other.InletPipesCount())
     End Sub
 
