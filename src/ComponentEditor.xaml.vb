@@ -69,6 +69,8 @@ Partial Public Class ComponentEditor
         UltraButtonHypothetical.Visibility = Visibility.Hidden
         ' Example: "Methane " becomes "Methane*".
         FlarenetEditBoxName.Value = FlarenetEditBoxName.Value.ToString.Trim & "*"
+        ' A value set by code does not enable OK.
+        OkButton.IsEnabled = True
         UltraButtonEstimate.IsEnabled = True
         EnabledFlarenetEditBox(True)
     End Sub

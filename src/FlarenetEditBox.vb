@@ -96,6 +96,8 @@ Public Class FlarenetEditBox
     Private Shared Sub OnValuePropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim box = CType(d, FlarenetEditBox)
         If box.m_Updating Then Return
+        ' A value given by code (a looked-up size, a fittings sum) is saved like a user edit.
+        box.m_IsDirty = True
         ' An enum value given by code to a box with no list brings its enum's list.
         If box.m_DataSource Is Nothing AndAlso e.NewValue IsNot Nothing AndAlso e.NewValue.GetType().IsEnum AndAlso Not TypeOf e.NewValue Is Common.en_YesNo Then
             PopulateCombo(box, e.NewValue.GetType())
@@ -326,7 +328,7 @@ Public Class FlarenetEditBox
         End Get
     End Property
 
-    ''' <summary>True after a user edit, until the next load.</summary>
+    ''' <summary>True after a user edit or a value given by code, until the next load.</summary>
     Public ReadOnly Property IsDirty() As Boolean
         Get
             Return m_IsDirty
@@ -440,8 +442,9 @@ Public Class FlarenetEditBox
         RefreshEditor()
     End Sub
 
+    ''' <summary>The item's named property, or the item itself when none is named or it has no such property.</summary>
     Private Shared Function MemberOf(item As Object, member As String) As Object
-        Return If(String.IsNullOrEmpty(member), item, CallByName(item, member, CallType.Get))
+        Return If(String.IsNullOrEmpty(member) OrElse item?.GetType().GetProperty(member) Is Nothing, item, CallByName(item, member, CallType.Get))
     End Function
 
     ''' <summary>Shows Value in the editor part; "*" or no value shows as no selection.</summary>
