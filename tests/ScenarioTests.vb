@@ -20,6 +20,32 @@ Public Class ScenarioTests
     End Function
 
     <Fact>
+    Public Sub AddCopyOfActive_TakesItsDataWithResultsCleared()
+        Dim c = NewCase(1)
+        Dim valve = DirectCast(m_App.CreateNewUnitOperationObject(Me, GetType(ReliefValve), True, True), ReliefValve)
+        Dim source = c.GetScenarios()(0).GetSourceData(valve.UID)
+        source.MassFlow.InternalValue = 5000
+        source.PresCalc.InternalValue = 150
+        source.HasProblemPres = True
+        ' The steps of ScenarioManager's Add.
+        Dim copy = c.ScenManager.CreateScenario(Nothing, True)
+        copy.CopyFrom(c.GetScenarios()(0))
+        For Each item In copy.SourceData
+            item.ScenarioName = copy.Name
+            item.ClearResults()
+        Next
+        c.ScenManager.AddScenario(copy)
+        Dim copied = copy.GetSourceData(valve.UID)
+        Assert.Equal({"Scenario 1", "Scenario 2"}, Names(c))
+        Assert.Equal(5000, copied.MassFlow.InternalValue, 9)
+        Assert.Equal(-32767.0, copied.PresCalc.InternalValue)
+        Assert.False(copied.HasProblemPres)
+        Assert.Equal("Scenario 2", copied.ScenarioName)
+        Assert.Equal(150, source.PresCalc.InternalValue, 9)
+        Assert.Same(c.GetScenarios()(0), c.CurrentScenario)
+    End Sub
+
+    <Fact>
     Public Sub RemoveScenario_NeverTheLast()
         Dim c = NewCase(2)
         m_App.RemoveScenario(c.GetScenarios()(1))
