@@ -41,6 +41,8 @@ Namespace Infragistics.Windows.DataPresenter
         Private m_Active As Record
         Private m_ActiveCell As Cell
         Private m_Pending As Boolean
+        Private m_SortField As Field
+        Private m_SortDescending As Boolean
 
         Shared Sub New()
             BorderBrushProperty.OverrideMetadata(GetType(DataPresenterBase), New FrameworkPropertyMetadata(Brushes.Gray))
@@ -70,7 +72,7 @@ Namespace Infragistics.Windows.DataPresenter
         Public Event CellActivated As EventHandler(Of CellActivatedEventArgs)
         Public Event CellChanged As EventHandler(Of CellChangedEventArgs)
         Public Event CellUpdated As EventHandler(Of CellUpdatedEventArgs)
-        ''' <summary>Never raised: the grid does not sort its records.</summary>
+        ''' <summary>Raised after a click on a field's label has sorted the records.</summary>
         Public Event Sorted As EventHandler
         ''' <summary>Never raised: the grid does not filter its records.</summary>
         Public Event RecordFilterChanged As EventHandler
@@ -211,14 +213,18 @@ Namespace Infragistics.Windows.DataPresenter
         Private Sub OnListChanged(sender As Object, e As ListChangedEventArgs)
             If e.ListChangedType <> ListChangedType.ItemChanged Then
                 LoadRecords()
-            ElseIf e.NewIndex >= 0 AndAlso e.NewIndex < Records.Count Then
-                DirectCast(Records(e.NewIndex), DataRecord).Refresh()
+            Else
+                Records.OfType(Of DataRecord)().FirstOrDefault(Function(r) r.DataItemIndex = e.NewIndex)?.Refresh()
             End If
         End Sub
 
-        ''' <summary>Makes a record per item of the DataSource, keeping the active and selected items.</summary>
+        ''' <summary>
+        ''' Makes a record per item of the DataSource, in the data's order, keeping the active and selected items.
+        ''' When the active item is gone, the record now at its position (or the last one) becomes active.
+        ''' </summary>
         Private Sub LoadRecords()
             Dim active = ActiveDataItem
+            Dim activeIndex = If(m_Active Is Nothing, -1, m_Active.Index)
             Dim selected = SelectedDataItems
             SelectedItems.Records.Clear()
             m_Active = Nothing
@@ -234,9 +240,34 @@ Namespace Infragistics.Windows.DataPresenter
                 Next
             End If
             SelectedDataItems = selected
-            SetActive(GetRecordFromDataItem(active, False), False)
+            Dim newActive As Record = GetRecordFromDataItem(active, False)
+            Dim moved = newActive Is Nothing AndAlso activeIndex >= 0 AndAlso Records.Count > 0
+            If moved Then newActive = Records(Math.Min(activeIndex, Records.Count - 1))
+            SetActive(newActive, moved)
             Invalidate()
         End Sub
+
+        ''' <summary>A click on a field's label sorts the records by it: ascending, then descending on the next click.</summary>
+        Private Sub SortBy(f As Field)
+            m_SortDescending = f Is m_SortField AndAlso Not m_SortDescending
+            m_SortField = f
+            Dim key As Func(Of Record, Object) = Function(r) DirectCast(r, DataRecord).Cells(f.Index).Value
+            Dim order = Comparer(Of Object).Create(AddressOf CompareValues)
+            Dim sorted = If(m_SortDescending, Records.OrderByDescending(key, order), Records.OrderBy(key, order)).ToList()
+            Records.Clear()
+            Records.AddRange(sorted)
+            For i = 0 To Records.Count - 1
+                Records(i).m_Index = i
+            Next
+            Invalidate()
+            RaiseEvent Sorted(Me, EventArgs.Empty)
+        End Sub
+
+        ''' <summary>Values of one type compare as such; others by their text.</summary>
+        Private Shared Function CompareValues(a As Object, b As Object) As Integer
+            If a IsNot Nothing AndAlso b IsNot Nothing AndAlso a.GetType() Is b.GetType() AndAlso TypeOf a Is IComparable Then Return Comparer.Default.Compare(a, b)
+            Return String.Compare(Convert.ToString(a), Convert.ToString(b), StringComparison.CurrentCulture)
+        End Function
 
         ''' <summary>
         ''' Completes the first field layout (made when none is declared) with the data's properties and
@@ -314,6 +345,7 @@ Namespace Infragistics.Windows.DataPresenter
                     .TextAlignment = Setting(f, Function(s) s.LabelTextAlignment).GetValueOrDefault(TextAlignment.Left),
                     .TextWrapping = Setting(f, Function(s) s.LabelTextWrapping).GetValueOrDefault(TextWrapping.NoWrap),
                     .Visibility = Setting(f, Function(s) s.LabelVisibility).GetValueOrDefault(Visibility.Visible)}
+                AddHandler label.MouseLeftButtonUp, Sub() SortBy(f)
                 Grid.SetColumn(label, i)
                 m_Table.Children.Add(label)
             Next

@@ -15,7 +15,8 @@ Namespace Infragistics.Windows.DataPresenter
     ''' <summary>A row of a grid; selecting or activating it updates the grid.</summary>
     Public Class Record
         Friend ReadOnly Grid As DataPresenterBase
-        Friend ReadOnly m_Index As Integer
+        ''' <summary>Position in the grid's Records, set by the grid when it loads or sorts them.</summary>
+        Friend m_Index As Integer
         ''' <summary>The row's background in the grid's table, once shown.</summary>
         Friend Area As GridRecordCellArea
 
@@ -54,7 +55,7 @@ Namespace Infragistics.Windows.DataPresenter
             End Set
         End Property
 
-        ''' <summary>The grid keeps records in the order of their data and never sorts, so nothing moves.</summary>
+        ''' <summary>The grid sorts only when a field's label is clicked, so an edited record keeps its place.</summary>
         Public Sub RefreshSortPosition()
         End Sub
     End Class
