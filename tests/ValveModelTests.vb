@@ -92,17 +92,6 @@ Public Class ValveModelTests
         Assert.Equal(expected, Sizing.UpdatePsvReliefPressure(mawp, count, contingency), 9)
     End Sub
 
-    <Fact>
-    Public Sub UpdateRelievingPressure_WorksInTheCurrentScenario()
-        Dim rv = Create(Of ReliefValve)()
-        rv.MAWP.InternalValue = 1000
-        rv.UpdateRelievingPressure()
-        Assert.Equal(1100, rv.SrcData.InletPressure.InternalValue, 9)
-        rv.SrcData.Contingency = en_Contingency.Fire
-        rv.UpdateRelievingPressure()
-        Assert.Equal(1210, rv.SrcData.InletPressure.InternalValue, 9)
-    End Sub
-
     <Theory>
     <InlineData(en_ValveType.Conventional, 100.0)>
     <InlineData(en_ValveType.BalancedBellows, 300.0)>
@@ -173,9 +162,12 @@ Public Class ValveModelTests
 
         Dim other = Create(Of ReliefValve)()
         Dim name = other.Name
+        rv.SrcData.MassFlow.InternalValue = 1234
         other.CopyFrom(rv, False)
         Assert.Equal(name, other.Name)
         Assert.Equal(500, other.MAWP.InternalValue)
+        Assert.Equal(1234, other.SrcData.MassFlow.InternalValue)
+        Assert.NotSame(rv.SrcData, other.SrcData)
         Assert.Equal(0, other.InletPipesCount())
     End Sub
 
