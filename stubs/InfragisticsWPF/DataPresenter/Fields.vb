@@ -105,9 +105,10 @@ Namespace Infragistics.Windows.DataPresenter
         Public Property BindingPath As String
         Public Property BindingMode As BindingMode
 
+        ''' <summary>The BindingPath, else the field's name where the data item has a value of that name.</summary>
         Friend Overrides ReadOnly Property Path As String
             Get
-                Return BindingPath
+                Return If(String.IsNullOrEmpty(BindingPath), Name, BindingPath)
             End Get
         End Property
     End Class

@@ -101,6 +101,9 @@ Namespace Infragistics.Windows.DataPresenter
 
         Default Public Overloads ReadOnly Property Item(name As String) As Cell
             Get
+                ' A binding path's Cells[1] may come as text: a number that names no field is an index.
+                Dim index As Integer
+                If Not Items.Any(Function(c) c.Field.Name = name) AndAlso Integer.TryParse(name, index) Then Return Items(index)
                 Return Items.First(Function(c) c.Field.Name = name)
             End Get
         End Property
@@ -216,6 +219,15 @@ Namespace Infragistics.Windows.DataPresenter
         End Function
     End Class
 
+    ''' <summary>What a cell area's content template binds to: DataItem is the cell's record.</summary>
+    Public Class CellAreaItem
+        Friend Sub New(record As DataRecord)
+            DataItem = record
+        End Sub
+
+        Public ReadOnly Property DataItem As DataRecord
+    End Class
+
     ''' <summary>Base of the elements that show a field of a record.</summary>
     Public Class DataItemPresenter
         Inherits ContentControl
@@ -257,7 +269,7 @@ Namespace Infragistics.Windows.DataPresenter
             Content = face
             Dim ed = TryCast(face, ValueEditor)
             If ed Is Nothing Then
-                If TypeOf face Is DataRecordCellArea Then DirectCast(face, DataRecordCellArea).Content = cell.Record
+                If TypeOf face Is DataRecordCellArea Then DirectCast(face, DataRecordCellArea).Content = New CellAreaItem(cell.Record)
                 Return
             End If
             ed.Host = Me
