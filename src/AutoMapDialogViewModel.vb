@@ -33,6 +33,8 @@ Public Class AutoMapDialogViewModel
         ' treated as a name-contains rule.
         ScenarioMappingRuleList.Add("Type is")
         Dim flareScenariaUIData = New AutoMapUIDataSource
+        ' The criterion picker of the rule grid lists these scenario types.
+        HysysScenarioTypeList = flareScenariaUIData.FlareScenarios
 
         'initialize flarent scenarios repository
         For Each _scenario In FlarenetApplication.Instance.GetScenarios
