@@ -32,7 +32,7 @@ Public Class ResourcesXaml
     Public Shared ReadOnly Property ImportPSV_ScenarioHeader As String = "Simulator Scenario"
     Public Shared ReadOnly Property ImportPSV_SourceHeader As String = "Simulator Relief Valve"
     Public Shared ReadOnly Property ImportPSV_TypeHeader As String = "Type"
-    Public Shared ReadOnly Property Label_MappingConfirmInfo As String = "Scenario {0} already maps relief valve {1} to simulator scenario {2}. Replace this mapping?"
+    Public Shared ReadOnly Property Label_MappingConfirmInfo As String = "Scenario {0} of relief valve {1} is linked by hand. Link it to simulator scenario {2} by the rule instead?"
     Public Shared ReadOnly Property LiquidWall As String = "Liquid - Wall"
     Public Shared ReadOnly Property Message_PSVLinkedConflict As String = " is already linked to another relief valve."
     Public Shared ReadOnly Property OK As String = "OK"
