@@ -428,6 +428,8 @@ Public Class ImportSimulatorReliefValve
       ' provider back through Setters(0) of this style.
       style.Setters.Add(ProSet)
       style.Setters.Add(IsEditableSetter)
+      ' A right-click on a Flare source cell opens the one-row menu for that row's record.
+      style.Setters.Add(New Setter(ContextMenuProperty, Me.Resources("importSourceSelContextMenu")))
       ' The editable combo lets a name not yet in the list be typed; XamDataGrid1_EditModeEnded
       ' then creates it.
       UltraGrid1.FieldLayouts(0).Fields(1).Settings.EditorStyle = style
@@ -940,6 +942,11 @@ Public Class ImportSimulatorReliefValve
 #End Region
 
 #Region "Rename and Ignore Menu Options"
+
+  Private Sub UltraGrid1_ContextMenuOpening(ByVal sender As Object, ByVal e As ContextMenuEventArgs) Handles UltraGrid1.ContextMenuOpening
+    ' A cell gives the menu it opens its record; the all-rows menu binds its items to this dialog.
+    UltraGrid1.ContextMenu.DataContext = Me
+  End Sub
 
   Private Sub RenameFlareSourceFromHeader_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
     Dim ImportPSVImpl = CType(ImportSources, IImportPSV)
