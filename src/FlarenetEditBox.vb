@@ -439,6 +439,17 @@ Public Class FlarenetEditBox
         If e.Property Is DataContextProperty Then UpdateEditorType()
     End Sub
 
+    ''' <summary>
+    ''' XAML joins the box to its window before it sets PropertyName, so the editor kind and unit are
+    ''' taken again here: multiple edit loads no values but reads EditorType and shows the unit.
+    ''' </summary>
+    Protected Overrides Sub OnInitialized(e As EventArgs)
+        MyBase.OnInitialized(e)
+        UpdateEditorType()
+        Dim var = TryCast(EditedObject, BaseObject)?.PropertyByName(PropertyName)
+        If var IsNot Nothing Then SetCurrentValue(UnitProperty, var.Unit)
+    End Sub
+
     ''' <summary>Rebuilds the combo items from DataSource, DisplayMember and ValueMember.</summary>
     Private Sub RefreshItems()
         m_ItemValues.Clear()
