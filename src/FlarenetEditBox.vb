@@ -499,7 +499,9 @@ Public Class FlarenetEditBox
         ElseIf sender Is m_CheckBox Then
             Dim isChecked = m_CheckBox.IsChecked.GetValueOrDefault()
             newValue = isChecked
-            If m_ValueType IsNot Nothing AndAlso m_ValueType.IsEnum Then newValue = [Enum].Parse(m_ValueType, If(isChecked, "Yes", "No"))
+            ' In multiple edit no load has set m_ValueType; a yes/no property still takes Yes/No.
+            Dim valueType = If(m_ValueType, BoundType())
+            If valueType IsNot Nothing AndAlso valueType.IsEnum Then newValue = [Enum].Parse(valueType, If(isChecked, "Yes", "No"))
         Else
             newValue = m_TextBox.Value
         End If
