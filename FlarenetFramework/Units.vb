@@ -104,7 +104,7 @@ Namespace FlarenetFramework
             "DynamicTankModel:MetalConductivity=f3,MetalDensity=f1,MetalSpecificHeat=f3,MetalThk=f2," &
             "InsulationConductivity=f4,InsulationDensity=f1,InsulationSpecificHeat=f3,InsulationThk=f2," &
             "VapLiqC=f4,VapLiqm=f3,VapWallC=f4,VapWallm=f3,LiqWallC=f4,LiqWallm=f3,AirWallC=f4,AirWallm=f3;" &
-            "Pipe:FittingsLossOffset=f3,FittingsLossMultiply=f4,InternalDiameter=f2,WallThickness=f2"
+            "Pipe:FittingsLossOffset=f3,FittingsLossMultiply=f4,InternalDiameter=f2,WallThickness=f2,Roughness=f4"
 
         Private Const DefaultFormat As String = "f2"
 

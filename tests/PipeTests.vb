@@ -192,6 +192,17 @@ Public Class PipeTests
         Assert.Same(copy, copy.Fittings(0).Owner)
     End Sub
 
+    <Fact>
+    Public Sub Pipe_Roughness_ShownAndWrittenBackWithoutLosingIt()
+        Dim c = FlarenetApplication.Instance.NewCase()
+        Dim pipe As New Pipe()
+        Assert.Equal(0.0457.ToString("f4"), pipe.FormatValue("Roughness", pipe.Roughness))
+        ' The pipe editor's material change writes the shown text back.
+        c.SetCurrentUnit(Common.en_Units.British)
+        pipe.SetPropertyValue("Roughness", pipe.FormatValue("Roughness", pipe.Roughness))
+        Assert.Equal(0.0457, pipe.Roughness.InternalValue, 3)
+    End Sub
+
     ' --- The case's pipes (J87, J88) ---
 
     <Fact>
