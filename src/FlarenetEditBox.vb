@@ -96,8 +96,9 @@ Public Class FlarenetEditBox
     Private Shared Sub OnValuePropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim box = CType(d, FlarenetEditBox)
         If box.m_Updating Then Return
-        ' A value given by code (a looked-up size, a fittings sum) is saved like a user edit.
-        box.m_IsDirty = True
+        ' A value given by code (a looked-up size, a fittings sum) is saved like a user edit; the
+        ' multiple-edit "*" is no edit, so a "*" box left by focus or Enter is not validated.
+        box.m_IsDirty = Not "*".Equals(e.NewValue)
         ' An enum value given by code to a box with no list brings its enum's list.
         If box.m_DataSource Is Nothing AndAlso e.NewValue IsNot Nothing AndAlso e.NewValue.GetType().IsEnum AndAlso Not TypeOf e.NewValue Is Common.en_YesNo Then
             PopulateCombo(box, e.NewValue.GetType())
