@@ -205,12 +205,13 @@ Namespace FlarenetFramework
 
     End Class
 
-    ''' <summary>A whole number between Minimum and Maximum.</summary>
+    ''' <summary>A whole number between Minimum and Maximum; never empty, as CopyValue takes no blank.</summary>
     Public Class IntegerSimVar
         Inherits SimVarBase(Of Integer)
 
         Public Sub New(propertyName As String, defaultValue As Integer, Optional minimum As Integer = Integer.MinValue, Optional maximum As Integer = Integer.MaxValue)
             MyBase.New(propertyName, defaultValue)
+            Required = True
             Me.Minimum = minimum
             Me.Maximum = maximum
         End Sub

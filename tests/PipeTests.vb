@@ -184,6 +184,8 @@ Public Class PipeTests
         Assert.Equal("12 inch", DefaultValue.DefaultValueDictionary("Pipe")("NominalDiameter"))
         Assert.NotEqual("", pipe.Validate("Length", -1.0, 0))
         Assert.NotEqual("", pipe.Validate("Emissivity", 2.0, 0))
+        ' A cleared whole-number box cannot be saved, so it is not valid either.
+        Assert.NotEqual("", pipe.Validate("Elements", "", 0))
         Assert.True(pipe.ShouldDisableHTX(Common.en_HorizontalPressureMethod.Homogeneous, Common.en_VerticalPressureMethod.BeggsBrill, Common.en_InclinedPressureMethod.BeggsBrill))
         Assert.False(pipe.ShouldDisableHTX(Common.en_HorizontalPressureMethod.BeggsBrill, Common.en_VerticalPressureMethod.BeggsBrill, Common.en_InclinedPressureMethod.BeggsBrill))
         pipe.Fittings.Add(New Fitting(pipe, "Elbow") With {.KMultipler = 30})
