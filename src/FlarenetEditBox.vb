@@ -345,7 +345,7 @@ Public Class FlarenetEditBox
         End Get
     End Property
 
-    ''' <summary>True after a user edit or a value given by code, until the next load.</summary>
+    ''' <summary>True after a user edit or a value given by code (not the multiple-edit "*"), until the next load.</summary>
     Public ReadOnly Property IsDirty() As Boolean
         Get
             Return m_IsDirty
