@@ -96,8 +96,9 @@ Public Class FlarenetEditBox
     Private Shared Sub OnValuePropertyChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim box = CType(d, FlarenetEditBox)
         If box.m_Updating Then Return
-        ' A value given by code (a looked-up size, a fittings sum) is saved like a user edit.
-        box.m_IsDirty = True
+        ' A value given by code (a looked-up size, a fittings sum) is saved like a user edit; the
+        ' multiple-edit "*" is no edit, so a "*" box left by focus or Enter is not validated.
+        box.m_IsDirty = Not "*".Equals(e.NewValue)
         ' An enum value given by code to a box with no list brings its enum's list.
         If box.m_DataSource Is Nothing AndAlso e.NewValue IsNot Nothing AndAlso e.NewValue.GetType().IsEnum AndAlso Not TypeOf e.NewValue Is Common.en_YesNo Then
             PopulateCombo(box, e.NewValue.GetType())
@@ -344,7 +345,7 @@ Public Class FlarenetEditBox
         End Get
     End Property
 
-    ''' <summary>True after a user edit or a value given by code, until the next load.</summary>
+    ''' <summary>True after a user edit or a value given by code (not the multiple-edit "*"), until the next load.</summary>
     Public ReadOnly Property IsDirty() As Boolean
         Get
             Return m_IsDirty
@@ -439,6 +440,17 @@ Public Class FlarenetEditBox
         If e.Property Is DataContextProperty Then UpdateEditorType()
     End Sub
 
+    ''' <summary>
+    ''' XAML joins the box to its window before it sets PropertyName, so the editor kind and unit are
+    ''' taken again here: multiple edit loads no values but reads EditorType and shows the unit.
+    ''' </summary>
+    Protected Overrides Sub OnInitialized(e As EventArgs)
+        MyBase.OnInitialized(e)
+        UpdateEditorType()
+        Dim var = TryCast(EditedObject, BaseObject)?.PropertyByName(PropertyName)
+        If var IsNot Nothing Then SetCurrentValue(UnitProperty, var.Unit)
+    End Sub
+
     ''' <summary>Rebuilds the combo items from DataSource, DisplayMember and ValueMember.</summary>
     Private Sub RefreshItems()
         m_ItemValues.Clear()
@@ -488,7 +500,9 @@ Public Class FlarenetEditBox
         ElseIf sender Is m_CheckBox Then
             Dim isChecked = m_CheckBox.IsChecked.GetValueOrDefault()
             newValue = isChecked
-            If m_ValueType IsNot Nothing AndAlso m_ValueType.IsEnum Then newValue = [Enum].Parse(m_ValueType, If(isChecked, "Yes", "No"))
+            ' In multiple edit no load has set m_ValueType; a yes/no property still takes Yes/No.
+            Dim valueType = If(m_ValueType, BoundType())
+            If valueType IsNot Nothing AndAlso valueType.IsEnum Then newValue = [Enum].Parse(valueType, If(isChecked, "Yes", "No"))
         Else
             newValue = m_TextBox.Value
         End If

@@ -184,12 +184,25 @@ Public Class PipeTests
         Assert.Equal("12 inch", DefaultValue.DefaultValueDictionary("Pipe")("NominalDiameter"))
         Assert.NotEqual("", pipe.Validate("Length", -1.0, 0))
         Assert.NotEqual("", pipe.Validate("Emissivity", 2.0, 0))
+        ' A cleared whole-number box cannot be saved, so it is not valid either.
+        Assert.NotEqual("", pipe.Validate("Elements", "", 0))
         Assert.True(pipe.ShouldDisableHTX(Common.en_HorizontalPressureMethod.Homogeneous, Common.en_VerticalPressureMethod.BeggsBrill, Common.en_InclinedPressureMethod.BeggsBrill))
         Assert.False(pipe.ShouldDisableHTX(Common.en_HorizontalPressureMethod.BeggsBrill, Common.en_VerticalPressureMethod.BeggsBrill, Common.en_InclinedPressureMethod.BeggsBrill))
         pipe.Fittings.Add(New Fitting(pipe, "Elbow") With {.KMultipler = 30})
         Dim copy = DirectCast(pipe.Clone(), Pipe)
         Assert.NotSame(pipe.Fittings(0), copy.Fittings(0))
         Assert.Same(copy, copy.Fittings(0).Owner)
+    End Sub
+
+    <Fact>
+    Public Sub Pipe_Roughness_ShownAndWrittenBackWithoutLosingIt()
+        Dim c = FlarenetApplication.Instance.NewCase()
+        Dim pipe As New Pipe()
+        Assert.Equal(0.0457.ToString("f4"), pipe.FormatValue("Roughness", pipe.Roughness))
+        ' The pipe editor's material change writes the shown text back.
+        c.SetCurrentUnit(Common.en_Units.British)
+        pipe.SetPropertyValue("Roughness", pipe.FormatValue("Roughness", pipe.Roughness))
+        Assert.Equal(0.0457, pipe.Roughness.InternalValue, 3)
     End Sub
 
     ' --- The case's pipes (J87, J88) ---
