@@ -151,7 +151,8 @@ Public Class FlarenetEditBox
         End Set
     End Property
 
-    Public Shared ReadOnly LabelWidthProperty As DependencyProperty = Register("LabelWidth", GetType(Double), Double.NaN)
+    ''' <summary>The least width of the caption; a longer caption widens it.</summary>
+    Public Shared ReadOnly LabelWidthProperty As DependencyProperty = Register("LabelWidth", GetType(Double), 0.0)
 
     Public Property LabelWidth() As Double
         Get
