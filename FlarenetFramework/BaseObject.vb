@@ -1,6 +1,8 @@
 Imports System.ComponentModel
 Imports System.Globalization
 Imports System.Reflection
+Imports System.Text.RegularExpressions
+Imports FnetResources
 
 Namespace FlarenetFramework
 
@@ -53,6 +55,13 @@ Namespace FlarenetFramework
         Public ReadOnly Property CoupledProperties As IDictionary(Of String, String())
             Get
                 Return m_CoupledNames
+            End Get
+        End Property
+
+        ''' <summary>The sim vars registered with AddVar, in registration order (export definitions list them).</summary>
+        Friend ReadOnly Property SimVars As IEnumerable(Of SimVarBase)
+            Get
+                Return m_Vars.Values
             End Get
         End Property
 
@@ -128,6 +137,22 @@ Namespace FlarenetFramework
         End Function
 
         ''' <summary>
+        ''' Variable key → display name for the formatted variables of a model class: the resource
+        ''' text "Property_" &amp; key where there is one, else the key spelled out in words.
+        ''' </summary>
+        Friend Shared Function DisplayNames(className As String) As IDictionary(Of String, String)
+            Dim names As New Dictionary(Of String, String)
+            Dim formats As Dictionary(Of String, String) = Nothing
+            If FlarenetApplication.Instance.GetPreferences().FormatDictionary.TryGetValue(className, formats) Then
+                For Each key In formats.Keys
+                    Dim text = ResourceHelper.GetString("Property_" & key)
+                    names(key) = If(text = "Property_" & key, Regex.Replace(key, "(?<=[a-z])(?=[A-Z])", " "), text)
+                Next
+            End If
+            Return names
+        End Function
+
+        ''' <summary>
         ''' A copy with its own sim vars (fields holding them are re-pointed) and no event handlers.
         ''' Other references are shared; override to copy more.
         ''' </summary>
@@ -152,6 +177,14 @@ Namespace FlarenetFramework
             End While
             Return copy
         End Function
+
+        ''' <summary>Copies the value of each sim var of source into this object's var of the same name.</summary>
+        Protected Sub CopyValuesFrom(source As BaseObject)
+            For Each pair In source.m_Vars
+                Dim var As SimVarBase = Nothing
+                If m_Vars.TryGetValue(pair.Key, var) Then var.SetFrom(pair.Value)
+            Next
+        End Sub
 
         Private Shared Function GetMember(target As Object, name As String) As Object
             Dim info = target.GetType().GetProperty(name, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase)

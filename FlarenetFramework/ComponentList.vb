@@ -80,48 +80,4 @@ Namespace FlarenetFramework
 
     End Class
 
-    Partial Public Class FlarenetCase
-
-        Private m_CompManager As ComponentList
-        Private m_Solver As Solver
-
-        ''' <summary>The case's components and compositions.</summary>
-        Public ReadOnly Property CompManager As ComponentList
-            Get
-                If m_CompManager Is Nothing Then m_CompManager = New ComponentList()
-                Return m_CompManager
-            End Get
-        End Property
-
-        ''' <summary>The case's calculation options.</summary>
-        Public ReadOnly Property CurrentSolver As Solver
-            Get
-                If m_Solver Is Nothing Then m_Solver = New Solver(CompManager)
-                Return m_Solver
-            End Get
-        End Property
-
-        Public Function GetComponents() As List(Of Component)
-            Return CompManager.Components
-        End Function
-
-    End Class
-
-    Partial Public Class FlarenetApplication
-
-        Public Function GetComponents() As List(Of Component)
-            Return CurrentCase.GetComponents()
-        End Function
-
-        ''' <summary>Registers a new hypothetical component in the open case.</summary>
-        Public Sub CreateNewComponent(comp As Component)
-            CurrentCase.CompManager.CreateNewComponent(comp)
-        End Sub
-
-        Public Function GetSolver() As Solver
-            Return CurrentCase.CurrentSolver
-        End Function
-
-    End Class
-
 End Namespace

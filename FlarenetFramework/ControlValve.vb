@@ -6,6 +6,11 @@ Namespace FlarenetFramework
     ''' </summary>
     Partial Public Class ControlValve
         Inherits SourceBase
+
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(ControlValve))
+        End Function
+
     End Class
 
 End Namespace

@@ -31,6 +31,8 @@ Namespace FlarenetFramework
 
         Public ReadOnly Property PVT As PVTTable
         Public ReadOnly Property ListDataLoggerObjects As New ObservableCollection(Of DataLoggerObject)
+        ''' <summary>The clock of the dynamic run.</summary>
+        Public ReadOnly Property Integrator As New Integrator()
 
         Friend Sub New(components As ComponentList)
             PVT = New PVTTable(components)

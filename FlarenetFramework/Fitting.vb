@@ -31,6 +31,10 @@ Namespace FlarenetFramework
             Return Description
         End Function
 
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(Fitting))
+        End Function
+
     End Class
 
 End Namespace

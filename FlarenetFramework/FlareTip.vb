@@ -112,6 +112,10 @@ Namespace FlarenetFramework
             Next
         End Sub
 
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(FlareTip))
+        End Function
+
     End Class
 
     ''' <summary>One pressure-drop curve of a flare tip, for one mol wt (at least 2, unique in the tip).</summary>
@@ -157,6 +161,10 @@ Namespace FlarenetFramework
             Return String.Empty
         End Function
 
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(DpCurve))
+        End Function
+
     End Class
 
     ''' <summary>One point of a curve: a mass flow (unique in the curve) and its pressure drop, neither negative.</summary>
@@ -187,6 +195,10 @@ Namespace FlarenetFramework
                 Return "The curve already has a point at mass flow " & Convert.ToString(value, CultureInfo.CurrentCulture) & "."
             End If
             Return String.Empty
+        End Function
+
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(DpCurvePt))
         End Function
 
     End Class

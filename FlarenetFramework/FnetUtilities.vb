@@ -15,6 +15,11 @@ Namespace FnetUtilities
             m_CanExecute = canExecute
         End Sub
 
+        ''' <summary>A command running a parameterless Sub (PipeClassWindowViewModel, under Option Strict On).</summary>
+        Public Sub New(execute As Action)
+            Me.New(Sub(parameter) execute())
+        End Sub
+
         Public Custom Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
             AddHandler(value As EventHandler)
                 AddHandler CommandManager.RequerySuggested, value

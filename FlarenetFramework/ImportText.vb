@@ -147,16 +147,4 @@ Namespace FlarenetFramework
 
     End Class
 
-    Partial Public Class UnitConversion
-
-        ''' <summary>A value given in the unit of that text (any unit set's unit of the quantity) as an internal value.</summary>
-        Friend Shared Function ToInternalFromUnit(value As Double, unitType As Common.en_UnitEnum, unitText As String) As Double
-            For Each units In {Common.en_Units.SI, Common.en_Units.METRIC, Common.en_Units.British}
-                If String.Equals(GetUnit(unitType, units), unitText, StringComparison.OrdinalIgnoreCase) Then Return ToInternal(value, unitType, units)
-            Next
-            Return value
-        End Function
-
-    End Class
-
 End Namespace

@@ -43,14 +43,3 @@ Namespace FlarenetFramework
     End Class
 
 End Namespace
-
-Namespace FlarenetFramework
-
-    Partial Public Class DynamicSolver
-
-        ''' <summary>The clock of the dynamic run.</summary>
-        Public ReadOnly Property Integrator As New Integrator()
-
-    End Class
-
-End Namespace

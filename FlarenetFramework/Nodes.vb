@@ -22,6 +22,11 @@ Namespace FlarenetFramework
     ''' <summary>A node joining two pipes, with no loss of its own.</summary>
     Public Class Connector
         Inherits UnitOperationBase
+
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(Connector))
+        End Function
+
     End Class
 
     ''' <summary>
@@ -37,6 +42,10 @@ Namespace FlarenetFramework
         Public ReadOnly Property OfftakeMaximum As DoubleSimVar = AddVar(New DoubleSimVar("OfftakeMaximum", en_UnitEnum.MassFlow, EmptyValue, 0))
         Public ReadOnly Property PressureDrop As DoubleSimVar = AddVar(New DoubleSimVar("PressureDrop", en_UnitEnum.DeltaPressure, 0, 0))
         Public ReadOnly Property CustomAIVAttenuation As DoubleSimVar = AddVar(New DoubleSimVar("CustomAIVAttenuation", en_UnitEnum.Noise, 0))
+
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(FlowBleed))
+        End Function
 
     End Class
 
@@ -141,6 +150,10 @@ Namespace FlarenetFramework
             End Set
         End Property
 
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(Tee))
+        End Function
+
     End Class
 
     ''' <summary>An orifice plate between two pipes.</summary>
@@ -152,6 +165,10 @@ Namespace FlarenetFramework
         Public ReadOnly Property UpstreamDiameterRatio As DoubleSimVar = AddVar(New DoubleSimVar("UpstreamDiameterRatio", en_UnitEnum.None, EmptyValue, 0, 1))
         ''' <summary>The orifice diameter over the downstream pipe's; -32767 = none given.</summary>
         Public ReadOnly Property DownstreamDiameterRatio As DoubleSimVar = AddVar(New DoubleSimVar("DownstreamDiameterRatio", en_UnitEnum.None, EmptyValue, 0, 1))
+
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(OrificePlate))
+        End Function
 
     End Class
 

@@ -97,18 +97,4 @@ Namespace FlarenetFramework
 
     End Class
 
-    Partial Public Class FlarenetCase
-
-        Private m_PipeSizes As PipeSizeList
-
-        ''' <summary>The case's pipe sizes and pipe class, read from the schedule table on first use.</summary>
-        Public ReadOnly Property PipeSizes As PipeSizeList
-            Get
-                If m_PipeSizes Is Nothing Then m_PipeSizes = New PipeSizeList()
-                Return m_PipeSizes
-            End Get
-        End Property
-
-    End Class
-
 End Namespace

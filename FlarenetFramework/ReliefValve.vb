@@ -70,6 +70,10 @@ Namespace FlarenetFramework
             End Select
         End Function
 
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(ReliefValve))
+        End Function
+
     End Class
 
     Public Enum en_ValveType

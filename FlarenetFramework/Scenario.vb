@@ -38,6 +38,14 @@ Namespace FlarenetFramework
             Return WithSourceData(New Scenario(Me, result))
         End Function
 
+        ''' <summary>Gives a new scenario data for each source of the case.</summary>
+        Private Function WithSourceData(s As Scenario) As Scenario
+            For Each source In m_Case.GetUnitOperations(Of SourceBase)()
+                s.SourceDataMap(source.UID) = New SourceData() With {.ScenarioName = s.Name}
+            Next
+            Return s
+        End Function
+
         ''' <summary>Appends a scenario; the first one becomes current.</summary>
         Public Sub AddScenario(s As Scenario)
             s.List = Me
@@ -72,7 +80,10 @@ Namespace FlarenetFramework
         Inherits BaseObject
     End Class
 
-    ''' <summary>One scenario of the case. Its name must be given and unique in its list.</summary>
+    ''' <summary>
+    ''' One scenario of the case. Its name must be given and unique in its list. It holds the data
+    ''' of each source of the case, and the flags the dynamics wizard reads and sets.
+    ''' </summary>
     Public Class Scenario
         Inherits ScenarioData
 
@@ -89,6 +100,12 @@ Namespace FlarenetFramework
         Public Property CalculateMe As Boolean = True
         ''' <summary>The scenario's pressure; -32767 = not set.</summary>
         Public ReadOnly Property Pressure As DoubleSimVar = AddVar(New DoubleSimVar("Pressure", en_UnitEnum.Pressure, EmptyValue, 0))
+        ''' <summary>Picked in the dynamics wizard to be made ready for a dynamic run.</summary>
+        Public Property Update As Boolean
+        ''' <summary>A steady-state solve keeps the detailed results a dynamic run starts from.</summary>
+        Public Property CollectDetailedResults As Boolean
+        ''' <summary>The data of each source of the case in this scenario, by the source's UID.</summary>
+        Friend ReadOnly Property SourceDataMap As New Dictionary(Of Guid, SourceData)
 
         Public Property Name As String
             Get
@@ -109,6 +126,40 @@ Namespace FlarenetFramework
             End Set
         End Property
 
+        ''' <summary>The data of every source in this scenario.</summary>
+        Public ReadOnly Property SourceData As IEnumerable(Of SourceData)
+            Get
+                Return SourceDataMap.Values
+            End Get
+        End Property
+
+        Public Function GetSourceData(uid As Guid) As SourceData
+            Return SourceDataMap(uid)
+        End Function
+
+        ''' <summary>
+        ''' Takes other's pressure and a copy of each of its sources' data (a source this scenario
+        ''' lacks gets a new copy); the name and the data's scenario names stay.
+        ''' </summary>
+        Public Sub CopyFrom(other As Scenario)
+            Pressure.InternalValue = other.Pressure.InternalValue
+            For Each pair In other.SourceDataMap
+                Dim data As SourceData = Nothing
+                If Not SourceDataMap.TryGetValue(pair.Key, data) Then
+                    data = New SourceData() With {.ScenarioName = Name}
+                    SourceDataMap.Add(pair.Key, data)
+                End If
+                data.CopyFrom(pair.Value)
+            Next
+        End Sub
+
+        ''' <summary>Some source of the case is not ignored in this scenario (every source has its dynamic boundary).</summary>
+        Public ReadOnly Property HasActiveDynamicSources As Boolean
+            Get
+                Return FlarenetApplication.Instance.GetUnitOps().OfType(Of SourceBase)().Any(Function(src) Not GetSourceData(src.UID).Ignored)
+            End Get
+        End Property
+
         Public Overrides Function ToString() As String
             Return Name
         End Function
@@ -116,6 +167,11 @@ Namespace FlarenetFramework
         Public Shared Narrowing Operator CType(s As Scenario) As String
             Return s.Name
         End Operator
+
+        ''' <summary>Variable key → display name (the variable formats dialog).</summary>
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return New Dictionary(Of String, String) From {{"Name", "Name"}, {"Pressure", "Pressure"}}
+        End Function
 
         Private Shared Function CheckUniqueName(owner As BaseObject, value As Object) As String
             Dim scen = DirectCast(owner, Scenario)

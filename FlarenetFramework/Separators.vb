@@ -126,6 +126,10 @@ Namespace FlarenetFramework
             End Set
         End Property
 
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(VerticalSeparator))
+        End Function
+
     End Class
 
     ''' <summary>
@@ -169,6 +173,10 @@ Namespace FlarenetFramework
         ''' <summary>The primary inlet (Upstream), the outlet (Downstream) and the secondary inlet (Branch).</summary>
         Public Overrides Function GetAllConnectionPositions() As List(Of ConnectionPosition)
             Return New List(Of ConnectionPosition) From {ConnectionPosition.Upstream, ConnectionPosition.Downstream, ConnectionPosition.Branch}
+        End Function
+
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(HorizontalSeparator))
         End Function
 
     End Class

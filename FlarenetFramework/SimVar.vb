@@ -5,7 +5,8 @@ Namespace FlarenetFramework
     ''' <summary>
     ''' The storage of one model property, registered with its owner by BaseObject.AddVar. It
     ''' carries the property's rule: Required, the type's own checks (numbers, enum members, the
-    ''' range of DoubleSimVar/IntegerSimVar) and an optional Check on the owner.
+    ''' range of DoubleSimVar/IntegerSimVar) and an optional Check on the owner. WriteRaw and
+    ''' ReadRaw give its value as text for the settings files.
     ''' </summary>
     Public MustInherit Class SimVarBase
 
@@ -60,6 +61,30 @@ Namespace FlarenetFramework
             Return DirectCast(MemberwiseClone(), SimVarBase)
         End Function
 
+        ''' <summary>Takes the value of another var of the same kind.</summary>
+        Friend Overridable Sub SetFrom(other As SimVarBase)
+            CopyValue(other.ValueAsObject, Common.en_Units.DEFAULT)
+        End Sub
+
+        ''' <summary>The value as text that ReadRaw reads back: quantities as internal values, invariant culture.</summary>
+        Friend Function WriteRaw() As String
+            Dim quantity = TryCast(Me, DoubleSimVar)
+            If quantity IsNot Nothing Then Return quantity.InternalValue.ToString("R", CultureInfo.InvariantCulture)
+            Return Convert.ToString(ValueAsObject, CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>Sets the value from WriteRaw's text.</summary>
+        Friend Sub ReadRaw(text As String)
+            Dim quantity = TryCast(Me, DoubleSimVar)
+            If quantity IsNot Nothing Then
+                quantity.InternalValue = Double.Parse(text, CultureInfo.InvariantCulture)
+            ElseIf TypeOf ValueAsObject Is Integer Then
+                CopyValue(Integer.Parse(text, CultureInfo.InvariantCulture), Common.en_Units.DEFAULT)
+            Else
+                CopyValue(text, Common.en_Units.DEFAULT)
+            End If
+        End Sub
+
         Protected Sub NotifyOwner()
             If Owner IsNot Nothing Then Owner.OnPropertyChanged(PropertyName)
         End Sub
@@ -101,6 +126,12 @@ Namespace FlarenetFramework
             Dim result As T
             If Not TryConvert(value, result) Then Throw New Exceptions.DataInvalidException(InvalidValueMessage(value))
             Me.Value = result
+        End Sub
+
+        ''' <summary>Takes the stored (internal) value as it is.</summary>
+        Friend Overrides Sub SetFrom(other As SimVarBase)
+            m_Value = DirectCast(other, SimVarBase(Of T)).m_Value
+            NotifyOwner()
         End Sub
 
         Protected Overrides Function CheckValue(value As Object) As String

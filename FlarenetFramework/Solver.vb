@@ -200,6 +200,13 @@ Namespace FlarenetFramework
             End Get
         End Property
 
+        ''' <summary>The case's messages: level (2 = warning), category and text, in the order given.</summary>
+        Public ReadOnly Property Messages As New List(Of Tuple(Of Integer, String, String))
+
+        Public Sub AddMessage(level As Integer, category As String, text As String)
+            Messages.Add(Tuple.Create(level, category, text))
+        End Sub
+
         ''' <summary>A coupled rule: the first of two numbers must be below the second.</summary>
         Friend Shared Function OrderedRule(message As String) As Func(Of Object(), String())
             Return Function(v)

@@ -4,7 +4,7 @@ Namespace FlarenetFramework
     ''' A source of flow into the network (relief or control valve): its outlet, inlet piping,
     ''' methods and dynamic boundary. Its data in a scenario is Scenario.GetSourceData(UID).
     ''' </summary>
-    Partial Public Class SourceBase
+    Public Class SourceBase
         Inherits UnitOperationBase
 
         ''' <summary>The most inlet segments a source may have.</summary>

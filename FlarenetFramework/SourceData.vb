@@ -182,15 +182,8 @@ Namespace FlarenetFramework
             Return If(mass > rated, FnetResources.ResourcesMessage.Message_RatedFlow_Violation, String.Empty)
         End Function
 
-    End Class
-
-    Partial Public Class Scenario
-
-        ''' <summary>The data of each source of the case in this scenario, by the source's UID.</summary>
-        Friend ReadOnly Property SourceDataMap As New Dictionary(Of Guid, SourceData)
-
-        Public Function GetSourceData(uid As Guid) As SourceData
-            Return SourceDataMap(uid)
+        Public Shared Function PropertyDisplayNameDictionaryOne() As IDictionary(Of String, String)
+            Return DisplayNames(NameOf(SourceData))
         End Function
 
     End Class
