@@ -36,7 +36,7 @@ Namespace FlarenetFramework.NetworkSolver
         ''' <summary>ρ = P·M/(Z·R·T), kg/m3; 0 when an input is missing.</summary>
         Private Shared Function Density(data As SourceData) As Double
             Dim p = data.InletPressure.InternalValue, m = data.Composition.MolWt, z = data.Compressibility.InternalValue
-            Dim t = If(data.Tempincalc.InternalValue <> EmptyValue, data.Tempincalc.InternalValue, data.InletTemperature.InternalValue)
+            Dim t = data.CurrentInletTemperature()
             If p = EmptyValue OrElse t = EmptyValue OrElse m <= 0 OrElse z <= 0 Then Return 0
             Return p * 1000 * m / (z * 8314.46 * (t + 273.15))
         End Function

@@ -22,7 +22,7 @@ Namespace FlarenetFramework
         ''' </summary>
         Public Sub UpdateRatedFlow()
             Dim data = SrcData
-            Dim t = If(data.Tempincalc.InternalValue <> EmptyValue, data.Tempincalc.InternalValue, data.InletTemperature.InternalValue)
+            Dim t = data.CurrentInletTemperature()
             Dim k = data.CpCv.InternalValue, z = data.Compressibility.InternalValue, m = data.Composition.MolWt
             Dim area = OrificeAreaPerValve.InternalValue, p1 = data.InletPressure.InternalValue
             If t = EmptyValue OrElse area = EmptyValue OrElse p1 = EmptyValue OrElse m <= 0 OrElse k <= 1 OrElse z <= 0 Then

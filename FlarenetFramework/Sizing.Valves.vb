@@ -6,7 +6,7 @@ Namespace FlarenetFramework
         ''' <summary>The outlet temperature of the source in the current scenario: isenthalpic let-down of an ideal gas keeps the inlet temperature.</summary>
         Public Sub UpdateSrcDownstreamTemp(uo As UnitOperationBase, flag1 As Boolean, flag2 As Boolean)
             Dim data = DirectCast(uo, SourceBase).SrcData
-            data.OutletTemperature.InternalValue = If(data.Tempincalc.InternalValue <> EmptyValue, data.Tempincalc.InternalValue, data.InletTemperature.InternalValue)
+            data.OutletTemperature.InternalValue = data.CurrentInletTemperature()
         End Sub
 
         ''' <summary>The relieving pressure (bar) of a set pressure (bar), valve count and contingency.</summary>

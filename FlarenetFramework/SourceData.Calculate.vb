@@ -14,13 +14,18 @@ Namespace FlarenetFramework
             Dim mw = Composition.MolWt
             MolarFlow.InternalValue = If(mw > 0 AndAlso MassFlow.InternalValue <> EmptyValue, MassFlow.InternalValue / mw, EmptyValue)
             InletPresTotalCalc.InternalValue = InletPressure.InternalValue
+            Tempincalc.InternalValue = CurrentInletTemperature()
+        End Sub
+
+        ''' <summary>The inlet temperature (C) of the data as they stand now; no value without one.</summary>
+        Friend Function CurrentInletTemperature() As Double
             Dim t = InletTemperature.InternalValue
             If InletTempSpecType.Value = en_InletTempSpec.Superheat AndAlso t <> EmptyValue Then
                 Dim dew = DewPoint()
                 t = If(dew = EmptyValue, EmptyValue, dew + t)
             End If
-            Tempincalc.InternalValue = t
-        End Sub
+            Return t
+        End Function
 
         ''' <summary>The estimated dew point (C) at the inlet pressure; no value without it or without boiling points.</summary>
         Private Function DewPoint() As Double

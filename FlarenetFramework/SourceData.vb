@@ -117,13 +117,13 @@ Namespace FlarenetFramework
             End Set
         End Property
 
-        ''' <summary>The composition's mol wt; setting it fits the composition to it (in its fluid type).</summary>
+        ''' <summary>The composition's mol wt; on the mol-wt basis, setting it fits the composition to it (in its fluid type).</summary>
         Public Property MolWt As Double
             Get
                 Return m_Composition.MolWt
             End Get
             Set(value As Double)
-                m_Composition.CompositionFromMolWt(value, m_Composition.FluidType, False, True)
+                If m_Composition.Basis.Value = en_Basis.MolecularWeight Then m_Composition.CompositionFromMolWt(value, m_Composition.FluidType, False, True)
             End Set
         End Property
 

@@ -262,14 +262,17 @@ Partial Public Class ControlValveEditor
 
         Dim uo As ControlValve = CType(Me.m_UnitOperationObject, ControlValve)
         ' The basis box text is parsed case-insensitively and pushed into the model before the
-        ' composition grid is built. A value that is not an en_Basis name throws.
-        uo.SrcData.Composition.Basis.Value = CType([Enum].Parse(GetType(Common.en_Basis), CStr(Me.FlarenetEditBoxBasis.Value), True), Common.en_Basis)
+        ' composition grid is built. The composition grid is a single-valve part: in multiple
+        ' edit the box holds "*" and none of this runs.
+        If Not IsMultipleEdit Then
+            uo.SrcData.Composition.Basis.Value = CType([Enum].Parse(GetType(Common.en_Basis), CStr(Me.FlarenetEditBoxBasis.Value), True), Common.en_Basis)
 
-        Me.InitialComposition()
-        If uo.SrcData.Composition.Basis.Value = Common.en_Basis.Mole Then
-            EnableControls(False)
-        Else
-            EnableControls(True)
+            Me.InitialComposition()
+            If uo.SrcData.Composition.Basis.Value = Common.en_Basis.Mole Then
+                EnableControls(False)
+            Else
+                EnableControls(True)
+            End If
         End If
 
         ' The material and yes/no styles must exist before BuildPipingGrid, because
@@ -285,7 +288,8 @@ Partial Public Class ControlValveEditor
         pipeGrid.DataContext = Me
 
 
-        BuildPipingGrid()
+        ' The inlet pipes are a single-valve part too.
+        If Not IsMultipleEdit Then BuildPipingGrid()
         ' The handledEventsToo argument is True, so selection changes reach this handler even
         ' after the combo editor has marked the event handled.
         pipeGrid.AddHandler(XamComboEditor.SelectedItemChangedEvent, New RoutedEventHandler(AddressOf OnSelectedItemChanged), True)
@@ -901,6 +905,7 @@ Partial Public Class ControlValveEditor
     End Sub
 
     Private Sub FlarenetEditBoxInletPressure_textchanged(ByVal sender As Object, ByVal e As EventArgs) Handles FlarenetEditBoxInletPressure.ValueChanged
+        If IsMultipleEdit Then Return
         ' While back pressure is calculated (Auto off), every inlet pressure change recomputes it.
         If Not Me.FlarenetEditBoxAllowableBackpressureAuto.Value Then
             RefreshAllowableBackpressure()
@@ -1069,6 +1074,7 @@ Partial Public Class ControlValveEditor
     End Sub
 
     Private Sub FlarenetEditBoxAllowableBackpressure_ValueChanged(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
+        If IsMultipleEdit Then Return
         ' Any value change puts the status back to match the Auto flag.
         If Not Me.FlarenetEditBoxAllowableBackpressureAuto.Value Then
             Me.FlarenetEditBoxAllowableBackpressure.ValueStatus = EditBoxValueStatus.ReadOnlyCalculatedValue

@@ -406,6 +406,7 @@ Partial Public Class ReliefValveEditor
         FlarenetEditBoxInletTempSpec.ValueChanged, FlarenetEditBoxMABP.ValueChanged, FlarenetEditBoxInletTempSpecType.ValueChanged, FlarenetEditBoxValveCount.ValueChanged, FlarenetEditBoxOrificeAreaPerValve.ValueChanged,
         FlarenetEditBoxValveType.ValueChanged, FlarenetEditBoxVLEMethod.ValueChanged, FlarenetEditBoxCalculationCode.ValueChanged, FlarenetEditBoxBackPressure.ValueChanged, FlarenetEditBoxVaporkd.ValueChanged,
         FlarenetEditBoxMultiPhaseKd.ValueChanged, FlarenetEditBoxLiquidKd.ValueChanged, FlarenetEditBoxKb.ValueChanged
+        If IsMultipleEdit Then Return
         Dim sndBox As FlarenetEditBox
         sndBox = CType(CType(e, System.Windows.RoutedEventArgs).Source, FlarenetEditBox)
 
@@ -501,6 +502,7 @@ Partial Public Class ReliefValveEditor
     End Sub
 
     Private Sub RatingMethodChange(sender As Object, e As EventArgs) Handles FlarenetEditBoxSizingMethod.ValueChanged
+        If IsMultipleEdit Then Return
         Dim msg As String = Nothing
         Dim msgToConsole As String = ValidateData(m_UnitOperationObject, GetAllEditBoxes)
         ' Nothing is changed or saved while any box fails validation.

@@ -121,6 +121,7 @@ Partial Public Class ReliefValveEditor
     End Sub
 
     Private Sub MABPDependencyChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles FlarenetEditBoxMAWP.LostFocus, FlarenetEditBoxOutletTemperature.LostFocus, FlarenetEditBoxValveCount.LostFocus, FlarenetEditBoxValveType.ValueChanged
+        If IsMultipleEdit Then Return
         ' The recalculation runs only while the MABPAuto box is unchecked. In that state MABPAuto
         ' makes the MABP box read-only and calculated.
         If Not FlarenetEditBoxMABPAuto.Value Then
@@ -252,6 +253,7 @@ Partial Public Class ReliefValveEditor
 #Region "Relieving Pressure"
 
     Private Sub RelievingPressureDependencyChange(ByVal sender As Object, ByVal e As System.EventArgs) Handles FlarenetEditBoxMAWP.LostFocus, FlarenetEditBoxMAWP.KeyUp, FlarenetEditBoxContingency.ValueChanged, FlarenetEditBoxValveCount.LostFocus
+        If IsMultipleEdit Then Return
         ' For key presses in the MAWP box only Enter is acted on, so the pressure is not
         ' recomputed on every keystroke. Any other key, or Enter while the auto box is checked,
         ' returns here.
@@ -420,6 +422,7 @@ Partial Public Class ReliefValveEditor
 #Region "General"
 
     Private Sub FlarenetEditBoxRuptureDisk_ValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles FlarenetEditBoxRuptureDisk.ValueChanged
+        If IsMultipleEdit Then Return
         RefreshRatedFlow()
     End Sub
 
@@ -493,6 +496,7 @@ Partial Public Class ReliefValveEditor
     End Sub
 
     Private Sub FlarenetEditBoxRelievingPressure_ValueChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        If IsMultipleEdit Then Return
         ' This keeps the status in step with the auto box, using the same mapping as
         ' RelievingPressureAuto.
         If Not FlarenetEditBoxRelievingPressureAuto.Value Then
@@ -503,6 +507,7 @@ Partial Public Class ReliefValveEditor
     End Sub
 
     Private Sub FlarenetEditBoxMABP_ValueChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        If IsMultipleEdit Then Return
         If Not FlarenetEditBoxMABPAuto.Value Then
             FlarenetEditBoxMABP.ValueStatus = EditBoxValueStatus.ReadOnlyCalculatedValue
         Else
@@ -523,6 +528,7 @@ Partial Public Class ReliefValveEditor
     End Sub
 
     Private Sub FlarenetEditBoxRatedFlow_ValueChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        If IsMultipleEdit Then Return
         If Not FlarenetEditBoxRatedFlowAuto.Value Then
             FlarenetEditBoxRatedFlow.ValueStatus = EditBoxValueStatus.ReadOnlyCalculatedValue
         Else
@@ -544,6 +550,7 @@ Partial Public Class ReliefValveEditor
     End Sub
 
     Private Sub FlarenetEditBoxCalculationCode_ValueChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
+        If IsMultipleEdit Then Return
         If sender Is FlarenetEditBoxCalculationCode Then
             RefreshRestrictedLiftCheckBox()
             Dim aReliefValve As ReliefValve = CType(m_UnitOperationObject, ReliefValve)
@@ -562,6 +569,7 @@ Partial Public Class ReliefValveEditor
         End If
     End Sub
     Private Sub FlarenetEditBoxRestrictedLiftCheck_ValueChanged(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles FlarenetEditBoxRestrictedLiftCheck.ValueChanged
+        If IsMultipleEdit Then Return
         If sender Is FlarenetEditBoxRestrictedLiftCheck Then
             RefreshRestrictedLiftFracEditBoxState()
             ' Rated flow is recalculated only while its auto box is unchecked.
@@ -572,6 +580,7 @@ Partial Public Class ReliefValveEditor
     End Sub
 
     Private Sub FlarenetEditBoxRestrictedLiftFrac_LostFocus(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles FlarenetEditBoxRestrictedLiftFrac.LostFocus
+        If IsMultipleEdit Then Return
         If Not FlarenetEditBoxRatedFlowAuto.Value Then
             RefreshRatedFlow()
         End If

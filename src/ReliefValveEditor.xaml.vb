@@ -106,7 +106,7 @@ Partial Public Class ReliefValveEditor : Inherits FormEditorBase : Implements Sy
         ' All of that setup therefore happens with dirty tracking disabled.
         FlarenetApplication.Instance.CurrentCase.ScenManager.DisableDirty()
         InitializeComponent()
-        InitializeEditBoxState()
+        If Not IsMultipleEdit Then InitializeEditBoxState()
 
         ''clone 
         Me.mReliefValve = CType(m_UnitOperationObject, ReliefValve)
@@ -121,13 +121,16 @@ Partial Public Class ReliefValveEditor : Inherits FormEditorBase : Implements Sy
         ' CopyClonedInletPipes.
         Me.mReliefValve.CloneInletPipes()
         Me.cloneDynamicBoundary = CType(Me.mReliefValve.DynamicBoundary.Clone, DynamicSourceBoundaryCondition)
-        RefreshReliefCondition()
-        RefreshRestrictedLiftCheckBox()
-        RefreshRestrictedLiftFracEditBoxState()
-        ' A False Auto flag means the rated flow is a calculated field, so it is recalculated when
-        ' the dialog opens.
-        If Not FlarenetEditBoxRatedFlowAuto.Value Then
-            RefreshRatedFlow()
+        ' In multiple edit the boxes hold "*": the single-valve refreshes below are skipped.
+        If Not IsMultipleEdit Then
+            RefreshReliefCondition()
+            RefreshRestrictedLiftCheckBox()
+            RefreshRestrictedLiftFracEditBoxState()
+            ' A False Auto flag means the rated flow is a calculated field, so it is recalculated when
+            ' the dialog opens.
+            If Not FlarenetEditBoxRatedFlowAuto.Value Then
+                RefreshRatedFlow()
+            End If
         End If
         InitialSummaryGrid()
     End Sub
@@ -200,16 +203,18 @@ Partial Public Class ReliefValveEditor : Inherits FormEditorBase : Implements Sy
         Next
 
         Dim valve As ReliefValve = CType(m_UnitOperationObject, ReliefValve)
-        ' The box text is parsed case-insensitively into en_Basis. Enum.Parse throws if the text
-        ' is not a member name. The basis is written to the valve before InitialComposition so
-        ' that the composition is built on it.
-        valve.SrcData.Composition.Basis.Value = CInt([Enum].Parse(GetType(Common.en_Basis), FlarenetEditBoxBasis.Value, True))
-        InitialComposition()
-        ' With a Mole basis, EnableControls receives False.
-        If valve.SrcData.Composition.Basis.Value = Common.en_Basis.Mole Then
-            EnableControls(False)
-        Else
-            EnableControls(True)
+        ' The box text is parsed case-insensitively into en_Basis. The basis is written to the
+        ' valve before InitialComposition so that the composition is built on it. The composition
+        ' grid is a single-valve part: in multiple edit the box holds "*" and none of this runs.
+        If Not IsMultipleEdit Then
+            valve.SrcData.Composition.Basis.Value = CInt([Enum].Parse(GetType(Common.en_Basis), FlarenetEditBoxBasis.Value, True))
+            InitialComposition()
+            ' With a Mole basis, EnableControls receives False.
+            If valve.SrcData.Composition.Basis.Value = Common.en_Basis.Mole Then
+                EnableControls(False)
+            Else
+                EnableControls(True)
+            End If
         End If
         IntializeComboBoxStylesForInlineSizing()
 
@@ -222,7 +227,8 @@ Partial Public Class ReliefValveEditor : Inherits FormEditorBase : Implements Sy
         Me.pipeGrid.DataContext = Me
         ' BuildPipingGrid runs after DataContext is set, so the grid's bindings resolve against
         ' this dialog.
-        BuildPipingGrid()
+        ' The inlet pipes are a single-valve part too.
+        If Not IsMultipleEdit Then BuildPipingGrid()
         ' Passing True means the handler also receives selection changes that an inner combo
         ' editor has already marked as handled.
         Me.pipeGrid.AddHandler(XamComboEditor.SelectedItemChangedEvent, New RoutedEventHandler(AddressOf OnSelectedItemChanged), True)

@@ -116,6 +116,22 @@ Public Class ValveModelTests
         Assert.Equal("", rv.Validate("SrcData.RatedFlow", 95.0, 0))
     End Sub
 
+    <Fact>
+    Public Sub MolWtSaved_RefitsTheCompositionOnTheMolWtBasisOnly()
+        Dim ethane As New Component(False, "Ethane")
+        ethane.MolWt.InternalValue = 30
+        m_Case.CompManager.Add(ethane)
+        Dim data = Create(Of ControlValve)().SrcData
+        data.Composition.Fraction(0) = 0.5
+        data.Composition.Fraction(1) = 0.5
+        data.SetPropertyValue("MolWt", "30")
+        Assert.Equal({0.5, 0.5, 0}, {data.Composition.Fraction(0), data.Composition.Fraction(1), data.Composition.Fraction(2)})
+
+        data.Composition.Basis.Value = en_Basis.MolecularWeight
+        data.SetPropertyValue("MolWt", "30")
+        Assert.Equal(1, data.Composition.Fraction(2), 9)
+    End Sub
+
     ' --- Inlet segments ---
 
     <Fact>
