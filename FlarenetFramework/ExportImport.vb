@@ -235,7 +235,7 @@ Namespace FlarenetFramework
 
         Friend Overrides ReadOnly Property AttributeNames As String()
             Get
-                Return {"export", "contains", "itemGroupTag", "itemTag", "dataInCells", "dataStartAt", "rowsPerItem"}
+                Return {"export", "contains", "itemGroupTag", "ItemTag", "dataInCells", "dataStartAt", "RowsPerItem"}
             End Get
         End Property
 

@@ -61,7 +61,7 @@ Namespace FlarenetFramework
                     scenario = cells(1)
                     blocks.Add(New List(Of ReportTable))
                 ElseIf lines(i).Trim().Length > 0 AndAlso lines(i).StartsWith("  ") AndAlso i + 4 < lines.Length AndAlso lines(i + 1).Trim().Length = 0 AndAlso lines(i + 2).Trim().Length > 0 Then
-                    Dim table As New ReportTable(lines(i).Trim(), lines(i + 2), lines(i + 4))
+                    Dim table As New ReportTable(lines(i).Trim(), lines(i + 2), lines(i + 3), lines(i + 4))
                     i += 5
                     While i < lines.Length AndAlso lines(i).Trim().Length > 0
                         table.AddRow(lines(i))
@@ -88,7 +88,7 @@ Namespace FlarenetFramework
             Private ReadOnly m_Starts As List(Of Integer)
             Private ReadOnly m_Delimited As Boolean
 
-            Public Sub New(title As String, header As String, units As String)
+            Public Sub New(title As String, header As String, continuation As String, units As String)
                 Me.Title = title
                 m_Delimited = SplitDelimited(header).Length > 1
                 If m_Delimited Then
@@ -98,6 +98,8 @@ Namespace FlarenetFramework
                     m_Starts = Enumerable.Range(0, header.Length).Where(Function(p) header(p) <> " "c AndAlso (p = 0 OrElse (p >= 2 AndAlso header.Substring(p - 2, 2) = "  "))).ToList()
                     Headers = Cells(header)
                 End If
+                Dim more = If(m_Delimited, SplitDelimited(continuation), Cells(continuation))
+                Headers = Headers.Select(Function(h, k) (h & " " & If(k < more.Length, more(k), String.Empty)).Trim()).ToArray()
                 Me.Units = If(m_Delimited, SplitDelimited(units), Cells(units)).Select(Function(u) u.Trim("("c, ")"c)).ToArray()
             End Sub
 
