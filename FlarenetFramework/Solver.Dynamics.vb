@@ -7,6 +7,7 @@ Namespace FlarenetFramework
         Public Sub ResetDynamics()
             Dynamic.Integrator.CurrentTime.InternalValue = 0
             For Each logger In Dynamic.ListDataLoggerObjects
+                logger.TimeArray.Clear()
                 For Each history In logger.VariableHistoryList
                     history.Histrory.Clear()
                 Next
