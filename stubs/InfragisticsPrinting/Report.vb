@@ -25,6 +25,7 @@ Namespace Infragistics.Documents.Reports.Report
                 For Each section As Section.ReportSection In m_Sections
                     section.Render(document)
                 Next
+                If document.PageCount = 0 Then document.AddPage()
                 document.Save(fileName)
             End Using
         End Sub
