@@ -1,7 +1,7 @@
 ' STAND-IN: physical-property estimation of a hypothetical component (Component.EstimateUnknown), by textbook
 ' petroleum-fraction correlations: Riazi-Daubert (1980) for mol wt, boiling point, density and critical data,
-' Edmister for the acentric factor, Soave for the SRK m factor, Fallon-Watson for the ideal-gas heat capacity
-' and Eyring's rule for the liquid viscosity.
+' Edmister for the acentric factor, Soave for the SRK m factor, Fallon-Watson for the ideal-gas heat capacity,
+' Eyring's rule for the liquid viscosity and the paraffin line of the net heat of combustion in mol wt.
 Namespace FlarenetFramework
 
     Partial Public Class Component
@@ -22,6 +22,8 @@ Namespace FlarenetFramework
             If sg = 0 Then sg = (m / (0.000045673 * tb ^ 2.1962)) ^ (-1 / 1.0164)
             If m = EmptyValue Then m = 0.000045673 * tb ^ 2.1962 * sg ^ -1.0164
             Fill(MolWt, m)
+            ' Paraffin line of the net heat of combustion: ΔHc = 44 100·M + 100 000 kJ/kgmole.
+            Fill(HeatOfCombustion, 44100 * m + 100000)
             Fill(NBP, tb / 1.8 - 273.15)
             Fill(StdLiquidDensity, sg * 999.0)
             Fill(WatsonK, tb ^ (1 / 3) / sg)
