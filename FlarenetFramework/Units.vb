@@ -110,13 +110,41 @@ Namespace FlarenetFramework
 
         ''' <summary>The variable-format table: "Class:Variable=format,...;".</summary>
         Private Const FormatTable As String =
+            "Component:MolWt=f2,NBP=f2,StdLiquidDensity=f2,HeatOfCombustion=f2,WatsonK=f2,Pc=f2,Tc=f2,Vc=f2," &
+            "CharacteristicVolume=f2,AcentricFactor=f2,SRK=f2,EnthalpyA=f2,EnthalpyB=f2,EnthalpyC=f2,EnthalpyD=f2,EnthalpyE=f2," &
+            "EnthalpyF=f2,Entropy=f2,ViscosityA=f2,ViscosityB=f2;" &
             "Composition:Fraction=f4,MolWt=f2;" &
+            "ControlValve:FlangeDiameter=f2,CustomAIVAttenuation=f2,CompressibleTransition=f2;" &
+            "DpCurve:MolWt=f2;" &
             "DpCurvePt:MassFlow=f1,MolWt=f2,PresDrop=f3;" &
             "DynamicSourceCurvePoints:Time=f1;" &
             "DynamicTankModel:MetalConductivity=f3,MetalDensity=f1,MetalSpecificHeat=f3,MetalThk=f2," &
             "InsulationConductivity=f4,InsulationDensity=f1,InsulationSpecificHeat=f3,InsulationThk=f2," &
             "VapLiqC=f4,VapLiqm=f3,VapWallC=f4,VapWallm=f3,LiqWallC=f4,LiqWallm=f3,AirWallC=f4,AirWallm=f3;" &
-            "Pipe:FittingsLossOffset=f3,FittingsLossMultiply=f4,InternalDiameter=f2,WallThickness=f2,Roughness=f4"
+            "Fitting:KOffset=f2,KMultipler=f2;" &
+            "FlareTip:Diameter=f2,FittingLossCoefficient=f2,FittingLossCoefficientBasis=f2,CurveRefTemp=f2,PressureCorrectionFactor=f2,NetHeatingValue=f2;" &
+            "FlowBleed:OfftakeMultiplier=f2,OfftakeOffset=f2,OfftakeMinimum=f2,OfftakeMaximum=f2,PressureDrop=f2,CustomAIVAttenuation=f2;" &
+            "HorizontalSeparator:CustomAIVAttenuation=f2,CompressibleTransition=f2,Diameter=f2,Vsettling=f2,MaxDropletDiameter=f2,LiquidLevel=f2,DesignDiameter=f2,DesignDropletDiameter=f2," &
+            "MaxVelocity=f2,DesignLength=f2,Length=f2,SeparationPathLength=f2,InitialLiqLevel=f2,HoldupTime=f2,PumpoutRate=f2;" &
+            "OrificePlate:CustomAIVAttenuation=f2,CompressibleTransition=f2,Diameter=f2,UpstreamDiameterRatio=f2,DownstreamDiameterRatio=f2;" &
+            "Pipe:FittingsLossOffset=f3,FittingsLossMultiply=f4,InternalDiameter=f2,WallThickness=f2,Roughness=f4," &
+            "Length=f2,ElevationChange=f2,ThermalConductivity=f2,AllowableMinTemperature=f2,AllowableMaxTemperature=f2,CustomAIVAttenuation=f2," &
+            "AIVBranchDiameter=f2,LengthMultiplier=f2,Temperature=f2,WindVelocity=f2,Emissivity=f2,Thickness=f2," &
+            "InsulationThermalConductivity=f2,OutletTemperatureSpecification=f2,Duty=f2,DampingFactor=f2;" &
+            "ReliefValve:FlangeDiameter=f2,CustomAIVAttenuation=f2,CompressibleTransition=f2,MAWP=f2,OrificeAreaPerValve=f2,MechPres=f2," &
+            "MABP=f2,Vaporkd=f2,MultiPhaseKd=f2,Kb=f2,RestrictedLiftFrac=f2,IsentropicEfficiency=f2;" &
+            "Result:dP=f2,TotalPresDrop=f2,Noise=f2,FrictionFactor=f4,Reynolds=f2,EquivlengthForPipeSummary=f2,Duty=f2," &
+            "WallTemperature=f2,ExtTemperature=f2,HtcOverall=f2,HtcConvExternal=f2,HtcRadExt=f2,HtcInternal=f2,MassFlow=f2," &
+            "RatedFlow=f2,MolarFlow=f2,MolWt=f2,PresProp=f2,PresTotal=f2,Temperature=f2,Velocity=f2," &
+            "MachNo=f2,RhoV2=f2,Energy=f2,SPL=f2;" &
+            "Scenario:Pressure=f2;" &
+            "SourceData:InletPressure=f2,InletTemperature=f2,OutletTemperature=f2,MassFlow=f2,RatedFlow=f2,AllowableBackpressure=f2," &
+            "BackPressure=f2,LiquidCd=f2,CpCv=f2,Compressibility=f2,VapourFraction=f2,VapourMolWt=f2," &
+            "MolWt=f2,MolarFlow=f2,StaticPresDropForSummary=f2,TotalPresDropForSummary=f2,StaticPresDrop=f2,NonRecoverablePresDrop=f2," &
+            "InletPresTotalCalc=f2,Tempincalc=f2,InletVelocity=f2,PresCalc=f2,PresTotalCalc=f2,TempCalc=f2," &
+            "VelCalc=f2,MachNo=f2,RhoV2Calc=f2,SPLCalc=f2;" &
+            "Tee:CustomAIVAttenuation=f2,CompressibleTransition=f2,Theta=f2,Body=f2;" &
+            "VerticalSeparator:CustomAIVAttenuation=f2,CompressibleTransition=f2,Diameter=f2,Vsettling=f2,MaxDropletDiameter=f2,ResultDesignPropertyDiameter=f2"
 
         Private Const DefaultFormat As String = "f2"
 

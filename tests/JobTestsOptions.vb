@@ -135,4 +135,12 @@ Public Class JobTestsOptions
         End Try
     End Sub
 
+    <Fact>
+    Public Sub VariableFormats_ListTheResultAndSourceVariables_FrictionFactorWithFourDecimals()
+        ' J127/J86: the table lists default-format variables too; the pipe's results show 0.0142, not 0.01.
+        Assert.Contains("PresProp", Result.PropertyDisplayNameDictionaryOne().Keys)
+        Assert.Contains("InletPressure", SourceData.PropertyDisplayNameDictionaryOne().Keys)
+        Assert.Equal(0.0142.ToString("f4"), New Result() With {.FrictionFactor = 0.0142}.GetPropertyValue("FrictionFactor", BaseObject.StageType.Calculated))
+    End Sub
+
 End Class
