@@ -644,7 +644,7 @@ Public Class PipeEditor
     ''' </summary>
     Private Sub ExecutedDeleteCommand(ByVal sender As Object, ByVal e As ExecutedRoutedEventArgs)
         Me.UltraListViewTo.BeginInit()
-        For Each fitting As FlarenetFramework.Fitting In Me.UltraListViewTo.SelectedItems
+        For Each fitting As FlarenetFramework.Fitting In Me.UltraListViewTo.SelectedItems.OfType(Of FlarenetFramework.Fitting)().ToList()
             Dim index As Integer = Me.UltraListViewTo.Items.IndexOf(fitting)
             Me.UltraListViewTo.Items.RemoveAt(index)
         Next
