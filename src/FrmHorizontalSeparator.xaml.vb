@@ -174,7 +174,7 @@ Public Class HorizontalSeparatorEditor
     End Sub
     Private Sub InitialBasis()
         Dim lst As New List(Of TextValuePair)
-        For Each v As Object In [Enum].GetValues(GetType(FlarenetFramework.Common.en_Basis))
+        For Each v As Object In [Enum].GetValues(GetType(FlarenetFramework.Common.en_Basis)).Cast(Of FlarenetFramework.Common.en_Basis)().Distinct()
             ' UNDEFINED is not offered as a basis choice.
             If Not v = FlarenetFramework.Common.en_Basis.UNDEFINED Then
                 lst.Add(New TextValuePair(FlarenetFramework.Common.EnumToString(v), v))

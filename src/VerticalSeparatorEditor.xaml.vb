@@ -110,7 +110,7 @@ Partial Public Class VerticalSeparatorEditor
     Private Sub InitialBasis()
         Dim lValues As List(Of TextValuePair) = New List(Of TextValuePair)
 
-        For Each currentBasisType As Object In [Enum].GetValues(GetType(Common.en_Basis))
+        For Each currentBasisType As Object In [Enum].GetValues(GetType(Common.en_Basis)).Cast(Of Common.en_Basis)().Distinct()
             ' Ignored is left out of the basis choices offered.
             If Not currentBasisType = Common.en_Basis.Ignored Then
                 lValues.Add(New TextValuePair(EnumToString(currentBasisType), currentBasisType))
