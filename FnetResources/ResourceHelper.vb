@@ -59,7 +59,8 @@ Public Class ResourceHelper
 
     ''' <summary>
     ''' Texts reached only by key: the Properties attached properties (ManageViewport, SaveViewport)
-    ''' and the calculation options page (FnetPublicResources).
+    ''' and the calculation options page (FnetPublicResources); the flowsheet label kinds
+    ''' (en_DisplayLabelType) and node type names, looked up by their enum or class names.
     ''' </summary>
     Private Shared Function KeyTexts() As Dictionary(Of String, String)
         Return New Dictionary(Of String, String) From {
@@ -94,7 +95,10 @@ Public Class ResourceHelper
             {"CpMinTemp", "Carbon steel minimum temperature"},
             {"CpMaxTemp", "Carbon steel maximum temperature"},
             {"SsMinTemp", "Stainless steel minimum temperature"},
-            {"SsMaxTemp", "Stainless steel maximum temperature"}}
+            {"SsMaxTemp", "Stainless steel maximum temperature"},
+            {"name", "Name"}, {"pressure", "Pressure"}, {"temperature", "Temperature"},
+            {"mass_flow", "Mass Flow"}, {"velocity", "Velocity"}, {"mach_no", "Mach Number"},
+            {"FlowBleed", "Flow Bleed"}, {"OrificePlate", "Orifice Plate"}}
     End Function
 
 End Class

@@ -10,6 +10,7 @@ Public Class LabelsAndViewsTests
         ' The unit kinds the editor offers: every display type but the placeholders and headers (same test as LabelsEditor).
         Dim kinds = Common.GetEnumItems(GetType(Common.en_DisplayLabelType)).Where(Function(f) f.Value <> Common.en_DisplayLabelType.empty_unit And f.Value <> Common.en_DisplayLabelType.none And f.Value <> Common.en_DisplayLabelType.precision_header And f.Value <> Common.en_DisplayLabelType.engineering_header And f.Value <> Common.en_DisplayLabelType.label_header And f.Value <> Common.en_DisplayLabelType.customer_header).Select(Function(f) f.Description).ToList()
         Assert.Equal(6, kinds.Count)
+        Assert.Contains("Mass Flow", kinds)
         Dim labels = New Preference().CustomerLabelList
         Assert.NotEmpty(labels)
         For Each label In labels

@@ -233,6 +233,7 @@ Public Class NodeModelTests
         Assert.Equal(prefix & " 2", t2.Name)
         Assert.Equal(New UnitOperationBase() {t1, t2}, m_App.GetUnitOps())
         Assert.True(m_Case.IsDirty)
+        Assert.Equal("Flow Bleed 1", Create(Of FlowBleed)().Name)
 
         Dim valve = Create(Of ControlValve)()
         For Each scen In m_App.GetScenarios()
