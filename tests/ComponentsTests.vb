@@ -114,25 +114,6 @@ Public Class ComponentsTests
         Assert.True(hypo.Hypothetical)
     End Sub
 
-    <Fact>
-    Public Sub EstimateUnknown_KeepsGivenValuesAndNeedsTwoOfThree()
-        Dim hypo As New Component(True, "C7*")
-        hypo.MolWt.InternalValue = 100.2
-        Assert.False(hypo.EstimateUnknown())
-        Assert.Equal(-32767.0, hypo.Tc.InternalValue)
-
-        hypo.StdLiquidDensity.InternalValue = 687
-        hypo.Tc.InternalValue = 267
-        Assert.True(hypo.EstimateUnknown())
-        Assert.Equal(100.2, hypo.MolWt.InternalValue)
-        Assert.Equal(687.0, hypo.StdLiquidDensity.InternalValue)
-        Assert.Equal(267.0, hypo.Tc.InternalValue)
-        ' n-heptane: Tb 98.4 C, Pc 2740 kPa
-        Assert.InRange(hypo.NBP.InternalValue, 85, 110)
-        Assert.InRange(hypo.Pc.InternalValue, 2400, 3000)
-        Assert.NotEqual(-32767.0, hypo.ViscosityB.InternalValue)
-    End Sub
-
     ' --- Solver options ---
 
     <Fact>

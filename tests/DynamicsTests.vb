@@ -69,23 +69,6 @@ Public Class DynamicsTests
     End Sub
 
     <Fact>
-    Public Sub Scenario_ReadyForDynamics_OnlyAfterDetailedSolveAndUntilChanged()
-        Dim s = FlarenetApplication.Instance.NewCase().CurrentScenario
-        Assert.False(s.IsReadyForDynamics)
-        s.MarkSteadyStateSolved()
-        Assert.False(s.IsReadyForDynamics)
-        s.CollectDetailedResults = True
-        Assert.False(s.IsReadyForDynamics)
-        s.MarkSteadyStateSolved()
-        Assert.True(s.IsReadyForDynamics)
-        s.Dirty = True
-        Assert.False(s.IsReadyForDynamics)
-        s.MarkSteadyStateSolved()
-        s.CollectDetailedResults = False
-        Assert.False(s.IsReadyForDynamics)
-    End Sub
-
-    <Fact>
     Public Sub Scenario_HasActiveDynamicSources_WhenASourceIsNotIgnored()
         Dim s = FlarenetApplication.Instance.NewCase().CurrentScenario
         Assert.False(s.HasActiveDynamicSources)

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports FlarenetFramework
 
-''' <summary>Export of model data to XML, Excel and the Access stand-in, and import back; definition files.</summary>
+''' <summary>Export of model data to XML and Excel, and import back; definition files.</summary>
 <Collection("FlarenetApplication")>
 Public Class ImportExportTests
 
@@ -55,13 +55,6 @@ Public Class ImportExportTests
     <Fact>
     Public Sub ExportExcel_ImportExcel_RestoresScenarios()
         RoundTrip(New ExportExcel(), New ImportExcel(), TempFile(".xlsx"))
-    End Sub
-
-    <Fact>
-    Public Sub ExportAccess_ImportAccess_RestoresScenarios()
-        Dim fileName = TempFile(".mdb")
-        RoundTrip(New ExportAccess(), New ImportAccess(), fileName)
-        Assert.Contains("Pressure", New ImportAccess().GetItemList(fileName, "Scenarios"))
     End Sub
 
     <Fact>

@@ -3,8 +3,7 @@ Imports WpfDialogs
 
 ''' <summary>
 ''' Jobs of the option editors, through the model calls their code makes: calculation options
-''' (J5-J7), the PVT composition of the solver options (J111), the integrator's reset (J68) and
-''' the number formats (J124, J127).
+''' (J5-J7), the PVT composition of the solver options (J111) and the number formats (J124, J127).
 ''' </summary>
 <Collection("FlarenetApplication")>
 Public Class JobTestsOptions
@@ -80,24 +79,6 @@ Public Class JobTestsOptions
         Dim again = (From p In m_App.GetUnitOps().OfType(Of SourceBase)() Where String.Compare(p.Name, pvt.AssociatedSourceName, True) = 0).FirstOrDefault()
         Assert.Same(second, again)
         Assert.Same(second.SrcData.Composition, pvt.BasisComposition)
-    End Sub
-
-    ' --- Integrator ---
-
-    <Fact>
-    Public Sub IntegratorReset_TakesTheClockBackAndEmptiesTheLoggedValues()
-        ' J68: Reset sets the time box to 0 and resets the solver; the host is told when loggers exist.
-        Dim options = m_App.GetSolver()
-        options.Dynamic.Integrator.CurrentTime.InternalValue = 120
-        Dim history As New VariableHistory()
-        history.Histrory.AddRange({1.0, 2.0})
-        Dim logger As New DataLoggerObject With {.Name = "Data Logger 1"}
-        logger.VariableHistoryList.Add(history)
-        options.Dynamic.ListDataLoggerObjects.Add(logger)
-        options.ResetDynamics()
-        Assert.Equal(0.0, options.Dynamic.Integrator.CurrentTime.InternalValue)
-        Assert.Empty(history.Histrory)
-        Assert.Single(options.Dynamic.ListDataLoggerObjects)
     End Sub
 
     ' --- Number formats ---

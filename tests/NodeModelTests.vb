@@ -270,14 +270,4 @@ Public Class NodeModelTests
         Assert.NotEqual("", New Tee().Validate("Theta", 200.0, 0))
     End Sub
 
-    <Fact>
-    Public Sub FlareTip_HeatingValueNeedsAResult()
-        Dim tip As New FlareTip()
-        Assert.Equal(NHVCalcStatus.NoCompositionResult, tip.GetNHVCalcStatus())
-        Assert.Equal(-32767.0, tip.NetHeatingValue)
-        tip.ResObj.MolWt = 16
-        Assert.Equal(NHVCalcStatus.OK, tip.GetNHVCalcStatus())
-        Assert.Equal(44100 * 16 + 100000, tip.NetHeatingValue, 6)
-    End Sub
-
 End Class

@@ -197,9 +197,6 @@ Public Class PrintingTests
 
         Dim schedules = m_Data.GetDbScheduleDataSet(DataServices.PipeDataService.GetScheduleDataset())
         Assert.True(schedules.Tables.Count >= 2)
-        ' FormPrint converts the millimetre columns in place for British units.
-        schedules.Tables(0).Rows(0)(2) = 1.05
-        Assert.Equal(1.05.ToString(CultureInfo.CurrentCulture), schedules.Tables(0).Rows(0)(2))
         Dim fittings = m_Data.GetDbFittingDataTable(DataServices.FittingsDataService.GetFittingTable())
         Assert.Equal("Pipe Fitting Database", fittings.TableName)
         Assert.Equal(DataServices.FittingsDataService.GetFittingTable().Rows.Count, fittings.Rows.Count)

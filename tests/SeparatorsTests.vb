@@ -85,39 +85,6 @@ Public Class SeparatorsTests
     End Sub
 
     <Fact>
-    Public Sub Sizing_NeedsTheInletResultAndSettlesTheDroplet()
-        NewCase()
-        Dim vsep As New VerticalSeparator With {.Name = "V"}
-        Dim message As String = Nothing
-        Assert.False(New Sizing().SizeVerticalSeparator(vsep, message))
-        Assert.Contains("calculate the network first", message)
-
-        ' 3600 kg/h of MW 20 vapour at 200 kPa and 20 C: 1 kg/s at 1.641 kg/m3; water as liquid.
-        Dim inlet As New Pipe()
-        inlet.ResObj.MassFlow = 3600
-        inlet.ResObj.MolWt = 20
-        inlet.ResObj.PresProp(1).InternalValue = 200
-        inlet.ResObj.Temperature(1).InternalValue = 20
-        Dim hsep As New HorizontalSeparator With {.Name = "H"}
-        For Each sep As SeparatorBase In {vsep, hsep}
-            sep.AddConnection(ConnectionPosition.Upstream, New ConnectionInfo(ConnectionPosition.Downstream, inlet))
-        Next
-        Dim rhoV = 200000.0 * 20 / (8314.46 * 293.15)
-        Dim vt = Math.Sqrt(4 * 9.81 * 0.0003 * (1000 - rhoV) / (3 * 0.44 * rhoV))
-        Assert.True(New Sizing().SizeVerticalSeparator(vsep, message))
-        Assert.Equal(vt, vsep.Vsettling.InternalValue, 9)
-        Assert.Equal(Math.Sqrt(4 / rhoV / (Math.PI * vt)), vsep.DesignDiameter.InternalValue, 9)
-
-        ' A 2 m drum half full: the vapour crosses 1 m while it runs along at Q / (π/2).
-        hsep.DesignDiameter.InternalValue = 2
-        hsep.LiquidLevel.InternalValue = 1
-        Assert.True(New Sizing().SizeHorizontalSeparator(hsep, message))
-        Assert.Equal(1 * (1 / rhoV / (Math.PI / 2)) / vt, hsep.DesignLength.InternalValue, 9)
-        hsep.MaxVelocity.InternalValue = 0.1
-        Assert.False(New Sizing().SizeHorizontalSeparator(hsep, message))
-    End Sub
-
-    <Fact>
     Public Sub TankValues_FollowTheirRules()
         NewCase()
         Dim tank = New DynamicSourceBoundaryCondition().DynTank

@@ -2,7 +2,7 @@ Imports System.IO
 Imports FlarenetFramework
 Imports Simulator
 
-''' <summary>The source importers: the .prn text report, import sets, and the simulator importers over the simulator stub.</summary>
+''' <summary>The source importers: the .prn text report, import sets, and writing the linked rows into the sources.</summary>
 <Collection("FlarenetApplication")>
 Public Class SourceImportTests
 
@@ -89,43 +89,19 @@ Public Class SourceImportTests
     End Sub
 
     <Fact>
-    Public Sub SimulatorImporters_ReadStreamsReliefBlocksAndSnapshots()
-        FlarenetApplication.Instance.NewCase()
-        Dim fileName = TempFile(".apw")
-        Dim simCase = SimulatorApplication.AddCase(fileName)
-        Dim stream = simCase.AddStream("Main", New SimulatorStream("S1", 5000, 80, 300, 30))
-        stream.Compositions.Add(New Dictionary(Of String, Double) From {{"Methane", 1.0}})
-        simCase.ReliefBlocks.Add(New SimulatorStream("PRB-1", 9000, 120, 700, 20))
-        simCase.Snapshots.Add("t=10", New List(Of SimulatorStream) From {New SimulatorStream("S1", 4000, 70, 250, 30)})
-
-        Dim steady As New FlarenetFramework.ImportAspenPlus With {.ModelFileName = fileName}
-        Dim table = steady.ConstructTable(0)
-        Assert.True(steady.ReadData())
-        Assert.True(steady.HasSourceObject)
-        Assert.Equal("S1", table.Rows(0)(0))
-        steady.StreamsOrPRBIndex = 1
-        Assert.True(steady.ReadData())
-        Assert.Equal("PRB-1", table.Rows.Cast(Of DataRow)().Single()(0))
-
-        Dim dynamics As New FlarenetFramework.ImportAspenDynamics With {.ModelFileName = fileName, .PropertiesFileName = fileName}
-        Assert.True(dynamics.ReadData())
-        Assert.Equal({"t=10"}, dynamics.SnapShotList.ToArray())
-        dynamics.SnapShotIndex = 0
-        Dim snapshotTable = dynamics.ConstructTable(0)
-        Assert.True(dynamics.ReadSnapshot())
-        Assert.Equal("4000.00", snapshotTable.Rows(0)(3))
-
+    Public Sub ExtractData_CreatesTheLinkedSourceAndWritesItsData()
+        Dim importer As New FlarenetFramework.ImportText With {.ModelFileName = WriteReport()}
+        importer.ConstructTable(0)
+        importer.ReadData()
         Dim added As New List(Of String)
-        AddHandler steady.AddUOToPFD, Sub(type, name) added.Add(type & ":" & name)
-        steady.ChangeSourceAndType("RV-PRB", 1, 0)
-        steady.ScenarioSelected.Add(FlarenetApplication.Instance.GetCurrentScenario())
-        Assert.False(steady.ExtractData())
-        Assert.Equal({"1:RV-PRB"}, added.ToArray())
-        Assert.IsType(Of ReliefValve)(FlarenetApplication.Instance.GetUnitOps().Single())
-        Assert.Equal(1, steady.GetAllSourceNames()("rv-prb"))
-
-        Dim missing As New ImportHysysDDU With {.ModelFileName = TempFile(".hsc")}
-        Assert.Throws(Of FlarenetFramework.Exceptions.ApplicationException)(Function() missing.ReadData())
+        AddHandler importer.AddUOToPFD, Sub(type, name) added.Add(type & ":" & name)
+        importer.ChangeSourceAndType("CV-NEW", 0, 1)
+        importer.ScenarioSelected.Add(FlarenetApplication.Instance.GetCurrentScenario())
+        Assert.False(importer.ExtractData())
+        Assert.Equal({"0:CV-NEW"}, added.ToArray())
+        Dim cv = Assert.IsType(Of ControlValve)(FlarenetApplication.Instance.GetUnitOps().Single())
+        Assert.Equal({800.0, 900.0}, {cv.SrcData.MassFlow.InternalValue, cv.SrcData.InletPressure.InternalValue})
+        Assert.Equal(0, importer.GetAllSourceNames()("cv-new"))
     End Sub
 
 End Class

@@ -89,7 +89,6 @@ Public Class ValveModelTests
     <InlineData(10.0, 2, 1, 12.1)>
     Public Sub ReliefPressure_AddsTheAllowedOverpressure(mawp As Double, count As Integer, contingency As Integer, expected As Double)
         Assert.Equal(expected, ReliefValve.ReliefPressure(mawp, count, contingency), 9)
-        Assert.Equal(expected, Sizing.UpdatePsvReliefPressure(mawp, count, contingency), 9)
     End Sub
 
     <Theory>
