@@ -111,28 +111,4 @@ Public Class ImportExportTests
         Assert.True(exporter.IsContained(child.GetXMLNode()))
     End Sub
 
-    <Fact>
-    Public Sub ImportText_ProgramsOwnSourceReport_ReadsFlowsPressuresAndTemperatures()
-        For Each printer As WpfDialogs.ITextPrinter In {New WpfDialogs.FixedLengthTextPrinter(20), New WpfDialogs.DelimitedTextPrinter(",")}
-            Dim c = FlarenetApplication.Instance.NewCase()
-            Dim source = DirectCast(FlarenetApplication.Instance.CreateNewUnitOperationObject(Nothing, GetType(ReliefValve), True, False), SourceBase)
-            source.Name = "PSV-1"
-            Dim data = c.GetScenarios()(0).GetSourceData(source.UID)
-            data.MassFlow.InternalValue = 5000
-            data.InletPressure.InternalValue = 800
-            data.OutletTemperature.InternalValue = 120
-            Dim fileName = TempFile(".prn")
-            Dim table = New RetrieveData().GetSourceDataTable(Nothing)
-            Using writer As New StreamWriter(fileName)
-                printer.WriteFileHeader(writer, table)
-                printer.WriteTableColumn(writer, table)
-                printer.WriteTableContent(writer, table)
-            End Using
-            Dim importer As New FlarenetFramework.ImportText With {.ModelFileName = fileName}
-            Dim links = importer.ConstructTable(0)
-            Assert.True(importer.ReadData())
-            Assert.Equal({"PSV-1", "5000.00", "120.00", "800.00"}, {0, 3, 4, 5}.Select(Function(k) CStr(links.Rows(0)(k))).ToArray())
-        Next
-    End Sub
-
 End Class

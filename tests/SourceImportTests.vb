@@ -33,10 +33,14 @@ Public Class SourceImportTests
         Column(fractions, "Methane", Nothing)
         Column(fractions, "Ethane", Nothing)
         fractions.Rows.Add("PSV-100", "0.75", "0.25")
+        Return Print(If(printer, New WpfDialogs.FixedLengthTextPrinter(20)), sources, fractions)
+    End Function
+
+    ''' <summary>The tables written to a .prn file by the printer, as the program's text export does.</summary>
+    Private Shared Function Print(printer As WpfDialogs.ITextPrinter, ParamArray tables As DataTable()) As String
         Dim fileName = TempFile(".prn")
         Using writer As New StreamWriter(fileName)
-            printer = If(printer, New WpfDialogs.FixedLengthTextPrinter(20))
-            For Each table In {sources, fractions}
+            For Each table In tables
                 printer.WriteFileHeader(writer, table)
                 printer.WriteTableColumn(writer, table)
                 printer.WriteTableContent(writer, table)
@@ -65,6 +69,23 @@ Public Class SourceImportTests
         Assert.True(importer.ReadData())
         Assert.Equal({"PSV-100", "CV-7"}, table.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToArray())
         Assert.Equal("900.00", table.Rows(1)(5))
+    End Sub
+
+    <Fact>
+    Public Sub ImportText_ProgramsOwnSourceReport_ReadsFlowsPressuresAndTemperatures()
+        For Each printer As WpfDialogs.ITextPrinter In {New WpfDialogs.FixedLengthTextPrinter(20), New WpfDialogs.DelimitedTextPrinter(",")}
+            Dim c = FlarenetApplication.Instance.NewCase()
+            Dim source = DirectCast(FlarenetApplication.Instance.CreateNewUnitOperationObject(Nothing, GetType(ReliefValve), True, False), SourceBase)
+            source.Name = "PSV-1"
+            Dim data = c.GetScenarios()(0).GetSourceData(source.UID)
+            data.MassFlow.InternalValue = 5000
+            data.InletPressure.InternalValue = 800
+            data.OutletTemperature.InternalValue = 120
+            Dim importer As New FlarenetFramework.ImportText With {.ModelFileName = Print(printer, New RetrieveData().GetSourceDataTable(Nothing))}
+            Dim links = importer.ConstructTable(0)
+            Assert.True(importer.ReadData())
+            Assert.Equal({"PSV-1", "5000.00", "120.00", "800.00"}, {0, 3, 4, 5}.Select(Function(k) CStr(links.Rows(0)(k))).ToArray())
+        Next
     End Sub
 
     <Fact>
