@@ -197,7 +197,11 @@ Namespace FlarenetFramework
             Return errors
         End Function
 
-        ''' <summary>Sets mass flow, inlet pressure and temperature of the source data from the row; True when a value was refused.</summary>
+        ''' <summary>
+        ''' Sets mass flow, inlet pressure and temperature of the source data from the row, then its
+        ''' fractions, or, for a row with a mol wt and no fractions, its mol wt on the mol-wt basis;
+        ''' True when a value was refused.
+        ''' </summary>
         Friend Function WriteSourceData(data As SourceData, row As ImportedSource) As Boolean
             Dim errors = False
             For Each pair In {Tuple.Create("MassFlow", row.MassFlow), Tuple.Create("InletPressure", row.Pressure), Tuple.Create("InletTemperature", row.Temperature)}
@@ -205,6 +209,10 @@ Namespace FlarenetFramework
                 If var Is Nothing OrElse pair.Item2 = EmptyValue Then Continue For
                 errors = Not String.IsNullOrEmpty(ExportKind.SetValueText(var, pair.Item2.ToString("R", Globalization.CultureInfo.InvariantCulture))) OrElse errors
             Next
+            If row.Components.Count = 0 AndAlso row.MolWt <> EmptyValue Then
+                data.Composition.Basis.Value = Common.en_Basis.MolecularWeight
+                data.MolWt = row.MolWt
+            End If
             Return WriteComposition(data, row) OrElse errors
         End Function
 

@@ -125,4 +125,23 @@ Public Class SourceImportTests
         Assert.Equal(0, importer.GetAllSourceNames()("cv-new"))
     End Sub
 
+    <Fact>
+    Public Sub ExtractData_RowWithMolWtOnly_SetsTheSourceMolWt_RowWithFractionsKeepsThem()
+        Dim importer As New FlarenetFramework.ImportText With {.ModelFileName = WriteReport()}
+        For Each pair In {("Methane", 16.0), ("Ethane", 30.0), ("Propane", 50.0)}
+            Dim comp As New Component(False, pair.Item1)
+            comp.MolWt.InternalValue = pair.Item2
+            FlarenetApplication.Instance.CurrentCase.CompManager.Add(comp)
+        Next
+        importer.ConstructTable(0)
+        importer.ReadData()
+        importer.ChangeSourceAndType("PSV-NEW", 1, 0)
+        importer.ChangeSourceAndType("CV-NEW", 0, 1)
+        importer.ScenarioSelected.Add(FlarenetApplication.Instance.GetCurrentScenario())
+        Assert.False(importer.ExtractData())
+        Dim sources = FlarenetApplication.Instance.GetUnitOps().OfType(Of SourceBase)().ToDictionary(Function(s) s.Name)
+        Assert.Equal(44.1, sources("CV-NEW").SrcData.MolWt, 6)
+        Assert.Equal({0.75, 0.25, 0}, sources("PSV-NEW").SrcData.Composition.FractionArray)
+    End Sub
+
 End Class
