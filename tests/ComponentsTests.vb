@@ -7,17 +7,6 @@ Imports FlarenetFramework
 <Collection("FlarenetApplication")>
 Public Class ComponentsTests
 
-    ''' <summary>A new case with methane (16), ethane (30) and propane (44), all paraffins.</summary>
-    Private Function NewCase() As FlarenetCase
-        Dim c = FlarenetApplication.Instance.NewCase()
-        For Each pair In {("Methane", 16.0), ("Ethane", 30.0), ("Propane", 44.0)}
-            Dim comp As New Component(False, pair.Item1) With {.Type = "Paraffin"}
-            comp.MolWt.InternalValue = pair.Item2
-            c.CompManager.Add(comp)
-        Next
-        Return c
-    End Function
-
     Private Function NewComposition(c As FlarenetCase, basis As Common.en_Basis, ParamArray fractions As Double()) As Composition
         Dim comp As New Composition()
         comp.Basis.Value = basis
@@ -31,7 +20,7 @@ Public Class ComponentsTests
 
     <Fact>
     Public Sub Basis_ConvertsMoleAndMassBothWays()
-        Dim c = NewCase()
+        Dim c = NewCaseWithParaffins()
         Dim comp = NewComposition(c, Common.en_Basis.MoleFraction, 0.5, 0, 0.5)
         Assert.Equal(30, comp.MolWt, 9)
         comp.Basis.Value = Common.en_Basis.Mass
@@ -44,7 +33,7 @@ Public Class ComponentsTests
 
     <Fact>
     Public Sub CompositionFromMolWt_MixesTheBracketingComponents()
-        Dim c = NewCase()
+        Dim c = NewCaseWithParaffins()
         Dim comp = NewComposition(c, Common.en_Basis.MolecularWeight, 1, 0, 0)
         Assert.Equal(37.0, comp.CompositionFromMolWt(37, Common.en_FluidType.Paraffin, False, True))
         Assert.Equal({0, 0.5, 0.5}, comp.FractionArray.Select(Function(f) Math.Round(f, 9)))
@@ -56,7 +45,7 @@ Public Class ComponentsTests
 
     <Fact>
     Public Sub AddingAndRemovingComponents_ResizesEveryComposition()
-        Dim c = NewCase()
+        Dim c = NewCaseWithParaffins()
         Dim comp = NewComposition(c, Common.en_Basis.MoleFraction, 0.2, 0.3, 0.5)
         c.CompManager.Add(New Component(True, "Hypo"))
         Assert.Equal({0.2, 0.3, 0.5, 0}, comp.FractionArray)
@@ -70,7 +59,7 @@ Public Class ComponentsTests
     <InlineData(Component.Basis.Mass)>
     <InlineData(Component.Basis.Source)>
     Public Sub CombineComponents_FoldsEveryCompositionOnTheBasisAndDropsThem(basis As Component.Basis)
-        Dim c = NewCase()
+        Dim c = NewCaseWithParaffins()
         Dim molar = NewComposition(c, Common.en_Basis.MoleFraction, 0.5, 0.3, 0.2)
         Dim mass = NewComposition(c, Common.en_Basis.Mass, 0.2, 0.3, 0.5)
         Dim methane = c.GetComponents()(0)
@@ -118,7 +107,7 @@ Public Class ComponentsTests
 
     <Fact>
     Public Sub PVTTable_DefaultBoundsAndCancelRestore()
-        Dim c = NewCase()
+        Dim c = NewCaseWithParaffins()
         Dim dyn = c.CurrentSolver.Dynamic
         Dim pvt = dyn.PVT
         Dim snapshot = DirectCast(pvt.Clone(), PVTTable)

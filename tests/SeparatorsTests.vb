@@ -4,17 +4,6 @@ Imports FlarenetFramework
 <Collection("FlarenetApplication")>
 Public Class SeparatorsTests
 
-    ''' <summary>A new case with methane (16), ethane (30) and propane (44), all paraffins.</summary>
-    Private Function NewCase() As FlarenetCase
-        Dim c = FlarenetApplication.Instance.NewCase()
-        For Each pair In {("Methane", 16.0), ("Ethane", 30.0), ("Propane", 44.0)}
-            Dim comp As New Component(False, pair.Item1) With {.Type = "Paraffin"}
-            comp.MolWt.InternalValue = pair.Item2
-            c.CompManager.Add(comp)
-        Next
-        Return c
-    End Function
-
     ''' <summary>A separator's composition as the editors fill it: fraction by fraction in the grid's order.</summary>
     Private Function NoVapour(sep As SeparatorBase, ParamArray fractions As Double()) As Composition
         For i = 0 To fractions.Length - 1
@@ -29,7 +18,7 @@ Public Class SeparatorsTests
 
     <Fact>
     Public Sub Normalise_ScalesTheFractionsToSumOne()
-        NewCase()
+        NewCaseWithParaffins()
         Dim comp = NoVapour(New VerticalSeparator(), 2, 1, 1)
         comp.Normalise()
         Assert.Equal({0.5, 0.25, 0.25}, Rounded(comp.FractionArray))
@@ -40,7 +29,7 @@ Public Class SeparatorsTests
 
     <Fact>
     Public Sub Basis_MoleToMassToMole_GivesTheFractionsBack()
-        NewCase()
+        NewCaseWithParaffins()
         Dim comp = NoVapour(New HorizontalSeparator(), 0.2, 0.3, 0.5)
         ' The editors' ChangeBasis: Basis.CopyValue(box value, default units).
         comp.Basis.CopyValue(Common.en_Basis.Mass, Common.en_Units.DEFAULT)
@@ -53,7 +42,7 @@ Public Class SeparatorsTests
 
     <Fact>
     Public Sub CompositionFromMolWt_ReachesTheTargetWeight()
-        NewCase()
+        NewCaseWithParaffins()
         Dim comp = NoVapour(New VerticalSeparator(), 1, 0, 0)
         Assert.Equal(25.0, comp.CompositionFromMolWt(25, Common.en_FluidType.Paraffin, False, True))
         Assert.Equal(25.0, comp.MolWt, 9)
@@ -63,7 +52,7 @@ Public Class SeparatorsTests
 
     <Fact>
     Public Sub CopyFrom_RestoresTheSnapshotTakenOnOpen()
-        NewCase()
+        NewCaseWithParaffins()
         Dim sep As New HorizontalSeparator With {.Name = "KO drum", .BodyDimension = en_BodyDimension.Body}
         sep.Diameter.InternalValue = 3
         NoVapour(sep, 0.2, 0.3, 0.5)
@@ -86,7 +75,7 @@ Public Class SeparatorsTests
 
     <Fact>
     Public Sub TankValues_FollowTheirRules()
-        NewCase()
+        NewCaseWithParaffins()
         Dim tank = New DynamicSourceBoundaryCondition().DynTank
         ' Thicknesses: not negative; the insulation may be left out (0), the metal may not.
         Assert.NotEqual("", tank.PropertyByName("MetalThk").Validate(-1.0))
@@ -110,7 +99,7 @@ Public Class SeparatorsTests
 
     <Fact>
     Public Sub TankCopy_IsRestoredThroughTheBoundary()
-        NewCase()
+        NewCaseWithParaffins()
         Dim boundary As New DynamicSourceBoundaryCondition()
         Dim snapshot = DirectCast(boundary.Clone(), DynamicSourceBoundaryCondition)
         boundary.DynTank.MetalThk.InternalValue = 25

@@ -27,7 +27,7 @@ Public Class SourceImportTests
         Column(sources, "Pressure", "Pressure")
         Column(sources, "Mol Wt", Nothing)
         sources.Rows.Add("PSV-100", "Relief Valve", "12000.5", "150", "1200", "18.02")
-        sources.Rows.Add("CV-7", "Control Valve", "800", "", "900", "44.1")
+        sources.Rows.Add("CV-7", "Control Valve", "800", "", "900", "37")
         Dim fractions As New DataTable("Scenario 1_Mole Fractions")
         Column(fractions, "Name", Nothing)
         Column(fractions, "Methane", Nothing)
@@ -128,11 +128,7 @@ Public Class SourceImportTests
     <Fact>
     Public Sub ExtractData_RowWithMolWtOnly_SetsTheSourceMolWt_RowWithFractionsKeepsThem()
         Dim importer As New FlarenetFramework.ImportText With {.ModelFileName = WriteReport()}
-        For Each pair In {("Methane", 16.0), ("Ethane", 30.0), ("Propane", 50.0)}
-            Dim comp As New Component(False, pair.Item1)
-            comp.MolWt.InternalValue = pair.Item2
-            FlarenetApplication.Instance.CurrentCase.CompManager.Add(comp)
-        Next
+        NewCaseWithParaffins()
         importer.ConstructTable(0)
         importer.ReadData()
         importer.ChangeSourceAndType("PSV-NEW", 1, 0)
@@ -140,7 +136,7 @@ Public Class SourceImportTests
         importer.ScenarioSelected.Add(FlarenetApplication.Instance.GetCurrentScenario())
         Assert.False(importer.ExtractData())
         Dim sources = FlarenetApplication.Instance.GetUnitOps().OfType(Of SourceBase)().ToDictionary(Function(s) s.Name)
-        Assert.Equal(44.1, sources("CV-NEW").SrcData.MolWt, 6)
+        Assert.Equal(37.0, sources("CV-NEW").SrcData.MolWt, 6)
         Assert.Equal({0.75, 0.25, 0}, sources("PSV-NEW").SrcData.Composition.FractionArray)
     End Sub
 
