@@ -148,11 +148,11 @@ Public Class AutoMapDialog
                         ' "Type is" needs the whole type to match, ignoring case; "Name contains"
                         ' matches part of the name, ignoring case. Each hit is shown as PSV |
                         ' scenario | type.
-                        If String.Equals(Rule, "Type is") And Not hyScenario.SimulatorScenarioName Is Nothing And String.Equals(criterion.ToLower(), hyScenario.SimulatorScenarioType.ToLower()) Then
+                        If String.Equals(Rule, "Type is") AndAlso Not hyScenario.SimulatorScenarioName Is Nothing AndAlso hyScenario.SimulatorScenarioType IsNot Nothing AndAlso String.Equals(criterion.ToLower(), hyScenario.SimulatorScenarioType.ToLower()) Then
                             Me.lb_MatchedScenarios.Items.Add(String.Format("{0}   |   {1}   |   {2}", hyPSV.SimulatorPSVName, hyScenario.SimulatorScenarioName, hyScenario.SimulatorScenarioType))
                         End If
 
-                        If concludedOnceScenarioAdded = 0 And String.Equals(Rule, "Name contains") And Not hyScenario.SimulatorScenarioName Is Nothing And hyScenario.SimulatorScenarioName.ToLower().Contains(criterion.ToLower()) Then
+                        If concludedOnceScenarioAdded = 0 AndAlso String.Equals(Rule, "Name contains") AndAlso Not hyScenario.SimulatorScenarioName Is Nothing AndAlso hyScenario.SimulatorScenarioName.ToLower().Contains(criterion.ToLower()) Then
                             Me.lb_MatchedScenarios.Items.Add(String.Format("{0}   |   {1}   |   {2}", hyPSV.SimulatorPSVName, hyScenario.SimulatorScenarioName, hyScenario.SimulatorScenarioType))
                         End If
                     Next
