@@ -155,7 +155,7 @@ Public Class AutoMapDialogViewModel
                             ' "Name contains" is a substring test, so "fire" matches both "Big
                             ' Fire" and "Small Fire". One simulator scenario can match several
                             ' rows and give several candidates.
-                            If scTypeRule AndAlso psvScenarioMap.SimulatorScenarioName IsNot Nothing AndAlso String.Equals(Criterion.ToLower, psvScenarioMap.SimulatorScenarioType.ToLower) Then
+                            If scTypeRule AndAlso psvScenarioMap.SimulatorScenarioName IsNot Nothing AndAlso psvScenarioMap.SimulatorScenarioType IsNot Nothing AndAlso String.Equals(Criterion.ToLower, psvScenarioMap.SimulatorScenarioType.ToLower) Then
                                 ' The conflict flag is computed now, before any candidate is
                                 ' applied, so applying earlier candidates does not change it.
                                 updateCandidates.Add(New MappingItemToUpdate(psvMap, psvMap.SimulatorPSVName, psvScenarioMap.SimulatorScenarioName, fntScenName, OverridesExistingMap(psvMap, fntScenName)))
