@@ -33,8 +33,8 @@ Partial Public Class ComponentEditor
     End Sub
 
     ''' <summary>
-    ''' Every component built here counts as new, whatever isHypo says, so OK registers it when
-    ''' ValidateHypoData passes.
+    ''' Every component built here counts as new, whatever isHypo says, so it is registered when
+    ''' OK succeeds (ValidateHypoData passes and no other errors).
     ''' </summary>
     Public sub New(isHypo As Boolean, Optional compName As String = Nothing)
         MyBase.New(CType(Nothing, BaseObject))
@@ -180,9 +180,8 @@ Partial Public Class ComponentEditor
             errorString.AppendLine(ex.Message)
         End Try
 
-        ' Registration depends only on ValidateHypoData; errors from ValidateData or SaveValues do
-        ' not stop it.
-        If (m_NewHypo And successful) Then
+        ' Registration needs ValidateHypoData to pass and no errors from ValidateData or SaveValues.
+        If (m_NewHypo And successful And String.IsNullOrEmpty(errorString)) Then
             FlarenetApplication.Instance.CreateNewComponent(m_Component)
             RaiseEvent hypoAdded(Me, m_Component)
         End If
