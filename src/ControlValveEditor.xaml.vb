@@ -31,6 +31,7 @@ Partial Public Class ControlValveEditor
 
     Private _AllPipeSizes As IEnumerable(Of PipeSizeInfo)
     Private hasComponents As Boolean = True
+    Private m_saveSucceeded As Boolean = False
     Private m_PresPoints As New ObservableCollection(Of DynamicSourceCurvePoints)
     Private m_MassPoints As New ObservableCollection(Of DynamicSourceCurvePoints)
 
@@ -256,6 +257,7 @@ Partial Public Class ControlValveEditor
             Me.UltraButtonMABP.Visibility = Visibility.Hidden
             Me.UltraButtonOutletTemperature.Visibility = Visibility.Hidden
             InitializeControlsWhenMultipleEdit(GetAllEditBoxes())
+            LoadDiametersInfo()
         Else
             InitializeControls()
         End If
@@ -750,6 +752,7 @@ Partial Public Class ControlValveEditor
 
     Private Sub SaveData()
         Dim errorMsg As String = String.Empty
+        m_saveSucceeded = False
         If Me.IsMultipleEdit Then
             For Each entity As FlarenetFramework.BaseObject In m_Nodes
                 errorMsg.AppendLine(Me.SaveWhenMultipleEdit(entity, GetAllEditBoxes))
@@ -799,12 +802,16 @@ Partial Public Class ControlValveEditor
 
         Me.m_closeFromCancel = False
         FlarenetApplication.Instance.CurrentCase.IsDirty = True
+        m_saveSucceeded = True
 
     End Sub
 
 
     Private Sub UltraButtonOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles UltraButtonOK.Click
         SaveData()
+        If Not m_saveSucceeded Then
+            Exit Sub
+        End If
         Me.DialogResult = True
         Me.Close()
     End Sub
