@@ -145,7 +145,7 @@ Public MustInherit Class FormBase
     Public Overridable Function SaveValues() As String
 
         Dim errorMessage As String = String.Empty
-        errorMessage = ValidateData(m_Object, GetAllEditBoxes())
+        errorMessage = ValidateData(If(m_Object, TryCast(DataContext, BaseObject)), GetAllEditBoxes())
 
         ' Nothing is saved unless validating all boxes gave an empty message.
         If String.IsNullOrEmpty(errorMessage) Then
