@@ -255,6 +255,7 @@ Public MustInherit Class FormEditorBase
             ' table is returned.
             Dim pipeResult As Result = CType(If(If(upStreamInfo, downStreamInfo), branchInfo).ParentUnitOperation, Pipe).ResObj
             If pipeResult Is Nothing Then
+                m_UnitOperationObject.IsInEditMode = newValueStatus
                 Return Nothing
             End If
             Dim resultType As Type = GetType(Result)
