@@ -656,6 +656,7 @@ Public Class HorizontalSeparatorEditor
         Next
         resTable.Rows.Add(row)
 
+        Me.m_UnitOperationObject.IsInEditMode = originalCaseMode
         Return resTable
     End Function
 
