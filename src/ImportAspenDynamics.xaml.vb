@@ -69,7 +69,7 @@ Public Class ImportAspenDynamics
 
         ' Opening needs both class keys under HKEY_CLASSES_ROOT; otherwise only the message is
         ' shown.
-        If (Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("Apwn.Document") IsNot Nothing And Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("AD Application") IsNot Nothing) Then
+        If (Me.ClassKeyExists("Apwn.Document") And Me.ClassKeyExists("AD Application")) Then
 
 
             Try
@@ -125,6 +125,12 @@ Public Class ImportAspenDynamics
 
         End If
     End Sub
+
+    Private Function ClassKeyExists(ByVal keyName As String) As Boolean
+        Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(keyName)
+            Return key IsNot Nothing
+        End Using
+    End Function
 
     Private Sub UpdatePropFileName()
 
