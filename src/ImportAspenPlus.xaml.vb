@@ -76,6 +76,7 @@ Public Class ImportAspenPlus
 
         End If
 
+        controlApp.Close()
         RefreshGrid()
     End Sub
 
