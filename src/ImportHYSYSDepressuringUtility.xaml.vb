@@ -51,10 +51,12 @@ Partial Public Class ImportHYSYSDepressuringUtility
 
     Private Sub UltraButtonOpen_Click(ByVal sender As System.Object, ByVal e As EventArgs) Handles UltraButtonOpen.Click
         ' Handles UltraButtonOpen.Click
-        If Registry.ClassesRoot.OpenSubKey("HYSYS.Application") Is Nothing Then
-            MessageBox.Show(FnetResources.Resources.HysysNotInstalled, "Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
-            Exit Sub
-        End If
+        Using hysysKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("HYSYS.Application")
+            If hysysKey Is Nothing Then
+                MessageBox.Show(FnetResources.Resources.HysysNotInstalled, "Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
+                Exit Sub
+            End If
+        End Using
 
         RefreshGrid()
     End Sub
