@@ -51,12 +51,13 @@ Public Class ImportText
         ' An empty name means the browse was cancelled, and nothing changes.
         If (Not String.IsNullOrEmpty(fileName)) Then
             Me.UltraTextEditorBrowse.Text = fileName
-            ' Rows read from the previous file are discarded. Save/Load stays off until Open reads
-            ' the new file.
+            ' Rows read from the previous file are discarded. Save/Load and OK stay off until Open
+            ' reads the new file.
             ClearTableRows()
             Me.importSources.Clear()
             EnableOpenButton(True)
             Me.UCText.EnableSaveAndLoad(False)
+            Me.UCText.EnableOK(False)
         End If
     End Sub
 
