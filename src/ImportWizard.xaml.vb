@@ -156,7 +156,7 @@ Public Partial Class ImportWizard
         Catch ex As System.Exception
             ' Any exception from a step ends here. When the step's own work throws, the index has
             ' not been advanced yet.
-            MessageBox.Show("Sorry, this function doesn't support excel file which is generated or edited by Excel2010.")
+            MessageBox.Show(ex.Message, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer)
         End Try
 
     End Sub
@@ -968,8 +968,8 @@ Public Partial Class ImportWizard
     ''' <remarks></remarks>
     Private Function CheckStep1() As Boolean
         Try
-            ' GetFullPath throws on an unusable path. The catch then returns False without a
-            ' message, so Next silently does nothing.
+            ' GetFullPath throws on an unusable path. The catch then shows a message and returns
+            ' False.
             Dim filename As String = Path.GetFullPath(Me.UltraTextEditorFileNameStep1.Text.ToLower())
             If Not (filename.EndsWith(".mdb") OrElse filename.EndsWith(".xls") OrElse filename.EndsWith(".xlsx") OrElse filename.EndsWith(".xml")) Then
                 MessageBox.Show(FnetResources.ResourcesMessage.Message_Wizard_ImportFileError, FnetResources.ResourcesMessage.Message_Wizard_ImportFileError_Caption, MessageBoxButton.OK, MessageBoxImage.Exclamation)
@@ -981,6 +981,7 @@ Public Partial Class ImportWizard
 
             Return True
         Catch ex As Exception
+            MessageBox.Show(ex.Message, FnetResources.ResourcesMessage.Message_Wizard_ImportFileError_Caption, MessageBoxButton.OK, MessageBoxImage.Exclamation)
             Return False
         End Try
     End Function
