@@ -90,7 +90,7 @@ Partial Public Class Integrator
     Private Sub UltraButtonOK_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
 
         ' The dialog closes only if validation and saving both leave errorMsg empty. On a
-        ' validation failure the dialog stays open with no message box.
+        ' validation failure the dialog stays open and shows the errors in a message box.
         Dim errorMsg As String = String.Empty
 
         ' Check entries validity
@@ -110,6 +110,8 @@ Partial Public Class Integrator
             Else
                 System.Windows.MessageBox.Show(errorMsg, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Error)
             End If
+        Else
+            System.Windows.MessageBox.Show(errorMsg, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Error)
         End If
     End Sub
 
