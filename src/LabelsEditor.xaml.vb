@@ -109,10 +109,10 @@ Partial Public Class LabelsEditor
 
         ' The list is rescanned Count+1 times so that a name bumped past an earlier entry is
         ' checked again. For example, [Custom2, Custom1] first yields Custom2, then Custom3. This
-        ' comparison is case-sensitive.
+        ' comparison ignores case.
         For i As Integer = 0 To _customLabelList.Count
             For Each tmpClBase As CustomerLabel In _customLabelList
-                If tmpClBase.LabelName = newLabName Then
+                If String.Compare(tmpClBase.LabelName, newLabName, True) = 0 Then
                     index += 1
                     newLabName = "Custom" & index
                 End If
