@@ -49,6 +49,13 @@ Partial Public Class NodeManager
     Private Sub UltraButtonOK_Click(sender As System.Object, e As System.EventArgs) Handles UltraButtonClose.Click
         Me.Close()
     End Sub
+
+    Protected Overrides Sub OnClosed(ByVal e As EventArgs)
+        For Each pair In dt
+            RemoveHandler DirectCast(pair.Value, BaseObject).PropertyChanged, AddressOf UnitOperationChanged
+        Next
+        MyBase.OnClosed(e)
+    End Sub
 #End Region
 
     Protected Overrides Sub OnInitialized(ByVal e As EventArgs)
@@ -88,11 +95,12 @@ Partial Public Class NodeManager
         Next
         ' Nothing is selected, so the active record is used; CanExecuteDeleteCommand allows this
         ' only when one exists.
-        If pairs.Count = 0 Then pairs.Add(dt.Item(UltraListViewNodes.ActiveRecord.Index))
+        If pairs.Count = 0 Then pairs.Add(dt.Item(CType(UltraListViewNodes.ActiveRecord, DataRecord).DataItemIndex))
 
         For Each pair In pairs
             Dim uo As UnitOperationBase = CType(pair.Value, UnitOperationBase)
             FlarenetApplication.Instance.RemoveUnitOperationObject(Me, uo, False, False)
+            RemoveHandler DirectCast(uo, BaseObject).PropertyChanged, AddressOf UnitOperationChanged
             dt.Remove(pair)
         Next
     End Sub
@@ -125,7 +133,7 @@ Partial Public Class NodeManager
             Dim uo As UnitOperationBase = CType(dt.Item(CType(record, DataRecord).DataItemIndex).Value(), UnitOperationBase)
             Operations.Add(uo)
         Next
-        If Operations.Count = 0 Then Operations.Add(CType(dt.Item(UltraListViewNodes.ActiveRecord.Index).Value, UnitOperationBase))
+        If Operations.Count = 0 Then Operations.Add(CType(dt.Item(CType(UltraListViewNodes.ActiveRecord, DataRecord).DataItemIndex).Value, UnitOperationBase))
 
         RaiseEvent UnitOperationEditorOpening(Operations)
     End Sub
