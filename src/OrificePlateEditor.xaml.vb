@@ -226,6 +226,7 @@ Partial Public Class OrificePlateEditor
             row.Item(i + 1) = FlarenetEditBox.ProcessValue((chokes(i)).FormatValue("ChokeRhoV2", chokes(i).ChokeRhoV2))
         Next
         tbl.Rows.Add(row)
+        Me.m_UnitOperationObject.IsInEditMode = flagForChangeFlag
         Return tbl
     End Function
 
