@@ -77,7 +77,7 @@ Public Class PipeEditor
 
             If (preference.DefaultUseClass = FlarenetFramework.Common.en_YesNo.No) Then
                 FlarenetFramework.DefaultValue.DefaultValueDictionary("Pipe")("UsePipeClass") = FlarenetFramework.Common.en_YesNo.No.ToString()
-                Dim sizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.FindAll(Function(p As FlarenetFramework.PipeSizeInfo) (p IsNot Nothing) And p.Material = pipeInstance.Material)
+                Dim sizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.FindAll(Function(p As FlarenetFramework.PipeSizeInfo) (p IsNot Nothing) AndAlso p.Material = pipeInstance.Material)
                 ' Without pipe classes, the preferred default is 12 inch at schedule 40 for carbon
                 ' steel or 40S otherwise. If that is absent, the first size of the material in
                 ' list order is used. If there is none, the NominalDiameter and Schedule entries
@@ -86,7 +86,7 @@ Public Class PipeEditor
                 Dim Schedule = If(pipeInstance.Material = FlarenetFramework.Common.en_Material.CarbonSteel, "40", "40S")
                 Dim defaultSizeInfor = sizeList.Find(Function(p As FlarenetFramework.PipeSizeInfo) (p.Nominal = size) And p.Schedule = Schedule)
                 If defaultSizeInfor Is Nothing Then
-                    defaultSizeInfor = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.Find(Function(p As FlarenetFramework.PipeSizeInfo) (p IsNot Nothing) And p.Material = pipeInstance.Material)
+                    defaultSizeInfor = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.Find(Function(p As FlarenetFramework.PipeSizeInfo) (p IsNot Nothing) AndAlso p.Material = pipeInstance.Material)
                 End If
 
                 If defaultSizeInfor IsNot Nothing Then
@@ -990,12 +990,12 @@ Public Class PipeEditor
         End If
         If (_preference.DefaultUseClass = FlarenetFramework.Common.en_YesNo.No) Then
             FlarenetFramework.DefaultValue.DefaultValueDictionary("Pipe")("UsePipeClass") = FlarenetFramework.Common.en_YesNo.No.ToString()
-            Dim sizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.FindAll(Function(p As FlarenetFramework.PipeSizeInfo) (p IsNot Nothing) And p.Material = FlarenetEditBoxMaterial.Value)
+            Dim sizeList = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.FindAll(Function(p As FlarenetFramework.PipeSizeInfo) (p IsNot Nothing) AndAlso p.Material = FlarenetEditBoxMaterial.Value)
             Dim size = "12 inch"
             Dim Schedule = If(FlarenetEditBoxMaterial.Value = FlarenetFramework.Common.en_Material.CarbonSteel, "40", "40S")
             Dim defaultSizeInfor = sizeList.Find(Function(p As FlarenetFramework.PipeSizeInfo) (p.Nominal = size) And p.Schedule = Schedule)
             If defaultSizeInfor Is Nothing Then
-                defaultSizeInfor = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.Find(Function(p As FlarenetFramework.PipeSizeInfo) (p IsNot Nothing) And p.Material = FlarenetEditBoxMaterial.Value)
+                defaultSizeInfor = FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.Find(Function(p As FlarenetFramework.PipeSizeInfo) (p IsNot Nothing) AndAlso p.Material = FlarenetEditBoxMaterial.Value)
             End If
 
             If defaultSizeInfor IsNot Nothing Then
