@@ -75,6 +75,13 @@ Partial Public Class PipeManager
         UltraListViewPipes.DataSource = dt
     End Sub
 
+    Protected Overrides Sub OnClosed(ByVal e As System.EventArgs)
+        For Each pair As TextValuePair In dt
+            RemoveHandler CType(pair.Value, Pipe).PropertyChanged, AddressOf PipeChanged
+        Next
+        MyBase.OnClosed(e)
+    End Sub
+
     Protected Overrides Sub OnInitialized(ByVal e As System.EventArgs)
         MyBase.OnInitialized(e)
         Me.CommandBindings.Add(New System.Windows.Input.CommandBinding(ManagerBase.DeleteItemCommand, AddressOf ExecutedDeleteCommand, AddressOf CanExecuteDeleteCommand))
@@ -113,10 +120,11 @@ Partial Public Class PipeManager
         If listToDelete.Count = 0 Then
             ' CanExecuteDeleteCommand allows this only with a selection or an active record, so
             ' ActiveRecord is set here.
-            listToDelete.Add(dt(UltraListViewPipes.ActiveRecord.Index))
+            listToDelete.Add(dt(DirectCast(UltraListViewPipes.ActiveRecord, Infragistics.Windows.DataPresenter.DataRecord).DataItemIndex))
         End If
         For Each pair As TextValuePair In listToDelete
             Dim pipe As Pipe = CType(pair.Value, Pipe)
+            RemoveHandler pipe.PropertyChanged, AddressOf PipeChanged
             FlarenetApplication.Instance.RemoveUnitOperationObject(Me, pipe, False, False)
             dt.Remove(pair)
         Next
@@ -142,7 +150,7 @@ Partial Public Class PipeManager
         If ops.Count = 0 Then
             ' As with delete, CanExecuteEditCommand guarantees an active record when nothing is
             ' selected.
-            Dim pair As TextValuePair = dt(UltraListViewPipes.ActiveRecord.Index)
+            Dim pair As TextValuePair = dt(DirectCast(UltraListViewPipes.ActiveRecord, Infragistics.Windows.DataPresenter.DataRecord).DataItemIndex)
             ops.Add(CType(pair.Value, Pipe))
         End If
 
