@@ -85,7 +85,7 @@ Public Class PipeSegment
         _pipeRoughness = m_inletpipe.Roughness.ToString
         _pipeSchedule = m_inletpipe.Schedule
         _pipeND = m_inletpipe.NominalDiameter
-        _pipeID = m_inletpipe.InternalDiameter.ToString
+        _pipeID = GetFormattedIDString(m_inletpipe.InternalDiameter.Value)
         _usePipeClass = m_inletpipe.UsePipeClass
 
         _pipeK2 = m_inletpipe.KMultiply.ToString
