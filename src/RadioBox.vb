@@ -13,10 +13,11 @@ Public Class RadioBox
     Inherits ItemsControl
 
     ''' <summary>
-    ''' Every generated container gets this same name, so WPF treats buttons from all RadioBox
-    ''' instances under one root as a single exclusive group.
+    ''' Prefix of the group name given to generated containers; each RadioBox instance adds its own
+    ''' suffix, so WPF treats only the buttons of one instance as a single exclusive group.
     ''' </summary>
     Private Const RadioGroupName As String = "RadioBoxItemGroupName"
+    Private ReadOnly instanceGroupName As String = RadioGroupName & System.Guid.NewGuid().ToString("N")
     ''' <summary>
     ''' One converter instance serves all item bindings; the converter parameter is what tells the
     ''' items apart.
@@ -77,7 +78,7 @@ Public Class RadioBox
     Protected Overrides Function GetContainerForItemOverride() As DependencyObject
 
         Return New RadioButton() With { _
-          .GroupName = RadioGroupName}
+          .GroupName = instanceGroupName}
     End Function
 
     Protected Overrides Sub PrepareContainerForItemOverride(ByVal element As System.Windows.DependencyObject, ByVal item As Object)
