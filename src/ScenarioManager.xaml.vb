@@ -94,7 +94,7 @@ Public Class ScenarioManager
     ''' least one record remains after filtering.
     ''' </summary>
     Private Sub SetSelectedItem() Handles UltraListViewScenarios.RecordFilterChanged
-        For Each record In UltraListViewScenarios.SelectedItems.Records
+        For Each record In UltraListViewScenarios.SelectedItems.Records.ToList()
             record.IsSelected = False
         Next
         If UltraListViewScenarios.ActiveRecord Is Nothing Then
@@ -160,6 +160,7 @@ Public Class ScenarioManager
             For Each pair In listPairsToRemove
                 Dim scenarioToRemove As Scenario = CType(pair.Value, Scenario)
                 FlarenetApplication.Instance.RemoveScenario(scenarioToRemove)
+                RemoveHandler scenarioToRemove.PropertyChanged, AddressOf ScenarioChanged
                 dt.Remove(pair)
                 ' Raised once for each removed scenario.
                 RaiseEvent NodeUpdatedFromManager(Me)
@@ -224,6 +225,10 @@ Public Class ScenarioManager
     End Sub
     Protected Overrides Sub OnClosed(ByVal e As System.EventArgs)
 
+        For Each pair In dt
+            Dim scen As Scenario = CType(pair.Value, Scenario)
+            RemoveHandler scen.PropertyChanged, AddressOf ScenarioChanged
+        Next
         Me.CommandBindings.Clear()
         MyBase.OnClosed(e)
     End Sub
