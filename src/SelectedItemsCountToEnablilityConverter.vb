@@ -4,11 +4,11 @@ Imports System.Globalization
 Public Class SelectedItemsCountToEnablilityConverter
     Implements IValueConverter
     ''' <summary>
-    ''' Only a negative count gives False, so zero or more enables. A value that is not an Integer
+    ''' A count of zero or less gives False, so one or more enables. A value that is not an Integer
     ''' throws.
     ''' </summary>
     Public Function Convert(ByVal value As Object, ByVal targetType As Type, ByVal parameter As Object, ByVal culture As CultureInfo) As Object Implements IValueConverter.Convert
-        If DirectCast(value, Integer) < 0 Then
+        If DirectCast(value, Integer) <= 0 Then
             Return False
         Else
             Return True
