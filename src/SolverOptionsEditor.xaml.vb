@@ -260,7 +260,7 @@ Public Class SolverOptionsEditor
                 Dim fluidtype As FlarenetFramework.Common.en_FluidType
                 FlarenetFramework.Common.ConvertStringToEnum(Of FlarenetFramework.Common.en_FluidType)(Me.FlarenetEditBoxFluidType.Value, fluidtype)
                 m_composition.FluidType = fluidtype
-                Dim mw As Double = m_PVTTable.BasisComposition.CompositionFromMolWt(molwt, fluidtype, False, True)
+                Dim mw As Double = m_composition.CompositionFromMolWt(molwt, fluidtype, False, True)
                 ' The reached molecular weight replaces the entry only when it differs from
                 ' what was typed.
                 If mw <> molwt Then Me.FlarenetEditBoxMolWt.Value = mw
@@ -302,8 +302,9 @@ Public Class SolverOptionsEditor
             m_dt(i).Value = m_composition.Fraction(i)
         Next
 
-        ' A valve composition belongs to its source and is shown read-only.
-        Me.userComposition.FieldLayouts(0).Fields(1).Settings.AllowEdit = Not bvalve 'Disallow editing of Fraction
+        ' A valve composition belongs to its source, and on a molecular-weight basis the fractions
+        ' are calculated; both are shown read-only.
+        Me.userComposition.FieldLayouts(0).Fields(1).Settings.AllowEdit = Not bvalve AndAlso Not m_ismolwtBasis 'Disallow editing of Fraction
     End Sub
 
     ''' <summary>
@@ -461,15 +462,19 @@ Public Class SolverOptionsEditor
             'a single composition (associate by name) to multiple PVT tables. This design and implementation may not be aligned with 
             'the designer's real intent.
             If Me.m_PVTTable.CompositionSource = Common.en_PVTTableCompositionSource.Valve Then
-                ' If no source name is stored, the first source in the model is associated and
-                ' its name saved to the table. Later openings then find the same source. Names
-                ' are matched without regard to case.
+                ' If no source name is stored, or it matches no source, the first source in the
+                ' model is associated and its name saved to the table. Later openings then find
+                ' the same source. Names are matched without regard to case.
                 If String.IsNullOrEmpty(m_PVTTable.AssociatedSourceName) Then
                     Dim src As SourceBase = FlarenetFramework.FlarenetApplication.Instance.GetUnitOps.OfType(Of SourceBase).FirstOrDefault
                     m_PVTTable.AssociatedSourceName = src.Name
                     m_composition = src.SrcData.Composition
                 Else
                     Dim src As SourceBase = (From p In FlarenetFramework.FlarenetApplication.Instance.GetUnitOps.OfType(Of SourceBase) Where String.Compare(p.Name, m_PVTTable.AssociatedSourceName, True) = 0).FirstOrDefault
+                    If src Is Nothing Then
+                        src = FlarenetFramework.FlarenetApplication.Instance.GetUnitOps.OfType(Of SourceBase).FirstOrDefault
+                        m_PVTTable.AssociatedSourceName = src.Name
+                    End If
                     m_composition = src.SrcData.Composition
                 End If
                 Me.FlarenetEditBoxValve.Value = m_composition
