@@ -256,6 +256,7 @@ Public Class TeeEditor
         Next
         summaryData.Rows.Add(m_NewRow)
 
+        Me.m_UnitOperationObject.IsInEditMode = tempIsEditMode
         Return summaryData
 
     End Function
