@@ -234,7 +234,7 @@ Public Class VariableFormatsDialogViewModel
         editor.Owner = Me.TargetWindow
         editor.WindowStartupLocation = WindowStartupLocation.CenterOwner
         editor.ShowDialog()
-        If formatEditorVM.Result Then
+        If formatEditorVM.Result AndAlso (Me.SelectedVariableFormatIndex <> -1) AndAlso (Me.SelectedVariableFormatIndex < Me.VariableFormatList.Count) Then
             Dim updatedFormat As String = GetUpdatedFormat(formatEditorVM.IsFixedPoint, formatEditorVM.Digits)
             Me.VariableFormatList.Item(Me.SelectedVariableFormatIndex).Value = updatedFormat
 
