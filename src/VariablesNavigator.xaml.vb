@@ -131,7 +131,7 @@ Public Class VariablesNavigator
             ' PropertyIndex 0 means no stream, 1 means UpStream and 2 means DownStream, matching
             ' the values SaveVariable writes.
             If Me.selectedVariable.PropertyIndex = 0 Then
-                Me.listVariable.SelectedItem = Me.selectedVariable.PropertyFriendlyName
+                Me.listVariable.SelectedItem = Me.FindVariablePair(Me.selectedVariable.PropertyFriendlyName)
             ElseIf Me.selectedVariable.PropertyIndex = 1 Then
                 ' A stream variable's friendly name is saved as Text + "(UpStream)" or
                 ' "(DownStream)", so everything before the first "(" is the list text. The name
@@ -140,19 +140,28 @@ Public Class VariablesNavigator
                 Dim index As Integer = Me.selectedVariable.PropertyFriendlyName.IndexOf("(")
                 Dim propertyFriendlyName As String = Me.selectedVariable.PropertyFriendlyName.Substring(0, index)
 
-                Me.listVariable.SelectedItem = propertyFriendlyName
+                Me.listVariable.SelectedItem = Me.FindVariablePair(propertyFriendlyName)
                 Me.listStream.SelectedItem = "UpStream"
                 Me.listStream.IsEnabled = True
             ElseIf Me.selectedVariable.PropertyIndex = 2 Then
                 Dim index As Integer = Me.selectedVariable.PropertyFriendlyName.IndexOf("(")
                 Dim propertyFriendlyName As String = Me.selectedVariable.PropertyFriendlyName.Substring(0, index)
 
-                Me.listVariable.SelectedItem = propertyFriendlyName
+                Me.listVariable.SelectedItem = Me.FindVariablePair(propertyFriendlyName)
                 Me.listStream.SelectedItem = "DownStream"
                 Me.listStream.IsEnabled = True
             End If
         End If
     End Sub
+
+    Private Function FindVariablePair(ByVal text As String) As TextValuePair
+        For Each pair As TextValuePair In Me.listVariable.Items
+            If pair.Text = text Then
+                Return pair
+            End If
+        Next
+        Return Nothing
+    End Function
 
     ''' <summary>
     ''' Handles the ExecutedOK event of the command.
@@ -631,6 +640,7 @@ Public Class VariablesNavigator
                 history.VariableReference = VariableTemp
                 Me.DataLogger.VariableHistoryList.Add(history)
             Next
+            OK = True
 
 
         End If
