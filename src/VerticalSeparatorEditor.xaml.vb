@@ -604,6 +604,7 @@ Partial Public Class VerticalSeparatorEditor
             Next
             Table.Rows.Add(Row)
 
+            m_UnitOperationObject.IsInEditMode = bIsInEditMode
             Return Table
         End If
 
