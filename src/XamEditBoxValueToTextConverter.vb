@@ -23,7 +23,9 @@ Public Class XamEditBoxValueToTextConverter
             ' Dots become commas so the current-culture parse accepts either separator.
             value = value.ToString().Replace(".", ",")
         End If
-        If Double.TryParse(value.ToString(), _dbvalue) Then
+        Dim parsed As Double
+        If Double.TryParse(value.ToString(), parsed) Then
+            _dbvalue = parsed
 
             If (Double.IsNaN(_dbvalue)) Then
                 Return String.Empty
