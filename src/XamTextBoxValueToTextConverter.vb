@@ -16,7 +16,9 @@ Public Class XamTextBoxValueToTextConverter
         If value Is Nothing OrElse String.IsNullOrEmpty(value.ToString) Then
             Return String.Empty
         End If
-        If Double.TryParse(value.ToString(), _dbvalue) Then
+        Dim parsed As Double
+        If Double.TryParse(value.ToString(), parsed) Then
+            _dbvalue = parsed
             If Double.IsNaN(_dbvalue) Then
                 Return String.Empty
             Else
