@@ -205,6 +205,7 @@ Public Class ImportAspenDynamics
         CType(Me.UCAspenDynamics.UltraGrid1.DataSource, DataView).Table.Rows.Clear()
 
         Me.importSources.Clear()
+        Me.UCAspenDynamics.EnableOK(False)
 
     End Sub
 

@@ -53,12 +53,13 @@ Public Class ImportAspenPlus
         Dim FilePath As String = UCAspenPlus.GetFileName(FnetResources.Resources.ImportAspenPlus_AspenPlusModelFile, strFileFilter, True)
         If Not String.IsNullOrEmpty(FilePath) Then
             Me.UltraTextEditorBrowse.Text = FilePath
-            ' A new file drops the rows and buffered data of the previous one, and Save/Load stays
-            ' off until Open reads data again.
+            ' A new file drops the rows and buffered data of the previous one, and Save/Load and OK
+            ' stay off until Open reads data again.
             ClearTableRows()
             importSources.Clear()
             Me.EnableOpenButton(True)
             UCAspenPlus.EnableSaveAndLoad(False)
+            UCAspenPlus.EnableOK(False)
         End If
     End Sub
 

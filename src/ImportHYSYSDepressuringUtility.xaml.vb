@@ -41,11 +41,12 @@ Partial Public Class ImportHYSYSDepressuringUtility
             UltraTextEditorBrowse.Text = fileName
 
             ' A new file invalidates earlier results, so old rows and the buffer are dropped and
-            ' save/load stays off until Open reads again.
+            ' save/load and OK stay off until Open reads again.
             ClearTableRows()
             importSources.Clear()
             EnableOpenButton(True)
             UCHysys.EnableSaveAndLoad(False)
+            UCHysys.EnableOK(False)
         End If
     End Sub
 
