@@ -16,6 +16,7 @@ Partial Public Class ReliefValveEditor
 
 #Region "Members"
     '--> Total of Constituents 
+    Private m_saveSucceeded As Boolean = False
 #End Region
 
     ''' <summary>
@@ -229,8 +230,11 @@ Partial Public Class ReliefValveEditor
     End Sub
 
     Private Sub UltraButtonOK_Click(sender As Object, e As EventArgs) Handles UltraButtonOK.Click
-        ' OK saves through SaveData, then closes and marks the case dirty.
+        ' OK saves through SaveData and, once the save went through, closes and marks the case dirty.
         SaveData()
+        If Not m_saveSucceeded Then
+            Exit Sub
+        End If
         m_closeFromCancel = False
 
         'standard practice
@@ -241,6 +245,7 @@ Partial Public Class ReliefValveEditor
 
     Private Sub SaveData()
         Dim msg As String = String.Empty
+        m_saveSucceeded = False
         ' In multi-edit, every node is saved. Any message stops the save before the dirty flag and
         ' the node update notifications.
         If IsMultipleEdit Then
@@ -280,6 +285,7 @@ Partial Public Class ReliefValveEditor
         'in block divert if 'auto combine vessel' check box is unchecked 
         RefreshCalcInletTemp()
         RefreshCalcInletTemp()
+        m_saveSucceeded = True
     End Sub
 
     Private Sub RefreshOtherScenarioInputPresWhenMAWPChanged()
