@@ -422,6 +422,7 @@ Public Class FlareTipEditor
             Dim t As TabItem = tabControl.Items.OfType(Of TabItem).SingleOrDefault(Function(n) n.Name = "TipExitChokeTab")
             t.Visibility = Visibility.Collapsed
         End If
+        m_UnitOperationObject.IsInEditMode = isDirty
     End Sub
 
     Private Sub PopulateOverallTable(ByVal overallTable As DataTable, ByVal result As Result)
