@@ -111,9 +111,10 @@ Partial Public Class CalculationOptionsEditor
     End Sub
     Private Sub Btn_Delete_Click(sender As Object, e As RoutedEventArgs)
         OkButton.IsEnabled = True
-        ' The grid is rebuilt from this list in list order, so the active record index is also
-        ' the list index. Delete is only enabled once a record has been activated.
-        TableItemsCollection.RemoveAt(UltraGridCurve.ActiveRecord.Index)
+        ' The grid is rebuilt from this list in list order, so the active record's data item index
+        ' is also the list index, however the grid is sorted. Delete is only enabled once a record
+        ' has been activated.
+        TableItemsCollection.RemoveAt(CType(UltraGridCurve.ActiveRecord, DataRecord).DataItemIndex)
         BindGrid_Curve()
     End Sub
     Private Sub Btn_Add_Click(sender As Object, e As RoutedEventArgs)
