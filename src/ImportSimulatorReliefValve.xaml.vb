@@ -185,16 +185,20 @@ Public Class ImportSimulatorReliefValve
     If ImportPSVFactory.TypeBySimCase(UltraTextEditorBrowse.Text) = ImportPSVFactory.SimulatorType.Hysys Then
       ' A HYSYS case needs the HYSYS.Application class registered under HKEY_CLASSES_ROOT;
       ' otherwise loading stops here with a message.
-      If Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("HYSYS.Application") Is Nothing Then
-        MessageBox.Show(FnetResources.Resources.HysysNotInstalled, "Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
-        Return
-      End If
+      Using hysysKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("HYSYS.Application")
+        If hysysKey Is Nothing Then
+          MessageBox.Show(FnetResources.Resources.HysysNotInstalled, "Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
+          Return
+        End If
+      End Using
     ElseIf ImportPSVFactory.TypeBySimCase(UltraTextEditorBrowse.Text) = ImportPSVFactory.SimulatorType.Aplus Then
       ' An Aspen Plus case likewise needs Apwn.Document registered.
-      If Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("Apwn.Document") Is Nothing Then
-        MessageBox.Show(FnetResources.Resources.AplusNotInstalled, "Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
-        Return
-      End If
+      Using aplusKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey("Apwn.Document")
+        If aplusKey Is Nothing Then
+          MessageBox.Show(FnetResources.Resources.AplusNotInstalled, "Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
+          Return
+        End If
+      End Using
     Else
       ' Any other file type is refused before ImportSources is replaced.
       MessageBox.Show(FnetResources.Resources.InvalidPSVFormat, "Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
