@@ -41,20 +41,23 @@ Partial Public Class ImportHYSYSDepressuringUtility
             UltraTextEditorBrowse.Text = fileName
 
             ' A new file invalidates earlier results, so old rows and the buffer are dropped and
-            ' save/load stays off until Open reads again.
+            ' save/load and OK stay off until Open reads again.
             ClearTableRows()
             importSources.Clear()
             EnableOpenButton(True)
             UCHysys.EnableSaveAndLoad(False)
+            UCHysys.EnableOK(False)
         End If
     End Sub
 
     Private Sub UltraButtonOpen_Click(ByVal sender As System.Object, ByVal e As EventArgs) Handles UltraButtonOpen.Click
         ' Handles UltraButtonOpen.Click
-        If Registry.ClassesRoot.OpenSubKey("HYSYS.Application") Is Nothing Then
-            MessageBox.Show(FnetResources.Resources.HysysNotInstalled, "Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
-            Exit Sub
-        End If
+        Using hysysKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("HYSYS.Application")
+            If hysysKey Is Nothing Then
+                MessageBox.Show(FnetResources.Resources.HysysNotInstalled, "Flare System Analyzer V12", MessageBoxButton.OK, MessageBoxImage.Error)
+                Exit Sub
+            End If
+        End Using
 
         RefreshGrid()
     End Sub
