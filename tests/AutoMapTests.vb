@@ -2,7 +2,7 @@ Imports FlarenetFramework
 Imports WpfDialogs
 
 ''' <summary>
-''' The auto-map rule rows (J3). The rule application, UpdateNewRulesToImportHysysPSV (J123), names
+''' The auto-map rule rows. The rule application, UpdateNewRulesToImportHysysPSV, names
 ''' the confirm window in its body, so Mono cannot compile it here (it loads PresentationFramework).
 ''' </summary>
 <Collection("FlarenetApplication")>

@@ -2,8 +2,8 @@ Imports FlarenetFramework
 
 ''' <summary>
 ''' Jobs that edit or check the case, through the model calls their code makes: the flow bleed
-''' editor's save (J39), registering a hypothetical component (J11) and the model check after an
-''' import (J65).
+''' editor's save, registering a hypothetical component and the model check after an
+''' import.
 ''' </summary>
 <Collection("FlarenetApplication")>
 Public Class JobTestsCase
@@ -17,7 +17,7 @@ Public Class JobTestsCase
 
     <Fact>
     Public Sub FlowBleedEditor_OK_ChecksThenSavesTheTypedDisplayValues()
-        ' J39: FormBase validates each box by PropertyName, then writes the dirty ones through
+        ' FormBase validates each box by PropertyName, then writes the dirty ones through
         ' SetPropertyValue in display units; a blank box leaves no value, a bad text is refused.
         m_Case.SetCurrentUnit(en_Units.British)
         Dim bleed = Create(Of FlowBleed)()
@@ -33,7 +33,7 @@ Public Class JobTestsCase
 
     <Fact>
     Public Sub ComponentEditor_OK_RegistersTheNewHypotheticalInEveryComposition()
-        ' J11: a new hypothetical that passes ValidateHypoData is registered with the next free ID.
+        ' A new hypothetical that passes ValidateHypoData is registered with the next free ID.
         Dim methane As New Component(False, "Methane") With {.ID = 7}
         m_Case.CompManager.Add(methane)
         Dim composition = m_Case.CurrentSolver.Dynamic.PVT.BasisComposition
@@ -50,7 +50,7 @@ Public Class JobTestsCase
 
     <Fact>
     Public Sub ModelCheck_ListsNamesLinksAndRefusedValues()
-        ' J65: after an import ImportWizard shows ModelCheck, which lists CurrentCase.CheckModel().
+        ' After an import ImportWizard shows ModelCheck, which lists CurrentCase.CheckModel().
         Dim pipe = Create(Of Pipe)()
         Dim tee = Create(Of Tee)()
         tee.AddConnection(ConnectionPosition.Upstream, New ConnectionInfo(ConnectionPosition.Downstream, pipe))

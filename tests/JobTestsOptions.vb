@@ -2,8 +2,8 @@ Imports FlarenetFramework
 Imports WpfDialogs
 
 ''' <summary>
-''' Jobs of the option editors, through the model calls their code makes: calculation options
-''' (J5-J7), the PVT composition of the solver options (J111) and the number formats (J124, J127).
+''' Jobs of the option editors, through the model calls their code makes: calculation options,
+''' the PVT composition of the solver options and the number formats.
 ''' </summary>
 <Collection("FlarenetApplication")>
 Public Class JobTestsOptions
@@ -15,7 +15,7 @@ Public Class JobTestsOptions
 
     <Fact>
     Public Sub CalculationOptions_OK_SavesTheComboChoicesByName()
-        ' J5: the combos hand over enum values (or their numbers); FormBase checks and saves them by PropertyName.
+        ' The combos hand over enum values (or their numbers); FormBase checks and saves them by PropertyName.
         Dim options = m_App.GetSolver()
         Assert.Equal("", options.Validate("VaporLiquidEquilibriumOption", Solver.en_OptionsVLE.IdealGas, 0))
         Assert.NotEqual("", options.Validate("EnthalpyOption", 9, 0))
@@ -30,7 +30,7 @@ Public Class JobTestsOptions
 
     <Fact>
     Public Sub CalculationOptions_OK_WritesDesignTemperaturesByPhaseAndChecksTheVapourFractionPair()
-        ' J6: the cs boxes are the vapour (carbon steel) limits, the ss boxes the liquid (stainless) ones, typed in display units.
+        ' The cs boxes are the vapour (carbon steel) limits, the ss boxes the liquid (stainless) ones, typed in display units.
         m_Case.SetCurrentUnit(en_Units.British)
         Dim options = m_App.GetSolver()
         options.MinTemp(en_Phase.F00_Vapor).Value = "-4"
@@ -45,7 +45,7 @@ Public Class JobTestsOptions
 
     <Fact>
     Public Sub CalculationOptions_OK_RefillsTheUserAIVCurveFromTheGridRows()
-        ' J7: OK clears the solver's curve and adds a point per grid row, built from the rows' text cells.
+        ' OK clears the solver's curve and adds a point per grid row, built from the rows' text cells.
         Dim options = m_App.GetSolver()
         options.CustomAIVCurve.Points.Add(New AIVCurvePt(10, 10))
         Dim rows As New DataTable()
@@ -65,7 +65,7 @@ Public Class JobTestsOptions
 
     <Fact>
     Public Sub SolverOptions_ValveComposition_IsRememberedByTheSourcesName()
-        ' J111: the valve list pairs each source's name with its composition; picking one stores the
+        ' The valve list pairs each source's name with its composition; picking one stores the
         ' composition's SourceName, by which the next opening finds the source again.
         Dim first = DirectCast(m_App.CreateNewUnitOperationObject(Me, GetType(ControlValve), True, True), ControlValve)
         Dim second = DirectCast(m_App.CreateNewUnitOperationObject(Me, GetType(ControlValve), True, True), ControlValve)
@@ -85,7 +85,7 @@ Public Class JobTestsOptions
 
     <Fact>
     Public Sub FormatEditor_UseDefault_GivesFourFixedDigitsAndCloses()
-        ' J124: OK keeps the choice; Use default gives fixed point with 4 digits; both close the editor.
+        ' OK keeps the choice; Use default gives fixed point with 4 digits; both close the editor.
         Dim model As New FormatEditorViewModel(False, 3)
         Dim closed = 0
         AddHandler model.CloseWindowRequested, Sub() closed += 1
@@ -100,7 +100,7 @@ Public Class JobTestsOptions
 
     <Fact>
     Public Sub VariableFormats_ShowDisplayNamesAndTheCommittedFormatIsUsed()
-        ' J127: each class of FormatDictionary lists its variables by display name; Close writes the
+        ' Each class of FormatDictionary lists its variables by display name; Close writes the
         ' edited format into the dictionary, which the values are then shown in.
         Dim formats = m_App.GetPreferences().FormatDictionary
         Dim names = Pipe.PropertyDisplayNameDictionaryOne()
@@ -118,7 +118,7 @@ Public Class JobTestsOptions
 
     <Fact>
     Public Sub VariableFormats_ListTheResultAndSourceVariables_FrictionFactorWithFourDecimals()
-        ' J127/J86: the table lists default-format variables too; the pipe's results show 0.0142, not 0.01.
+        ' The table lists default-format variables too; the pipe's results show 0.0142, not 0.01.
         Assert.Contains("PresProp", Result.PropertyDisplayNameDictionaryOne().Keys)
         Assert.Contains("InletPressure", SourceData.PropertyDisplayNameDictionaryOne().Keys)
         Assert.Equal(0.0142.ToString("f4"), New Result() With {.FrictionFactor = 0.0142}.GetPropertyValue("FrictionFactor", BaseObject.StageType.Calculated))

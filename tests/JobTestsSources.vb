@@ -4,7 +4,7 @@ Imports Simulator
 
 ''' <summary>
 ''' Jobs of the valve editors and the relief-valve import, through the model calls their code
-''' makes: cancel of the control valve editor (J17) and the host's import of relieving data (J60).
+''' makes: cancel of the control valve editor and the host's import of relieving data.
 ''' </summary>
 <Collection("FlarenetApplication")>
 Public Class JobTestsSources
@@ -28,7 +28,7 @@ Public Class JobTestsSources
 
     <Fact>
     Public Sub ControlValveEditor_Cancel_PutsBackTheValveAndItsDataWithoutMarkingDirty()
-        ' J17: opening turns dirty marking off and keeps copies of the valve and its data; cancel copies them
+        ' Opening turns dirty marking off and keeps copies of the valve and its data; cancel copies them
         ' back (the valve's own copy is ValveModelTests' path; here its scenario data and the dirty marking).
         Dim cv = Create(Of ControlValve)()
         cv.SrcData.InletPressure.InternalValue = 800
@@ -57,7 +57,7 @@ Public Class JobTestsSources
 
     <Fact>
     Public Sub ReliefValveImport_ImportSourceData_WritesEachLinkedScenarioAndKeepsTheNewValves()
-        ' J60: after OK the host calls ImportSourceData, which runs ExtractData (True: all written).
+        ' After OK the host calls ImportSourceData, which runs ExtractData (True: all written).
         Dim fire = m_Case.ScenManager.CreateScenario("Fire", False)
         m_Case.ScenManager.AddScenario(fire)
         Dim fileName = Path.Combine(Path.GetTempPath(), "fnet_" & Guid.NewGuid().ToString("N") & ".hsc")

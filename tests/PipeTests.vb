@@ -1,7 +1,7 @@
 Imports FlarenetFramework
 Imports WpfDialogs
 
-''' <summary>Pipe sizes and class, the inlet-pipe grid row (J126), fittings (J33) and the pipe model.</summary>
+''' <summary>Pipe sizes and class, the inlet-pipe grid row, fittings and the pipe model.</summary>
 <Collection("FlarenetApplication")>
 Public Class PipeTests
 
@@ -23,7 +23,7 @@ Public Class PipeTests
         Return New PipeSegment(pipe, classSizes, sizes.AllPipeSizes, lists, isReliefValve)
     End Function
 
-    ' --- Size tables and pipe class (J83, J125) ---
+    ' --- Size tables and pipe class ---
 
     <Fact>
     Public Sub SizeTables_NominalAndSchedule_GiveInsideDiameterAndWall()
@@ -72,7 +72,7 @@ Public Class PipeTests
         Assert.False(sizes.PipeClassList.ContainsKey(New KeyValuePair(Of String, Common.en_Material)("1 inch", Common.en_Material.CarbonSteel)))
     End Sub
 
-    ' --- PipeSegment (J126) ---
+    ' --- PipeSegment ---
 
     <Fact>
     Public Sub PipeSegment_SizeChoices_LookUpScheduleAndInsideDiameter()
@@ -153,7 +153,7 @@ Public Class PipeTests
         End Try
     End Sub
 
-    ' --- Fittings (J33, J84) ---
+    ' --- Fittings ---
 
     <Fact>
     Public Sub Fittings_KSums_AndClonesForAnotherOwner()
@@ -173,7 +173,7 @@ Public Class PipeTests
         Assert.Equal(elbow.Description, copy.Fittings(0).ToString())
     End Sub
 
-    ' --- Pipe model (J81, J83) ---
+    ' --- Pipe model ---
 
     <Fact>
     Public Sub Pipe_NewPipe_HasATableSizeAndRefusesBadValues()
@@ -205,7 +205,7 @@ Public Class PipeTests
         Assert.Equal(0.0457, pipe.Roughness.InternalValue, 3)
     End Sub
 
-    ' --- The case's pipes (J87, J88) ---
+    ' --- The case's pipes ---
 
     <Fact>
     Public Sub Case_AddAndRemovePipes_AsThePipeManagerDoes()

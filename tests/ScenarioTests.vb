@@ -1,6 +1,6 @@
 Imports FlarenetFramework
 
-''' <summary>The case's scenario list rules used by ScenarioManager (J104-J108).</summary>
+''' <summary>The case's scenario list rules used by ScenarioManager.</summary>
 <Collection("FlarenetApplication")>
 Public Class ScenarioTests
 
