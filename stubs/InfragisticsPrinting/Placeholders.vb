@@ -1,4 +1,4 @@
-' STUB: stand-in for Infragistics namespaces that ReliefValveEditor.2.vb imports but uses nothing from (Infragistics.Win.UltraWinGrid, Infragistics.Documents.Excel, Infragistics.Controls.Editors).
+' STUB: stand-in for Infragistics namespaces that ReliefValveEditor.Layout.vb imports but uses nothing from (Infragistics.Win.UltraWinGrid, Infragistics.Documents.Excel, Infragistics.Controls.Editors).
 ' Each holds one empty type only so that the Imports finds the namespace (else warning BC40056).
 
 Namespace Infragistics.Win.UltraWinGrid
