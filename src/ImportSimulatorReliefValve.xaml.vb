@@ -117,7 +117,6 @@ Public Class ImportSimulatorReliefValve
   ''' <remarks></remarks>
   Private Sub ReInitializeCompIndexVisibility()
 
-    'Section 10 - Import simulator relief valve V9.4
     'Component index only appears when HYSYS is selected
     UltraLabelComponent.Visibility = Visibility.Hidden
     ' Hidden rather than Collapsed keeps the row's space, so the layout does not shift when a
@@ -355,7 +354,6 @@ Public Class ImportSimulatorReliefValve
         Exit Sub
       End If
 
-      'Step 3.1
       Dim newScen As Scenario = Nothing
       AddScenarioIfRequired(addSceEditor.Text, newScen)
       UltraListViewScenarios.Items.Add(newScen)
@@ -563,7 +561,7 @@ Public Class ImportSimulatorReliefValve
     addedFntScens.Clear()
   End Sub
 
-  Private Function AddScenarioIfRequired(ByVal fntScenName As String, Optional ByRef Scen As Scenario = Nothing) As Boolean  'Step 3
+  Private Function AddScenarioIfRequired(ByVal fntScenName As String, Optional ByRef Scen As Scenario = Nothing) As Boolean
     Dim cs = fntScenName
     Dim fntCase As FlarenetFramework.FlarenetCase = FlarenetFramework.FlarenetApplication.Instance.CurrentCase
     Dim scenDidNotExist As Boolean = False
@@ -592,7 +590,6 @@ Public Class ImportSimulatorReliefValve
   ''' <remarks></remarks>
   Private Sub AddScenarioFromImportSet(ByVal fntScenName As String, Optional ByRef Scen As Scenario = Nothing)
     Dim SceSingleOrDef As Scenario = Nothing
-    'step 3
     If AddScenarioIfRequired(fntScenName, SceSingleOrDef) Then
       UltraListViewScenarios.Items.Add(SceSingleOrDef)
       UltraListViewScenarios.SelectedIndex = UltraListViewScenarios.Items.Count - 1
@@ -605,10 +602,8 @@ Public Class ImportSimulatorReliefValve
     Dim CurrentScen As Scenario = CType(UltraListViewScenarios.SelectedItem, Scenario)
     Dim NewScen As Scenario = Nothing
 
-    'Step 2
     AddScenarioIfRequired(String.Empty, NewScen)
 
-    'Step 3
     Dim suppress As Boolean = FlarenetApplication.Instance.CurrentCase.ScenManager.SuppressDirtyFlag
     ' CopyFrom runs with the dirty flag suppressed, and afterwards the earlier setting is
     ' restored rather than forced to False.
@@ -654,20 +649,20 @@ Public Class ImportSimulatorReliefValve
   End Sub
 
   Private Sub XamDataGrid1_EditModeEnded(ByVal sender As Object, ByVal e As Infragistics.Windows.DataPresenter.Events.EditModeEndedEventArgs) Handles UltraGrid1.EditModeEnded
-    ' Row holds the field index and Col holds the record index. Row 1 is the Flare source column
-    ' and Row 3 is the simulator scenario column.
-    Dim Row As Integer = e.Cell.Field.Index
-    Dim Col As Integer = e.Cell.Record.Index
+    ' fieldIndex holds the field (column) index and recordIndex the record (row) index. Field 1
+    ' is the Flare source column and field 3 is the simulator scenario column.
+    Dim fieldIndex As Integer = e.Cell.Field.Index
+    Dim recordIndex As Integer = e.Cell.Record.Index
     Dim hasSameStringPair As Boolean = True
 
     Dim ImportPSVImpl = CType(ImportSources, IImportPSV)
 
-    Dim drw As DataRecord = CType(UltraGrid1.Records(Col), DataRecord)
+    Dim drw As DataRecord = CType(UltraGrid1.Records(recordIndex), DataRecord)
     ' The items provider comes from Setters(0) of field 1's editor style, so BindGrid has to
     ' keep adding the ItemsProvider setter before the IsEditable setter.
     Dim cmb As ComboBoxItemsProvider = CType(CType(UltraGrid1.FieldLayouts(0).Fields(1).Settings.EditorStyle.Setters(0), System.Windows.Setter).Value, ComboBoxItemsProvider)
     Dim SourceDict As Dictionary(Of String, Integer) = ImportPSVImpl.GetAllSourceNames()
-    If Row = 1 Then
+    If fieldIndex = 1 Then
       'Flare PSV Name
       Dim simFntPsv As SimulatorFntPSVMap = ImportPSVImpl.GetPSVMap(drw.Cells(0).Value.ToString())
       ' The trimmed text is written back, so the checks below and the stored map use the name
@@ -675,7 +670,6 @@ Public Class ImportSimulatorReliefValve
       e.Editor.Text = e.Editor.Text.Trim
 
       If Not String.IsNullOrEmpty(e.Editor.Text) Then
-        'Step 5.b
         Dim SameName As Boolean = False
         ' A Flare name may be linked to only one simulator valve. A trimmed, case-sensitive
         ' match on another valve's map rejects the edit and restores this row's previous Flare
@@ -689,9 +683,9 @@ Public Class ImportSimulatorReliefValve
         Next
         If SameName Then
           MessageBox.Show(e.Editor.Text & ResourcesXaml.Message_PSVLinkedConflict, FnetResources.Resources.Caption_PSVLinkConflict)
-          drw.Cells(1).Value = CType(simFntPsv.FntPsvName, Object)
+          drw.Cells(1).Value = simFntPsv.FntPsvName
         Else
-          'for DA2-98, compare against the source name in the simulator, instead of Fnt name
+          'Compare against the source name in the simulator, instead of Fnt name
           For Each keyPair As ComboBoxDataItem In cmb.Items
             ' hasSameStringPair stays True only when no source item shows this text, ignoring
             ' case. So True means the typed name is new, and it is created and added to the
@@ -706,7 +700,6 @@ Public Class ImportSimulatorReliefValve
           ' and also this part of code was only impacted by un-comment following code part. Since inevitably, when we import an un-carried out case. we may still changing the value of cell of "Flare", 
           ' and the flareScenChanged variable is part of condition of pop-up. None the less, once loading a value from case that has been carried out.
           ' we should care about this popup is necessary or not. otherwise it will confuse user, think why he only lose one scenario, but repaid by a pop-up again for the same question. 
-          'VSTS 1678: user could not use "yes" to repay existing mapping. Since every time import a different simulator case name generate a new para of scenario.
           If flareScenChanged > 1 And Not e.Editor.Text.Trim.ToLower.Equals(simFntPsv.FntPsvName.Trim.ToLower) Then
             'Pop up confirmation dialog
             Dim confirmDialogResult As MessageBoxResult = MessageBox.Show(ResourcesMessage.Message_PSVLinkChanged, FnetResources.Resources.Caption_PSVLinkChange, _
@@ -722,7 +715,7 @@ Public Class ImportSimulatorReliefValve
               End If
               ImportPSVImpl.SetPSVMap(drw.Cells(0).Value.ToString(), drw.Cells(3).Value.ToString(), drw.Cells(1).Value.ToString(), Me.UltraListViewScenarios.SelectedItem.ToString())
             Else
-              drw.Cells(1).Value = CType(simFntPsv.FntPsvName, Object)
+              drw.Cells(1).Value = simFntPsv.FntPsvName
             End If
           Else
             If Not String.IsNullOrEmpty(e.Editor.Text) And hasSameStringPair Then
@@ -744,7 +737,7 @@ Public Class ImportSimulatorReliefValve
             If confirmDialogResult = MessageBoxResult.OK Then
               ImportPSVImpl.SetPSVMap(drw.Cells(0).Value.ToString(), drw.Cells(3).Value.ToString(), drw.Cells(1).Value.ToString(), Me.UltraListViewScenarios.SelectedItem.ToString())
             Else
-              drw.Cells(1).Value = CType(simFntPsv.FntPsvName, Object)
+              drw.Cells(1).Value = simFntPsv.FntPsvName
             End If
           End If
         Else
@@ -753,7 +746,7 @@ Public Class ImportSimulatorReliefValve
       End If
 
       EnableRenameOnHeader()
-    ElseIf Row = 3 Then
+    ElseIf fieldIndex = 3 Then
       ' Picking the same scenario again updates nothing.
       If e.Cell.IsDataChanged Then
         Dim newdata As String = e.Editor.Value.ToString()
@@ -773,16 +766,15 @@ Public Class ImportSimulatorReliefValve
         ' name that is not found blanks the scenario and result cells, and an empty scenario is
         ' stored.
         Dim sFntScenMap As SimulatorFntPSVScenarioMap = simFntPsv.GetPSVScenarioMap(newdata)
-        'Step 9.5.d.i
         If sFntScenMap IsNot Nothing Then
           drw.Cells(4).Value = sFntScenMap.GetSimulatorMassFlowTextValue(units)
           drw.Cells(5).Value = sFntScenMap.GetSimulatorRelievingPressureTextValue(units)
           drw.Cells(6).Value = sFntScenMap.GetSimulatorRelievingTemperatureTextValue(units)
         Else
-          drw.Cells(3).Value = CType(String.Empty, Object)
-          drw.Cells(4).Value = CType(String.Empty, Object)
-          drw.Cells(5).Value = CType(String.Empty, Object)
-          drw.Cells(6).Value = CType(String.Empty, Object)
+          drw.Cells(3).Value = String.Empty
+          drw.Cells(4).Value = String.Empty
+          drw.Cells(5).Value = String.Empty
+          drw.Cells(6).Value = String.Empty
         End If
 
         ImportPSVImpl.SetPSVMap(drw.Cells(0).Value.ToString(), drw.Cells(3).Value.ToString(), drw.Cells(1).Value.ToString(), Me.UltraListViewScenarios.SelectedItem.ToString())
@@ -807,15 +799,15 @@ Public Class ImportSimulatorReliefValve
   ''' Clear simulator ScenarioName on particular cell and clear Auto Scenario Name Conflict for import set
   ''' </summary>
   Private Sub RemoveSimulatorScenario_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
-    Dim parentCtrlMenu As DataRecord = CType(CType(sender, System.Windows.Controls.MenuItem).DataContext, DataRecord)
-    parentCtrlMenu.Tag = Nothing 'Important to clear the tag assigned (for AutoSceConflict), otherwise rules will not be applied properly
-    parentCtrlMenu.Cells(3).Value = CType(String.Empty, Object)
-    parentCtrlMenu.Cells(4).Value = CType(String.Empty, Object)
-    parentCtrlMenu.Cells(5).Value = CType(String.Empty, Object)
-    parentCtrlMenu.Cells(6).Value = CType(String.Empty, Object)
+    Dim row As DataRecord = CType(CType(sender, System.Windows.Controls.MenuItem).DataContext, DataRecord)
+    row.Tag = Nothing 'Important to clear the tag assigned (for AutoSceConflict), otherwise rules will not be applied properly
+    row.Cells(3).Value = String.Empty
+    row.Cells(4).Value = String.Empty
+    row.Cells(5).Value = String.Empty
+    row.Cells(6).Value = String.Empty
 
     'Clear Auto Scenario Name Conflict as well for import set
-    Dim fntpsvMap As SimulatorFntPSVMap = CType(ImportSources, IImportPSV).GetPSVMap(parentCtrlMenu.Cells(0).Value.ToString())
+    Dim fntpsvMap As SimulatorFntPSVMap = CType(ImportSources, IImportPSV).GetPSVMap(row.Cells(0).Value.ToString())
     For Each scenMap As SimulatorFntPSVScenarioMap In fntpsvMap.ScenarioMaps
       ' Both the auto-assigned and the linked flare scenario names are removed, but only for the
       ' selected flare scenario.
@@ -826,20 +818,20 @@ Public Class ImportSimulatorReliefValve
 
   Private Sub SetToSizingCase_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
     Dim ImportPSVImpl = CType(ImportSources, IImportPSV)
-    Dim parentCtrlMenu As DataRecord = CType(CType(sender, System.Windows.Controls.MenuItem).DataContext, DataRecord)
+    Dim row As DataRecord = CType(CType(sender, System.Windows.Controls.MenuItem).DataContext, DataRecord)
 
-    parentCtrlMenu.Tag = Nothing  'Important to clear the tag assigned (for AutoSceConflict), otherwise rules will not be applied properly
+    row.Tag = Nothing  'Important to clear the tag assigned (for AutoSceConflict), otherwise rules will not be applied properly
 
     Dim units As en_Units = FlarenetApplication.Instance.CurrentCase.GetCurrentUnit()
-    Dim fntpsvMap As SimulatorFntPSVMap = ImportPSVImpl.GetPSVMap(parentCtrlMenu.Cells(0).Value.ToString())
+    Dim fntpsvMap As SimulatorFntPSVMap = ImportPSVImpl.GetPSVMap(row.Cells(0).Value.ToString())
     ' A valve without a sizing case only gets a warning, and its cells are left as they were.
     If fntpsvMap.HasSizingCase() Then
       Dim sizingSFntMap As SimulatorFntPSVScenarioMap = fntpsvMap.SizingCase()
 
-      parentCtrlMenu.Cells(3).Value = CType(sizingSFntMap.SimulatorScenarioName, Object)
-      parentCtrlMenu.Cells(4).Value = sizingSFntMap.GetSimulatorMassFlowTextValue(units)
-      parentCtrlMenu.Cells(5).Value = sizingSFntMap.GetSimulatorRelievingPressureTextValue(units)
-      parentCtrlMenu.Cells(6).Value = sizingSFntMap.GetSimulatorRelievingTemperatureTextValue(units)
+      row.Cells(3).Value = sizingSFntMap.SimulatorScenarioName
+      row.Cells(4).Value = sizingSFntMap.GetSimulatorMassFlowTextValue(units)
+      row.Cells(5).Value = sizingSFntMap.GetSimulatorRelievingPressureTextValue(units)
+      row.Cells(6).Value = sizingSFntMap.GetSimulatorRelievingTemperatureTextValue(units)
 
       'Clear Auto Scenario Name Conflict as well for import set
       For Each scenMap As SimulatorFntPSVScenarioMap In fntpsvMap.ScenarioMaps
@@ -848,7 +840,7 @@ Public Class ImportSimulatorReliefValve
         scenMap.RemoveAutoScenarioName(Me.UltraListViewScenarios.SelectedItem.ToString())
       Next
 
-      ImportPSVImpl.SetPSVMap(parentCtrlMenu.Cells(0).Value.ToString(), parentCtrlMenu.Cells(3).Value.ToString(), parentCtrlMenu.Cells(1).Value.ToString(), Me.UltraListViewScenarios.SelectedItem.ToString())
+      ImportPSVImpl.SetPSVMap(row.Cells(0).Value.ToString(), row.Cells(3).Value.ToString(), row.Cells(1).Value.ToString(), Me.UltraListViewScenarios.SelectedItem.ToString())
     Else
       MessageBox.Show(FnetResources.ResourcesMessage.Message_NoSizingCase, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Warning)
     End If
@@ -872,7 +864,7 @@ Public Class ImportSimulatorReliefValve
         expectingRetVal = .SaveXML(strFileName)
       End If
       ' With no file chosen, expectingRetVal keeps its default value, so no warning is shown.
-      If expectingRetVal = -1 Then
+      If expectingRetVal = XMLStatus.FAILED Then
         MessageBox.Show(ResourcesMessage.Message_ImportPsv_FailedSaving, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Warning)
       End If
 
@@ -892,7 +884,7 @@ Public Class ImportSimulatorReliefValve
       If Not String.IsNullOrEmpty(strFileName) Then
         expectingRetVal = .LoadXML(strFileName)
       End If
-      If expectingRetVal = -1 Then
+      If expectingRetVal = XMLStatus.FAILED Then
         MessageBox.Show(ResourcesMessage.Message_ImportPsv_FailedLoading, FnetResources.Resources.Wizard_AspenFlareSystemAnalyzer, MessageBoxButton.OK, MessageBoxImage.Warning)
       End If
     End With
