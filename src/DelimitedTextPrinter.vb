@@ -28,8 +28,8 @@ Public Class DelimitedTextPrinter
         writer.WriteLine(AddQoute(FnetResources.Resources.Print_Project) & m_delimiter & AddQoute(FlarenetFramework.FlarenetApplication.Instance.DocumentationDescriptions.Project))
         writer.WriteLine(AddQoute(FnetResources.Resources.Print_Description) & m_delimiter & AddQoute(FlarenetFramework.FlarenetApplication.Instance.DocumentationDescriptions.Description.Replace(vbNewLine, " ")))
         If (table.TableName.IndexOf("_") > -1) Then
-            Dim s As String = table.TableName.Split("_")(0).Trim()
-            writer.WriteLine(AddQoute(FnetResources.Resources.Print_Scenario) & m_delimiter & AddQoute(s))
+            Dim scenarioName As String = table.TableName.Split("_")(0).Trim()
+            writer.WriteLine(AddQoute(FnetResources.Resources.Print_Scenario) & m_delimiter & AddQoute(scenarioName))
         End If
         writer.WriteLine(AddQoute(FnetResources.Resources.Print_DataFile) & m_delimiter & AddQoute(FlarenetFramework.FlarenetApplication.Instance.CurrentCase.CaseFileName))
 
@@ -43,15 +43,15 @@ Public Class DelimitedTextPrinter
     ''' </summary>
     Public Sub WriteTableColumn(ByVal writer As System.IO.StreamWriter, ByVal table As DataTable) Implements ITextPrinter.WriteTableColumn
 
-        Dim ss As String = String.Empty
+        Dim sheetName As String = String.Empty
         If (table.TableName.IndexOf("_") > -1) Then
-            ss = table.TableName.Split("_")(1).Trim()
+            sheetName = table.TableName.Split("_")(1).Trim()
         Else
-            ss = table.TableName
+            sheetName = table.TableName
         End If
         ' Uses the same 203-character right alignment as the fixed-width output. This line is not
         ' quoted.
-        writer.WriteLine(ss.PadLeft(203))
+        writer.WriteLine(sheetName.PadLeft(203))
         writer.WriteLine()
 
         Dim columnnames As New List(Of String)

@@ -37,8 +37,8 @@ Public Class FixedLengthTextPrinter
         ' A table named "Base_Summary" gives scenario "Base". With no underscore the scenario line
         ' is left out.
         If (table.TableName.IndexOf("_") > -1) Then
-            Dim s As String = table.TableName.Split("_")(0).Trim()
-            writer.WriteLine(FnetResources.Resources.Print_Scenario & vbTab & s)
+            Dim scenarioName As String = table.TableName.Split("_")(0).Trim()
+            writer.WriteLine(FnetResources.Resources.Print_Scenario & vbTab & scenarioName)
         End If
         writer.WriteLine(FnetResources.Resources.Print_DataFile & vbTab & FlarenetFramework.FlarenetApplication.Instance.CurrentCase.CaseFileName)
     End Sub
@@ -51,15 +51,15 @@ Public Class FixedLengthTextPrinter
     ''' </summary>
     Public Sub WriteTableColumn(ByVal writer As System.IO.StreamWriter, ByVal table As DataTable) Implements ITextPrinter.WriteTableColumn
 
-        Dim ss As String = String.Empty
+        Dim sheetName As String = String.Empty
         If (table.TableName.IndexOf("_") > -1) Then
             ' Takes only the second piece, so "A_B_C" gives "B".
-            ss = table.TableName.Split("_")(1).Trim()
+            sheetName = table.TableName.Split("_")(1).Trim()
         Else
-            ss = table.TableName
+            sheetName = table.TableName
         End If
         ' Right-aligned to a fixed 203 characters whatever the column width is.
-        writer.WriteLine(ss.PadLeft(203))
+        writer.WriteLine(sheetName.PadLeft(203))
         writer.WriteLine()
 
         Dim unitlines As New List(Of String)

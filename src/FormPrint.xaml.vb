@@ -102,9 +102,9 @@ Public Class FormPrint
             If selections IsNot Nothing Then
                 If selections.Count = 2 Then
                     If options.Contains(selections(0).Text) Then
-                        FlarenetEditBoxCompositionType.Value = DirectCast(0, Integer)
+                        FlarenetEditBoxCompositionType.Value = 0
                     ElseIf options.Contains(selections(1).Text) Then
-                        FlarenetEditBoxCompositionType.Value = DirectCast(1, Integer)
+                        FlarenetEditBoxCompositionType.Value = 1
 
                     End If
                 End If
@@ -986,7 +986,7 @@ Public Class FormPrint
         End If
 
         Dim cellHeadBrush As New System.Drawing.SolidBrush(Color.LightGray)
-        Dim cellContentBrush As New System.Drawing.Pen(Color.Black, 1)
+        Dim cellBorderPen As New System.Drawing.Pen(Color.Black, 1)
         Dim printAll As Boolean = False
         ' gridColIdx is read before the row loop because InitialColumnIndex is overwritten at
         ' the first overflow. Every row on this page must start at the page's own first
@@ -1020,13 +1020,13 @@ Public Class FormPrint
                             vline.Y1 = rect.Y
                             vline.X2 = rect.X
                             vline.Y2 = rect.Y + rect.Height
-                            vline.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellContentBrush)
+                            vline.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellBorderPen)
                             Dim vline1 As Infragistics.Documents.Reports.Report.Shapes.ILine = myPage.Shapes.AddLine()
                             vline1.X1 = rect.X + rect.Width
                             vline1.Y1 = rect.Y
                             vline1.X2 = rect.X + rect.Width
                             vline1.Y2 = rect.Y + rect.Height
-                            vline1.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellContentBrush)
+                            vline1.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellBorderPen)
                             ' The bottom border is drawn only on the last row that fits on the
                             ' page or the last row of the table. Otherwise adjacent rows share
                             ' one line.
@@ -1036,7 +1036,7 @@ Public Class FormPrint
                                 hline1.Y1 = rect.Y + rect.Height
                                 hline1.X2 = rect.X + rect.Width
                                 hline1.Y2 = rect.Y + rect.Height
-                                hline1.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellContentBrush)
+                                hline1.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellBorderPen)
                             End If
                             Dim value As String = CStr(table.Rows(i)(column.Ordinal))
                             Dim stringWidth As Integer = GetStringWidth(value, args)
@@ -1065,13 +1065,13 @@ Public Class FormPrint
                         vline.Y1 = rect.Y
                         vline.X2 = rect.X
                         vline.Y2 = rect.Y + rect.Height
-                        vline.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellContentBrush)
+                        vline.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellBorderPen)
                         Dim vline1 As Infragistics.Documents.Reports.Report.Shapes.ILine = myPage.Shapes.AddLine()
                         vline1.X1 = rect.X + rect.Width
                         vline1.Y1 = rect.Y
                         vline1.X2 = rect.X + rect.Width
                         vline1.Y2 = rect.Y + rect.Height
-                        vline1.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellContentBrush)
+                        vline1.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellBorderPen)
                         ' The bottom border is drawn only on the last row that fits on the
                         ' page or the last row of the table, so rows in between share lines.
                         If (contentY + rowHeight + nextRowHeight > TotalPageHeight - BottomMargin - pageBottomHeight) OrElse (i = table.Rows.Count - 1) Then
@@ -1080,7 +1080,7 @@ Public Class FormPrint
                             hline1.Y1 = rect.Y + rect.Height
                             hline1.X2 = rect.X + rect.Width
                             hline1.Y2 = rect.Y + rect.Height
-                            hline1.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellContentBrush)
+                            hline1.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellBorderPen)
                         End If
                         ' DBNull prints as empty text, and values are trimmed before they are
                         ' measured and placed.
@@ -1229,10 +1229,10 @@ Public Class FormPrint
                     ' prefix, "upstream" or "downstream", not from DataType. A name with
                     ' neither prefix is never flagged. Either the vapour or the liquid flag is
                     ' enough.
-                    Dim sDataKey As String = col.ToString().ToLower()
-                    If sDataKey.StartsWith("upstream") Then
+                    Dim columnName As String = col.ToString().ToLower()
+                    If columnName.StartsWith("upstream") Then
                         para = CBool(IIf(pipe.ResObj.ProbVelVap(0) OrElse pipe.ResObj.ProbVelLiq(0), True, False))
-                    ElseIf sDataKey.StartsWith("downstream") Then
+                    ElseIf columnName.StartsWith("downstream") Then
                         para = CBool(IIf(pipe.ResObj.ProbVelVap(1) OrElse pipe.ResObj.ProbVelLiq(1), True, False))
                     End If
 
@@ -1466,7 +1466,7 @@ Public Class FormPrint
         End If
         Dim cellHeadBackground As New SolidBrush(Color.LightGray)
         Dim cellForeBrush As New SolidBrush(Color.Black)
-        Dim cellHeadColor As New Font(retrieveData.DefaultPrintingFont, System.Drawing.FontStyle.Bold)
+        Dim cellHeadFont As New Font(retrieveData.DefaultPrintingFont, System.Drawing.FontStyle.Bold)
         Dim cellHeadFormat As New StringFormat(StringFormatFlags.MeasureTrailingSpaces)
         ' Captions are centred. A caption with a unit breaks onto a second line at its vbCrLf
         ' inside the three-row header cell.
@@ -1488,7 +1488,7 @@ Public Class FormPrint
                     If gridX + ColumnWidth <= TotalPageWidth - RightMargin Then
                         g.FillRectangle(cellHeadBackground, rect)
                         g.DrawRectangle(New Pen(Color.Black), rect)
-                        g.DrawString(ColumnText, cellHeadColor, cellForeBrush, rect, cellHeadFormat)
+                        g.DrawString(ColumnText, cellHeadFont, cellForeBrush, rect, cellHeadFormat)
                         gridX += ColumnWidth
                     Else
                         Return
@@ -1510,7 +1510,7 @@ Public Class FormPrint
             If gridX + ColumnWidth <= TotalPageWidth - RightMargin Then
                 g.FillRectangle(cellHeadBackground, rect)
                 g.DrawRectangle(New Pen(Color.Black), rect)
-                g.DrawString(ColumnText, cellHeadColor, cellForeBrush, rect, cellHeadFormat)
+                g.DrawString(ColumnText, cellHeadFont, cellForeBrush, rect, cellHeadFormat)
                 gridX += ColumnWidth
             Else
                 Exit For
@@ -1553,7 +1553,7 @@ Public Class FormPrint
         If CurrentHorizontalPageIndex < TotalHorizontalPageCount Then
             CurrentHorizontalPageIndex += 1
         End If
-        Dim bgBrush As New SolidBrush(Color.LightGray)
+        Dim textBrush As New SolidBrush(Color.LightGray)
         Dim pMetricLineMajor As New Pen(Color.Black, 1)
         Dim printAll As Boolean = False
         Dim dtPaint As New DataTable()
@@ -1613,11 +1613,11 @@ Public Class FormPrint
                             ' position, so it must have the same row order and column layout
                             ' as the printed table.
                             If dtPaint.Rows.Count > 0 AndAlso dtPaint.Rows(i)(table.Columns.IndexOf(column)).ToString().Equals("1") Then
-                                bgBrush = New SolidBrush(Color.Red)
+                                textBrush = New SolidBrush(Color.Red)
                             Else
-                                bgBrush = DefaultForeBrush
+                                textBrush = DefaultForeBrush
                             End If
-                            g.DrawString(table.Rows(i)(column.Ordinal).ToString(), retrieveData.DefaultPrintingFont, bgBrush, rect, cellformat)
+                            g.DrawString(table.Rows(i)(column.Ordinal).ToString(), retrieveData.DefaultPrintingFont, textBrush, rect, cellformat)
                             gridX += columnWidth
                         End If
                     Next
@@ -1646,11 +1646,11 @@ Public Class FormPrint
                             cellformat.Alignment = StringAlignment.Center
                         End If
                         If dtPaint.Rows.Count > 0 AndAlso dtPaint.Rows(i)(j).ToString().Equals("1") Then
-                            bgBrush = New SolidBrush(Color.Red)
+                            textBrush = New SolidBrush(Color.Red)
                         Else
-                            bgBrush = DefaultForeBrush
+                            textBrush = DefaultForeBrush
                         End If
-                        g.DrawString(row(j).ToString(), retrieveData.DefaultPrintingFont, bgBrush, rect, cellformat)
+                        g.DrawString(row(j).ToString(), retrieveData.DefaultPrintingFont, textBrush, rect, cellformat)
                     Else
                         ' A row that does not fit above the footer ends the page. i becomes
                         ' the first row of the next vertical band.
