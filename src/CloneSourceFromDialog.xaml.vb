@@ -36,7 +36,7 @@ Partial Public Class CloneSourceFromDialog
         ' copy source. This list is a one-off copy, so later changes to itemssource do not show.
         Dim docs As New List(Of T)
         For Each doc As T In itemssource
-            If doc IsNot CType(currentitem, T) Then
+            If doc IsNot currentitem Then
                 docs.Add(doc)
             End If
         Next

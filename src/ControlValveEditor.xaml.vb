@@ -180,11 +180,11 @@ Partial Public Class ControlValveEditor
     Private Sub GeneratePartDefaultValue(ByVal p_Nodes As System.Collections.Generic.List(Of FlarenetFramework.UnitOperationBase))
         ' Defaults are set only when a single valve is edited.
         If p_Nodes.Count = 1 Then
-            Dim dx As ControlValve = CType(p_Nodes(0), ControlValve)
+            Dim valve As ControlValve = CType(p_Nodes(0), ControlValve)
             Dim preference As Preference = FlarenetApplication.Instance.GetPreferences()
 
             DefaultValue.DefaultValueDictionary("ControlValve")("Material") = preference.DefaultMaterial.ToString()
-            If dx.Material = Common.en_Material.CarbonSteel Then
+            If valve.Material = Common.en_Material.CarbonSteel Then
                 DefaultValue.DefaultValueDictionary("ControlValve")("Roughness") = preference.DefaultCsRoughness.ToString()
             Else
                 DefaultValue.DefaultValueDictionary("ControlValve")("Roughness") = preference.DefaultSsRoughness.ToString()
@@ -195,15 +195,15 @@ Partial Public Class ControlValveEditor
             If preference.DefaultUseClass = Common.en_YesNo.No Then
                 DefaultValue.DefaultValueDictionary("ControlValve")("UsePipeClass") = Common.en_YesNo.No.ToString()
                 Dim piSize As String = "12 inch"
-                Dim schedule As String = If(dx.Material = Common.en_Material.CarbonSteel, "40", "40S")
-                Dim pipeSizeInfos = FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.FindAll(Function(p) p IsNot Nothing AndAlso p.Material = dx.Material)
+                Dim schedule As String = If(valve.Material = Common.en_Material.CarbonSteel, "40", "40S")
+                Dim pipeSizeInfos = FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.FindAll(Function(p) p IsNot Nothing AndAlso p.Material = valve.Material)
                 ' The preferred default is a 12 inch pipe, schedule 40 for carbon steel and 40S
                 ' for stainless. Failing that, the first size of the same material is used. If
                 ' none exists, the previous nominal, schedule and diameter entries are left as
                 ' they were.
                 Dim pipeSizeInfo = pipeSizeInfos.Find(Function(p) p.Nominal = piSize And p.Schedule = schedule)
                 If pipeSizeInfo Is Nothing Then
-                    pipeSizeInfo = FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.Find(Function(p) p IsNot Nothing AndAlso p.Material = dx.Material)
+                    pipeSizeInfo = FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes.Find(Function(p) p IsNot Nothing AndAlso p.Material = valve.Material)
                 End If
                 If pipeSizeInfo IsNot Nothing Then
                     DefaultValue.DefaultValueDictionary("ControlValve")("NominalDiameter") = pipeSizeInfo.Nominal.ToString()
@@ -214,7 +214,7 @@ Partial Public Class ControlValveEditor
                 DefaultValue.DefaultValueDictionary("ControlValve")("UsePipeClass") = Common.en_YesNo.Yes.ToString()
                 ' With pipe classes in use, the first class entry of this material in string order
                 ' of Nominal becomes the default.
-                Dim pipeSizeInfo = FlarenetApplication.Instance.CurrentCase.PipeSizes.PipeClassList.Values.Where(Function(p) p IsNot Nothing).Where(Function(p) p.Material = dx.Material).OrderBy(Function(p) p.Nominal).FirstOrDefault()
+                Dim pipeSizeInfo = FlarenetApplication.Instance.CurrentCase.PipeSizes.PipeClassList.Values.Where(Function(p) p IsNot Nothing).Where(Function(p) p.Material = valve.Material).OrderBy(Function(p) p.Nominal).FirstOrDefault()
                 If pipeSizeInfo IsNot Nothing Then
                     DefaultValue.DefaultValueDictionary("ControlValve")("NominalDiameter") = pipeSizeInfo.Nominal.ToString()
                     DefaultValue.DefaultValueDictionary("ControlValve")("Schedule") = pipeSizeInfo.Schedule.ToString()
@@ -566,7 +566,7 @@ Partial Public Class ControlValveEditor
                 Dim dr As DataRow = dt.NewRow()
 
                 dr.Item(0) = FlarenetEditBox.GetPropertyWithUnits(propertyName, sourceData)
-                dr.Item(1) = FlarenetEditBox.ProcessValue(CType(sourceData.GetPropertyValue(propertyName, 0), Object))
+                dr.Item(1) = FlarenetEditBox.ProcessValue(sourceData.GetPropertyValue(propertyName, BaseObject.StageType.Calculated))
                 dt.Rows.Add(dr)
 
             Next
@@ -580,7 +580,7 @@ Partial Public Class ControlValveEditor
                 ' same rows by index, so the upstream list must not be longer than the downstream
                 ' one. Rows 4 to 6 keep an empty upstream cell.
                 dr2.Item(0) = FlarenetEditBox.GetPropertyWithUnits(propertyName, sourceData)
-                dr2.Item(2) = FlarenetEditBox.ProcessValue(CType(sourceData.GetPropertyValue(propertyName, 0), Object))
+                dr2.Item(2) = FlarenetEditBox.ProcessValue(sourceData.GetPropertyValue(propertyName, BaseObject.StageType.Calculated))
 
                 dt2.Rows.Add(dr2)
 
@@ -591,7 +591,7 @@ Partial Public Class ControlValveEditor
                 dt2.NewRow()
 
 
-                dt2.Rows(j).Item(1) = FlarenetEditBox.ProcessValue(CType(sourceData.GetPropertyValue(propertyName, 0), Object))
+                dt2.Rows(j).Item(1) = FlarenetEditBox.ProcessValue(sourceData.GetPropertyValue(propertyName, BaseObject.StageType.Calculated))
                 j += 1
 
             Next
@@ -1171,13 +1171,13 @@ Partial Public Class ControlValveEditor
         Dim segment As PipeSegment = CType(Me.pipeGrid.ActiveDataItem, PipeSegment)
         If segment Is Nothing Then Exit Sub
 
-        Dim vm As New Fittings(segment.InletPipe)
-        vm.Owner = Me
-        vm.ShowDialog()
+        Dim fittingsDialog As New Fittings(segment.InletPipe)
+        fittingsDialog.Owner = Me
+        fittingsDialog.ShowDialog()
 
         ' K1 and K2 are read back however the fittings dialog was closed.
-        segment.K1 = vm.K1.ToString(XmlUtility.GetFormat("Pipe", "FittingsLossOffset"), CultureInfo.CurrentCulture)
-        segment.K2 = vm.K2.ToString(XmlUtility.GetFormat("Pipe", "FittingsLossMultiply"), CultureInfo.CurrentCulture)
+        segment.K1 = fittingsDialog.K1.ToString(XmlUtility.GetFormat("Pipe", "FittingsLossOffset"), CultureInfo.CurrentCulture)
+        segment.K2 = fittingsDialog.K2.ToString(XmlUtility.GetFormat("Pipe", "FittingsLossMultiply"), CultureInfo.CurrentCulture)
 
 
         Me.UltraButtonOK.IsEnabled = True

@@ -176,23 +176,24 @@ Partial Public Class Fittings
     Private Sub btnDelete_Click(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs)
         ' Deletion works on a copy, so the list that the ListBox and the pipe hold is not changed
         ' while SelectedItems is enumerated.
-        Dim temp As New System.Collections.Generic.List(Of FlarenetFramework.Fitting)
+        Dim remainingFittings As New System.Collections.Generic.List(Of FlarenetFramework.Fitting)
 
         For Each item As Fitting In Me.SelectedFittings
-            temp.Add(CType(item, Fitting))
+            remainingFittings.Add(item)
         Next
 
         For Each item As Fitting In sFittingsLB.SelectedItems
             ' Removes the first equal entry only, and an item that is not found is ignored.
-            temp.Remove(item)
+            remainingFittings.Remove(item)
         Next
-        Me.SelectedFittings = temp
+        Me.SelectedFittings = remainingFittings
 
         'reset itemsource to update the listbox (needs improvement to automatically do this in listbox)
         sFittingsLB.ItemsSource = Nothing
         sFittingsLB.ItemsSource = SelectedFittings
         RefreshCalculatedFittingLoss()
-        ' The pipe still holds the old list until this call, because temp is a new instance.
+        ' The pipe still holds the old list until this call, because remainingFittings is a new
+        ' instance.
         SaveFittings()
         btnOK.IsEnabled = True
     End Sub
@@ -219,8 +220,8 @@ Partial Public Class Fittings
             For Each fit As Fitting In SelectedFittings
                 ' For example, offsets 0.5 and 0.2 with multipliers 30 and 14 give 0.7 + 44 before
                 ' formatting.
-                m_totalOffset = CDbl(m_totalOffset + fit.KOffset)
-                m_totalMultipler = CDbl(m_totalMultipler + fit.KMultipler)
+                m_totalOffset = m_totalOffset + fit.KOffset
+                m_totalMultipler = m_totalMultipler + fit.KMultipler
 
             Next
         End If

@@ -229,7 +229,7 @@ Public Class FlareTipEditor
         doubleVal = CDbl(e.Editor.Value)
         Dim originalvalue As Double = CDbl(e.Editor.OriginalValue)
         ' ensure no overwritting existing value
-        If CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Field.Index = 0 Then
+        If e.Cell.Field.Index = 0 Then
             ' The mass flow column refuses negative values and values already used by another
             ' point of the active curve, so mass flows stay unique within a curve.
             If doubleVal = originalvalue OrElse doubleVal < 0 OrElse ActiveCurve.Points.Any(Function(p As DpCurvePt) p.MassFlow.Value = doubleVal) Then
@@ -238,7 +238,7 @@ Public Class FlareTipEditor
             End If
             e.AcceptChanges = True
             Me.OkButton.IsEnabled = True
-        ElseIf CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Field.Index = 1 Then
+        ElseIf e.Cell.Field.Index = 1 Then
             ' ignor original validation, trust grid validation
             If doubleVal = originalvalue OrElse doubleVal < 0 Then
                 e.AcceptChanges = False
@@ -252,13 +252,13 @@ Public Class FlareTipEditor
     Private Sub GridCurvePt_EditEnded(ByVal sender As Object, ByVal e As Infragistics.Windows.DataPresenter.Events.EditModeEndedEventArgs) Handles UltraGridCurvePt.EditModeEnded
         ' DataItemIndex is the position in ActiveCurve.Points, not the sorted display row, so it
         ' still finds the right point after re-sorting.
-        Dim index As Integer = CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Record.DataItemIndex
+        Dim index As Integer = e.Cell.Record.DataItemIndex
         Dim point As DpCurvePt = ActiveCurve.Points(index)
 
-        Dim doubleVal As Double = CDbl(CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Editor.Value)
+        Dim doubleVal As Double = CDbl(e.Editor.Value)
         ' The target property is chosen by the field's name: PresDrop writes pressure drop, the
         ' other field writes mass flow.
-        If CType(e, Infragistics.Windows.DataPresenter.Events.EditModeEventArgs).Cell.Field.Name = "PresDrop" Then
+        If e.Cell.Field.Name = "PresDrop" Then
             point.PresDrop.Value = doubleVal
         Else
             point.MassFlow.Value = doubleVal
@@ -373,7 +373,7 @@ Public Class FlareTipEditor
 #Region "Grid Summary methods"
 
     Private Sub InitialGridSummary()
-        Dim isDirty As Boolean = Me.m_UnitOperationObject.IsInEditMode
+        Dim wasInEditMode As Boolean = Me.m_UnitOperationObject.IsInEditMode
         m_UnitOperationObject.IsInEditMode = False
 
         Dim columnNames As New List(Of String)()     'new columnNames list to gather Header column names for all grids
@@ -422,7 +422,7 @@ Public Class FlareTipEditor
             Dim t As TabItem = tabControl.Items.OfType(Of TabItem).SingleOrDefault(Function(n) n.Name = "TipExitChokeTab")
             t.Visibility = Visibility.Collapsed
         End If
-        m_UnitOperationObject.IsInEditMode = isDirty
+        m_UnitOperationObject.IsInEditMode = wasInEditMode
     End Sub
 
     Private Sub PopulateOverallTable(ByVal overallTable As DataTable, ByVal result As Result)
@@ -599,7 +599,7 @@ Public Class FlareTipEditor
 
 
         Dim p As FlareTip = CType(Me.m_UnitOperationObject, FlareTip)
-        Dim buserVel As Boolean = False
+        Dim highlight As Boolean = False
         Dim scen As Scenario = FlarenetApplication.Instance.CurrentCase.CurrentScenario
         ' Only the Inlet column (field index 1) is checked, and Index - 1 maps it to result slot
         ' 0. Record indexes 2 to 5 must match the row order in PopulateEndTable: temperature,
@@ -607,16 +607,16 @@ Public Class FlareTipEditor
         ' pressure rows are never highlighted.
         If e.CellValuePresenter.Field.Index = 1 Then
             If e.CellValuePresenter.Record.Index = 2 Then
-                buserVel = p.ResObj.ProbTemp(e.CellValuePresenter.Field.Index - 1)
+                highlight = p.ResObj.ProbTemp(e.CellValuePresenter.Field.Index - 1)
             ElseIf e.CellValuePresenter.Record.Index = 3 Then
-                buserVel = CBool(IIf(p.ResObj.ProbVelVap(e.CellValuePresenter.Field.Index - 1) Or p.ResObj.ProbVelLiq(e.CellValuePresenter.Field.Index - 1), True, False))
+                highlight = CBool(IIf(p.ResObj.ProbVelVap(e.CellValuePresenter.Field.Index - 1) Or p.ResObj.ProbVelLiq(e.CellValuePresenter.Field.Index - 1), True, False))
             ElseIf e.CellValuePresenter.Record.Index = 4 Then
-                buserVel = p.ResObj.ProbMachNo(e.CellValuePresenter.Field.Index - 1)
+                highlight = p.ResObj.ProbMachNo(e.CellValuePresenter.Field.Index - 1)
             ElseIf e.CellValuePresenter.Record.Index = 5 Then
-                buserVel = p.ResObj.ProbRhoV2(e.CellValuePresenter.Field.Index - 1)
+                highlight = p.ResObj.ProbRhoV2(e.CellValuePresenter.Field.Index - 1)
             End If
         End If
-        If buserVel Then
+        If highlight Then
             e.CellValuePresenter.Foreground = Brushes.Red
         End If
 

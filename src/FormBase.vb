@@ -89,10 +89,10 @@ Public MustInherit Class FormBase
     Protected Function SetupTextColorStyle(Color As SolidColorBrush) As Style
         Dim m_Style As New Style
         m_Style.TargetType = GetType(XamTextEditor)
-        Dim ForceGrayText As New Setter()
-        ForceGrayText.Property = System.Windows.Controls.Control.ForegroundProperty
-        ForceGrayText.Value = Color
-        m_Style.Setters.Add(ForceGrayText)
+        Dim foregroundSetter As New Setter()
+        foregroundSetter.Property = System.Windows.Controls.Control.ForegroundProperty
+        foregroundSetter.Value = Color
+        m_Style.Setters.Add(foregroundSetter)
         Return m_Style
     End Function
 

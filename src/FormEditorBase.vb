@@ -211,7 +211,7 @@ Public MustInherit Class FormEditorBase
     Protected Function GetSummaryDataTable() As DataTable
         ' Edit mode is switched off while the table is built and is put back before the table is
         ' returned.
-        Dim newValueStatus As Boolean = m_UnitOperationObject.IsInEditMode
+        Dim wasInEditMode As Boolean = m_UnitOperationObject.IsInEditMode
         m_UnitOperationObject.IsInEditMode = False
 
         Dim endColumn As New List(Of String)
@@ -255,7 +255,7 @@ Public MustInherit Class FormEditorBase
             ' table is returned.
             Dim pipeResult As Result = CType(If(If(upStreamInfo, downStreamInfo), branchInfo).ParentUnitOperation, Pipe).ResObj
             If pipeResult Is Nothing Then
-                m_UnitOperationObject.IsInEditMode = newValueStatus
+                m_UnitOperationObject.IsInEditMode = wasInEditMode
                 Return Nothing
             End If
             Dim resultType As Type = GetType(Result)
@@ -274,7 +274,7 @@ Public MustInherit Class FormEditorBase
             Next
         End If
 
-        m_UnitOperationObject.IsInEditMode = newValueStatus
+        m_UnitOperationObject.IsInEditMode = wasInEditMode
         Return endTable
     End Function
 
@@ -355,9 +355,9 @@ Public MustInherit Class FormEditorBase
     End Sub
 
     Protected Sub HighLightedViolation(ByVal e As InitializeCellValuePresenterEventArgs)
-        Dim coded As Boolean = False
+        Dim highlight As Boolean = False
         Dim td As ScenarioData = FlarenetApplication.Instance.CurrentCase.CurrentScenario
-        Dim cb As Pipe = Nothing
+        Dim connectedPipe As Pipe = Nothing
         Dim targetNodeInfo As ConnectionInfo = Nothing
         Dim index As Integer
 
@@ -381,23 +381,23 @@ Public MustInherit Class FormEditorBase
         End If
 
         If targetNodeInfo IsNot Nothing Then
-            cb = targetNodeInfo.ParentUnitOperation
+            connectedPipe = targetNodeInfo.ParentUnitOperation
 
             ' Record indexes follow the row order of the summary table: row 0 is internal
             ' diameter, then the property list from row 1, so 6 is Temperature, 7 Velocity, 8
             ' MachNo and 9 RhoV2. Reordering that list moves the red highlighting to other rows.
-            If (CType(e.CellValuePresenter, DataItemPresenter).Record.Index = 6) Then
-                coded = cb.ResObj.ProbTemp(index)
-            ElseIf (CType(e.CellValuePresenter, DataItemPresenter).Record.Index = 7) Then
-                coded = IIf(cb.ResObj.ProbVelVap(index) OrElse cb.ResObj.ProbVelLiq(index), True, False)
-            ElseIf (CType(e.CellValuePresenter, DataItemPresenter).Record.Index = 8) Then
-                coded = IIf(cb.ResObj.ProbChoked(index) OrElse cb.ResObj.ProbMachNo(index), True, False)
-            ElseIf (CType(e.CellValuePresenter, DataItemPresenter).Record.Index = 9) Then
-                coded = cb.ResObj.ProbRhoV2(index)
+            If (e.CellValuePresenter.Record.Index = 6) Then
+                highlight = connectedPipe.ResObj.ProbTemp(index)
+            ElseIf (e.CellValuePresenter.Record.Index = 7) Then
+                highlight = IIf(connectedPipe.ResObj.ProbVelVap(index) OrElse connectedPipe.ResObj.ProbVelLiq(index), True, False)
+            ElseIf (e.CellValuePresenter.Record.Index = 8) Then
+                highlight = IIf(connectedPipe.ResObj.ProbChoked(index) OrElse connectedPipe.ResObj.ProbMachNo(index), True, False)
+            ElseIf (e.CellValuePresenter.Record.Index = 9) Then
+                highlight = connectedPipe.ResObj.ProbRhoV2(index)
             End If
         End If
 
-        If coded Then CType(e.CellValuePresenter, Control).Foreground = Brushes.Red
+        If highlight Then e.CellValuePresenter.Foreground = Brushes.Red
     End Sub
 
     Protected Function ProcessValue(ByVal val As Object, ByVal propertyName As String) As Object

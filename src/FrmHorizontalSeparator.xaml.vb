@@ -134,37 +134,37 @@ Public Class HorizontalSeparatorEditor
             ' follow ProbOverfill. Reordering or inserting rows here must be matched there.
             Dim row As DataRow = resTable.NewRow()
             row(0) = "Scenario Name"
-            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue("ScenarioName", 0))
+            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue("ScenarioName", BaseObject.StageType.Calculated))
             resTable.Rows.Add(row)
 
             row = resTable.NewRow()
             row(0) = "Separator Name"
-            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue("SeparatorName", 0))
+            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue("SeparatorName", BaseObject.StageType.Calculated))
             resTable.Rows.Add(row)
 
             row = resTable.NewRow()
             row(0) = "Problem with Separation"
-            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue("ProbSeparation", 0))
+            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue("ProbSeparation", BaseObject.StageType.Calculated))
             resTable.Rows.Add(row)
 
             row = resTable.NewRow()
             row(0) = "Max Droplet Diameter Result(" & Trim(sepData.RatingMaxDropletDiameterRated.Unit) & ")"
-            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue(sepData.RatingMaxDropletDiameterRated.PropertyName, 0))
+            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue(sepData.RatingMaxDropletDiameterRated.PropertyName, BaseObject.StageType.Calculated))
             resTable.Rows.Add(row)
 
             row = resTable.NewRow()
             row(0) = "Minimum Separation Path Length(" & Trim(sepData.MinSepPathLength.Unit) & ")"
-            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue(sepData.MinSepPathLength.PropertyName, 0))
+            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue(sepData.MinSepPathLength.PropertyName, BaseObject.StageType.Calculated))
             resTable.Rows.Add(row)
 
             row = resTable.NewRow()
             row(0) = "Problem with Overfilling"
-            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue("ProbOverfill", 0))
+            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue("ProbOverfill", BaseObject.StageType.Calculated))
             resTable.Rows.Add(row)
 
             row = resTable.NewRow()
             row(0) = "Holdup Liquid Level(" & Trim(sepData.RatingHoldupLiquidLevel.Unit) & ")"
-            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue(sepData.RatingHoldupLiquidLevel.PropertyName, 0))
+            row(1) = FlarenetEditBox.ProcessValue(sepData.GetPropertyValue(sepData.RatingHoldupLiquidLevel.PropertyName, BaseObject.StageType.Calculated))
             resTable.Rows.Add(row)
 
             UltraGridEndSummaryTest.DataSource = resTable.Rows
@@ -185,12 +185,12 @@ Public Class HorizontalSeparatorEditor
         FlarenetEditBoxBasis.DisplayMember = "Text"
         FlarenetEditBoxBasis.ValueMember = "Value"
 
-        FlarenetEditBoxBasis.Value = CType(CType(m_UnitOperationObject, HorizontalSeparator).NoVaporComposition.Basis, SimVarBase(Of FlarenetFramework.Common.en_Basis)).ValueAsObject
+        FlarenetEditBoxBasis.Value = CType(m_UnitOperationObject, HorizontalSeparator).NoVaporComposition.Basis.ValueAsObject
     End Sub
 
     Private Sub InitialComposition()
         Dim tempCompositions As New DataTable()
-        Dim propertyName As String = FlarenetFramework.XmlUtility.GetFormat("Composition", "Fraction")
+        Dim fractionFormat As String = FlarenetFramework.XmlUtility.GetFormat("Composition", "Fraction")
         Dim componnetList As List(Of Component) = FlarenetFramework.FlarenetApplication.Instance.GetComponents
 
         Dim sep As HorizontalSeparator = CType(m_UnitOperationObject, HorizontalSeparator)
@@ -204,7 +204,7 @@ Public Class HorizontalSeparatorEditor
 
             ' Fractions are held as text in the display format and current culture. The edit check
             ' and UpdateComposition parse them back with the same culture.
-            row.Item(1) = sep.NoVaporComposition.Fraction(i).ToString(propertyName, Globalization.CultureInfo.CurrentCulture)
+            row.Item(1) = sep.NoVaporComposition.Fraction(i).ToString(fractionFormat, Globalization.CultureInfo.CurrentCulture)
 
             tempCompositions.Rows.Add(row)
         Next
@@ -289,7 +289,7 @@ Public Class HorizontalSeparatorEditor
     ''' </summary>
     Private Sub LoadComposition()
         Dim tempCompositions As DataTable = CType(UltraGridComposition.DataSource, DataView).Table
-        Dim propertyName As String = FlarenetFramework.XmlUtility.GetFormat("Composition", "Fraction")
+        Dim fractionFormat As String = FlarenetFramework.XmlUtility.GetFormat("Composition", "Fraction")
         Dim componnetList As List(Of Component) = FlarenetFramework.FlarenetApplication.Instance.GetComponents
 
         Dim sep As HorizontalSeparator = CType(m_UnitOperationObject, HorizontalSeparator)
@@ -298,14 +298,14 @@ Public Class HorizontalSeparatorEditor
             Dim row As DataRow = tempCompositions.Rows(i)
             row.Item(0) = componnetList.Item(i).Name
 
-            row.Item(1) = sep.NoVaporComposition.Fraction(i).ToString(propertyName, Globalization.CultureInfo.CurrentCulture)
+            row.Item(1) = sep.NoVaporComposition.Fraction(i).ToString(fractionFormat, Globalization.CultureInfo.CurrentCulture)
         Next
     End Sub
 
     Private Sub UpdateComposition()
 
         Dim sep As HorizontalSeparator = CType(m_UnitOperationObject, HorizontalSeparator)
-        Dim propertyName As String = FlarenetFramework.XmlUtility.GetFormat("Composition", "Fraction")
+        Dim fractionFormat As String = FlarenetFramework.XmlUtility.GetFormat("Composition", "Fraction")
         Dim componnetList As List(Of Component) = FlarenetFramework.FlarenetApplication.Instance.GetComponents
 
         Dim tempCompositions As DataTable = CType(UltraGridComposition.DataSource, DataView).Table
@@ -315,7 +315,7 @@ Public Class HorizontalSeparatorEditor
 
             ' The parse, format, parse round trip rounds each fraction to the display precision.
             ' With a four-decimal format, for example, 0.123456 is stored as 0.1235.
-            sep.NoVaporComposition.Fraction(i) = CDbl(CDbl(tempCompositions.Rows(i).Item(1)).ToString(propertyName, Globalization.CultureInfo.CurrentCulture))
+            sep.NoVaporComposition.Fraction(i) = CDbl(CDbl(tempCompositions.Rows(i).Item(1)).ToString(fractionFormat, Globalization.CultureInfo.CurrentCulture))
 
         Next
         ' Normalise runs after every fraction is written. The grid keeps showing the entered
@@ -353,7 +353,7 @@ Public Class HorizontalSeparatorEditor
             OnNodeUpdated(New List(Of UnitOperationBase)(From node As UnitOperationBase In Me.m_Nodes))
         Else
 
-            AppendLine(resultError, ValidateData(CType(Me.m_UnitOperationObject, BaseObject), GetAllEditBoxes))
+            AppendLine(resultError, ValidateData(Me.m_UnitOperationObject, GetAllEditBoxes))
 
             ' Edit mode is switched off before connections and values are saved.
             Me.m_UnitOperationObject.IsInEditMode = False
@@ -422,7 +422,7 @@ Public Class HorizontalSeparatorEditor
 
         ' Values are validated and saved first so the sizer works on what is currently entered in
         ' the dialog.
-        ValidateData(CType(Me.m_UnitOperationObject, BaseObject), GetAllEditBoxes)
+        ValidateData(Me.m_UnitOperationObject, GetAllEditBoxes)
         SaveValues()
 
         'Save current unit to unit default
@@ -464,7 +464,7 @@ Public Class HorizontalSeparatorEditor
         editboxes.Add(Me.FlarenetEditBox3) 'maxvelocity
         editboxes.Add(Me.FlarenetEditBoxDesignDesignDiameter) 'designdiameter
         editboxes.Add(Me.FlarenetEditBox2) 'alloweddiameter
-        AppendLine(propErrors, ValidateData(CType(Me.m_UnitOperationObject, BaseObject), editboxes))
+        AppendLine(propErrors, ValidateData(Me.m_UnitOperationObject, editboxes))
 
         If String.IsNullOrEmpty(propErrors) Then
             e.CanExecute = True
@@ -559,14 +559,14 @@ Public Class HorizontalSeparatorEditor
             If rowIdx <> 0 AndAlso rowIdx <> 1 Then
                 Dim sepData As SeparatorData = CType(Me.m_UnitOperationObject, HorizontalSeparator).ResObj
 
-                Dim isLimitOfDiameter As Boolean = False
+                Dim hasProblem As Boolean = False
 
                 If rowIdx = 2 OrElse rowIdx = 3 OrElse rowIdx = 4 Then
-                    isLimitOfDiameter = sepData.ProbSeparation
+                    hasProblem = sepData.ProbSeparation
                 Else
-                    isLimitOfDiameter = sepData.ProbOverfill
+                    hasProblem = sepData.ProbOverfill
                 End If
-                If (isLimitOfDiameter) Then
+                If (hasProblem) Then
                     record.Cells(1).EditorType = GetType(XamTextEditor)
                     record.Cells(1).EditorStyle = SetupWarningStyle()
                 End If
