@@ -376,8 +376,8 @@ Partial Public Class CalculationOptionsEditor
     ''' </summary>
     Private Sub RepopulateEnthalpyEditBox()
         ' Check if VLE option is Ideal gas
-        Dim s As Integer = CType(System.Enum.ToObject(GetType(Solver.en_OptionsVLE), vleEditBox.Value), Integer)
-        If s = 0 Then
+        Dim vleOption As Integer = CType(System.Enum.ToObject(GetType(Solver.en_OptionsVLE), vleEditBox.Value), Integer)
+        If vleOption = Solver.en_OptionsVLE.IdealGas Then
             ' Populate a new list on Enthalpy edit Box with only the "Ideal gas" Option.
             Dim itemList As IList(Of TextValuePair) = New List(Of TextValuePair)()
             itemList.Add(New TextValuePair(FnetResources.Resources.Enum_IdealGas, Solver.en_OptionsEnthalpy.IdealGas))

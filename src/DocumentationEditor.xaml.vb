@@ -86,10 +86,10 @@ Public Class DocumentationEditor
             ' resumes here only after that dialog closes.
             Me.Hide()
 
-            Dim workspaceCreationDialog As New WpfDialogs.ComponentManager()
-            workspaceCreationDialog.Owner = Me
-            workspaceCreationDialog.WindowStartupLocation = WindowStartupLocation.CenterOwner
-            workspaceCreationDialog.ShowDialog()
+            Dim componentManagerDialog As New WpfDialogs.ComponentManager()
+            componentManagerDialog.Owner = Me
+            componentManagerDialog.WindowStartupLocation = WindowStartupLocation.CenterOwner
+            componentManagerDialog.ShowDialog()
         End If
 
         'Close dialog

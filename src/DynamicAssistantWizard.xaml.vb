@@ -253,7 +253,7 @@ Public Partial Class DynamicAssistantWizard
     Private Sub CheckStep2()
         ' Only the step-2 status images depend on this check; the solver itself is not changed
         ' here.
-        If FlarenetApplication.Instance.GetSolver().SolverEngine = 0 Then 'Switched to HydraulicsOnly
+        If FlarenetApplication.Instance.GetSolver().SolverEngine = en_SolverOption.eHydraulicsOnly Then 'Switched to HydraulicsOnly
 
             'HSGreenY
             Me.imageHSGreenY.Visibility = Visibility.Visible

@@ -874,9 +874,9 @@ Public Class ExportWizard
             exportImport.HandleContainedChildNode(parent, node)
 
             If ActiveTreeNode.Items.Count > 0 Then
-                Dim selecteditem As System.Xml.XmlNode = GetXElement(DirectCast(ActiveTreeNode.Items(0), System.Windows.Controls.TreeViewItem)).GetXMLNode()
+                Dim firstChildNode As System.Xml.XmlNode = GetXElement(DirectCast(ActiveTreeNode.Items(0), System.Windows.Controls.TreeViewItem)).GetXMLNode()
 
-                If exportImport.IsContained(selecteditem) Then
+                If exportImport.IsContained(firstChildNode) Then
 
                     exportImport.HandleContainedChildNode(parent, node)
 
@@ -916,9 +916,9 @@ Public Class ExportWizard
             exportImport.HandleContainedChildNode(parent, node)
 
             If ActiveTreeNode.Items.Count > 0 Then
-                Dim selecteditem As System.Xml.XmlNode = GetXElement(DirectCast(ActiveTreeNode.Items(0), System.Windows.Controls.TreeViewItem)).GetXMLNode()
+                Dim firstChildNode As System.Xml.XmlNode = GetXElement(DirectCast(ActiveTreeNode.Items(0), System.Windows.Controls.TreeViewItem)).GetXMLNode()
 
-                If exportImport.IsContained(selecteditem) Then
+                If exportImport.IsContained(firstChildNode) Then
 
                     exportImport.HandleContainedChildNode(parent, ActiveDefElement)
 
@@ -954,9 +954,9 @@ Public Class ExportWizard
             exportImport.HandleContainedChildNode(parent, node)
 
             If ActiveTreeNode.Items.Count > 0 Then
-                Dim selecteditem As System.Xml.XmlNode = GetXElement(DirectCast(ActiveTreeNode.Items(0), System.Windows.Controls.TreeViewItem)).GetXMLNode()
+                Dim firstChildNode As System.Xml.XmlNode = GetXElement(DirectCast(ActiveTreeNode.Items(0), System.Windows.Controls.TreeViewItem)).GetXMLNode()
 
-                If exportImport.IsContained(selecteditem) Then
+                If exportImport.IsContained(firstChildNode) Then
 
                     exportImport.HandleContainedChildNode(parent, node)
 

@@ -249,7 +249,7 @@ Public Class ImportAspenDynamics
     End Sub
 
     Private Sub BindGrid()
-        CType(Me.UCAspenDynamics.UltraGrid1, XamDataGrid).DataSource = Me.importSources.ConstructTable(0).DefaultView
+        Me.UCAspenDynamics.UltraGrid1.DataSource = Me.importSources.ConstructTable(0).DefaultView
         Me.UCAspenDynamics.BindGrid()
 
     End Sub

@@ -66,9 +66,9 @@ Public Class ImportAspenPlus
     Private Sub UltraButtonOpen_Click(sender As System.Object, e As System.EventArgs) Handles UltraButtonOpen.Click
         ' If the Apwn.Document class key is absent under HKEY_CLASSES_ROOT, an error message is
         ' shown and nothing is read.
-        Dim controlApp As RegistryKey = Registry.ClassesRoot.OpenSubKey("Apwn.Document")
+        Dim aplusKey As RegistryKey = Registry.ClassesRoot.OpenSubKey("Apwn.Document")
 
-        If controlApp Is Nothing Then
+        If aplusKey Is Nothing Then
             MessageBox.Show(FnetResources.Resources.AplusNotInstalled,
                             "Aspen Flare System Analyzer V12",
                             MessageBoxButton.OK,
@@ -77,7 +77,7 @@ Public Class ImportAspenPlus
 
         End If
 
-        controlApp.Close()
+        aplusKey.Close()
         RefreshGrid()
     End Sub
 

@@ -34,9 +34,9 @@ Partial Public Class ImportHYSYSDepressuringUtility
     End Sub
 
     Private Sub UltraButtonBrowse_Click(ByVal sender As System.Object, ByVal e As EventArgs) Handles UltraButtonBrowse.Click
-        Dim validExt As String = String.Format(System.Globalization.CultureInfo.InvariantCulture, "Hysys Files(*.hsc)|*.hsc")
+        Dim fileFilter As String = String.Format(System.Globalization.CultureInfo.InvariantCulture, "Hysys Files(*.hsc)|*.hsc")
         Dim selectFileTitle As String = FnetResources.Resources.ImportHysys_HysysFileForSourceData
-        Dim fileName As String = UCHysys.GetFileName(selectFileTitle, validExt, True)
+        Dim fileName As String = UCHysys.GetFileName(selectFileTitle, fileFilter, True)
         If Not String.IsNullOrEmpty(fileName) Then
             UltraTextEditorBrowse.Text = fileName
 
