@@ -64,21 +64,21 @@ Partial Public Class ReliefValveEditor
     End Sub
 
     Private Sub RefreshRatedFlow()
-        Dim strEditBox As String
-        Dim fluidType As String
+        Dim mawpText As String
+        Dim valveTypeText As String
         Dim valveCnt As String
         Dim orificeArea As String
-        Dim vssFlare As Integer
+        Dim valveType As Integer
         Dim valveCount As Integer
         Dim errMsg As String
 
         'First Check if the input of Relieving Case is valid
         'Set the Relieving Case value
-        strEditBox = CStr(FlarenetEditBoxMAWP.Value)
-        fluidType = String.Empty
+        mawpText = CStr(FlarenetEditBoxMAWP.Value)
+        valveTypeText = String.Empty
         valveCnt = String.Empty
         orificeArea = String.Empty
-        fluidType = CStr(FlarenetEditBoxValveType.Value)
+        valveTypeText = CStr(FlarenetEditBoxValveType.Value)
         valveCnt = CStr(FlarenetEditBoxValveCount.Value)
         orificeArea = CStr(FlarenetEditBoxOrificeAreaPerValve.Value)
 
@@ -111,8 +111,8 @@ Partial Public Class ReliefValveEditor
         ' UpdateRatedFlow runs only when saving succeeded and the strings read before validation
         ' still parse: MAWP and orifice area as numbers, valve type and valve count as integers.
         If String.IsNullOrEmpty(errMsg) AndAlso
-            IsNumeric(strEditBox) AndAlso
-            Integer.TryParse(fluidType, NumberStyles.Any, CultureInfo.CurrentCulture, vssFlare) AndAlso
+            IsNumeric(mawpText) AndAlso
+            Integer.TryParse(valveTypeText, NumberStyles.Any, CultureInfo.CurrentCulture, valveType) AndAlso
             Integer.TryParse(valveCnt, valveCount) AndAlso
             IsNumeric(orificeArea) Then
             CType(m_UnitOperationObject, ReliefValve).UpdateRatedFlow()
@@ -134,17 +134,12 @@ Partial Public Class ReliefValveEditor
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    ''' <remarks>
-    ''' CaseNumber:TR54177</remarks>
     Private Sub MABPAuto(sender As Object, e As EventArgs) Handles FlarenetEditBoxMABPAuto.ValueChanged
         ' An unchecked auto box means the value is calculated and locked. A checked box hands the
         ' value back to the user as a specified value.
         If Not FlarenetEditBoxMABPAuto.Value Then
             RefreshMABP()
-            '-------------------------------------------------------------------------------
-            'ChangeLog:Case number 53089
-            '1. CalculationVar for OK button should not be enabled for CalculatedValue
-            '-------------------------------------------------------------------------------
+            ' CalculationVar for OK button should not be enabled for CalculatedValue.
             FlarenetEditBoxMABP.IsReadOnly = True
             FlarenetEditBoxMABP.ValueStatus = EditBoxValueStatus.ReadOnlyCalculatedValue
         Else
@@ -201,10 +196,7 @@ Partial Public Class ReliefValveEditor
             MarkPropertyAsValid(FlarenetEditBoxOutletTemperature.PropertyName, False)
             Return
         End If
-        '------------------------------------------------------------------------------
-        'Change Log: Use error message from Save Value instead of SourceData.Validate
-        '                *Bug case number 57829
-        '------------------------------------------------------------------------------
+        ' Use the error message from SaveValues instead of SourceData.Validate.
         errMsg = SaveValues()
         If String.IsNullOrEmpty(errMsg) Then
 
@@ -220,7 +212,7 @@ Partial Public Class ReliefValveEditor
         Dim erMsg As String = String.Empty
         Dim maWp As String = CStr(FlarenetEditBoxMAWP.Value)
         Dim relievePressure As String = CStr(FlarenetEditBoxRelievingPressure.Value)
-        Dim ampd As String = CStr(FlarenetEditBoxInletTempSpec.Value)
+        Dim inletTemperature As String = CStr(FlarenetEditBoxInletTempSpec.Value)
         Dim mabp As String = CStr(FlarenetEditBoxMABP.Value)
 
         ' Only the SaveValues message decides whether the temperature is recalculated. The result
@@ -231,8 +223,7 @@ Partial Public Class ReliefValveEditor
 
         Dim calcSizing As New Sizing()
         If String.IsNullOrEmpty(erMsg) Then
-            'Modified for TR-56555
-            If IsNumeric(maWp) AndAlso IsNumeric(relievePressure) AndAlso IsNumeric(ampd) AndAlso IsNumeric(mabp) Then 'set variable that store MAWP,ReliefPressure,MABP, and Amp
+            If IsNumeric(maWp) AndAlso IsNumeric(relievePressure) AndAlso IsNumeric(inletTemperature) AndAlso IsNumeric(mabp) Then 'set variable that store MAWP,ReliefPressure,MABP, and Amp
                 calcSizing.UpdateSrcDownstreamTemp(m_UnitOperationObject, False, True)
                 ' The framework's outlet temperature is converted through ProcessValue for this
                 ' box's property before it is shown.
@@ -276,15 +267,10 @@ Partial Public Class ReliefValveEditor
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    ''' <remarks>
-    ''' CaseNumber:TR54177</remarks>
     Private Sub RelievingPressureAuto(sender As Object, e As EventArgs) Handles FlarenetEditBoxRelievingPressureAuto.ValueChanged
         If Not FlarenetEditBoxRelievingPressureAuto.Value Then
             RefreshRelievingPressure()
-            '-------------------------------------------------------------------------------
-            'ChangeLog:Case number 53089
-            '1. CalculationVar for OK button should not be enabled for CalculatedValue
-            '-------------------------------------------------------------------------------
+            ' CalculationVar for OK button should not be enabled for CalculatedValue.
             FlarenetEditBoxRelievingPressure.IsReadOnly = True
             FlarenetEditBoxRelievingPressure.ValueStatus = EditBoxValueStatus.ReadOnlyCalculatedValue
         Else
@@ -334,10 +320,7 @@ Partial Public Class ReliefValveEditor
             Return
         End If
 
-        '------------------------------------------------------------------------------
-        'Change Log: Use error message from Save Value instead of SourceData.Validate
-        '                *Bug case number 57829
-        '------------------------------------------------------------------------------
+        ' Use the error message from SaveValues instead of SourceData.Validate.
         errMsg = SaveValues()
         If String.IsNullOrEmpty(errMsg) Then
             CType(m_UnitOperationObject, ReliefValve).UpdateRelievingPressure()
@@ -431,12 +414,12 @@ Partial Public Class ReliefValveEditor
         ' Defaults are generated only when exactly one node is passed. With none or several, the
         ' dictionary is left untouched.
         If p_Nodes.Count = 1 Then
-            Dim lp As ReliefValve = CType(p_Nodes(0), ReliefValve)
+            Dim valve As ReliefValve = CType(p_Nodes(0), ReliefValve)
             Dim objAppPrefs As Preference
             objAppPrefs = FlarenetApplication.Instance.GetPreferences
 
             DefaultValue.DefaultValueDictionary("ReliefValve")("Material") = objAppPrefs.DefaultMaterial.ToString
-            If lp.Material = Common.en_Material.CarbonSteel Then
+            If valve.Material = Common.en_Material.CarbonSteel Then
                 DefaultValue.DefaultValueDictionary("ReliefValve")("Roughness") = objAppPrefs.DefaultCsRoughness.ToString
             Else
                 DefaultValue.DefaultValueDictionary("ReliefValve")("Roughness") = objAppPrefs.DefaultSsRoughness.ToString
@@ -446,8 +429,7 @@ Partial Public Class ReliefValveEditor
                 DefaultValue.DefaultValueDictionary("ReliefValve")("UsePipeClass") = Common.en_YesNo.No.ToString
                 Dim strNominal = "12 inch"
                 ' Carbon steel uses schedule "40". Any other material uses "40S".
-                Dim strSchedule = If(lp.Material = Common.en_Material.CarbonSteel, "40", "40S")
-                'Begin TR-47454 - Pipe size attributes incorrectly saving for new relief valve.
+                Dim strSchedule = If(valve.Material = Common.en_Material.CarbonSteel, "40", "40S")
                 Dim psNode = (From itm In FlarenetApplication.Instance.CurrentCase.PipeSizes.AllPipeSizes
                               Where itm.Nominal.Equals(strNominal) AndAlso itm.Schedule.Equals(strSchedule)).FirstOrDefault()
 
@@ -465,8 +447,6 @@ Partial Public Class ReliefValveEditor
                     End If
                 End If
 
-                'End TR-47454
-
                 If psNode IsNot Nothing Then
                     DefaultValue.DefaultValueDictionary("ReliefValve")("NominalDiameter") = psNode.Nominal.ToString
                     DefaultValue.DefaultValueDictionary("ReliefValve")("Schedule") = psNode.Schedule.ToString
@@ -479,8 +459,8 @@ Partial Public Class ReliefValveEditor
                 ' "150#S" for other materials.
                 Dim lstPipeSizeFiltered = From pipeSize In FlarenetApplication.Instance.CurrentCase.PipeSizes.PipeClassList.Values
                                      Where pipeSize IsNot Nothing AndAlso
-                                        ((lp.Material = Common.en_Material.CarbonSteel AndAlso String.Compare(pipeSize.PipeClass, "150#", False) = 0) _
-                                           OrElse (lp.Material <> Common.en_Material.CarbonSteel AndAlso String.Compare(pipeSize.PipeClass, "150#S", False) = 0))
+                                        ((valve.Material = Common.en_Material.CarbonSteel AndAlso String.Compare(pipeSize.PipeClass, "150#", False) = 0) _
+                                           OrElse (valve.Material <> Common.en_Material.CarbonSteel AndAlso String.Compare(pipeSize.PipeClass, "150#S", False) = 0))
                 ' Nominal is ordered as text, so the first entry is the lexically smallest one.
                 Dim psNode = lstPipeSizeFiltered.OrderBy(Function(p) p.Nominal).FirstOrDefault()
 

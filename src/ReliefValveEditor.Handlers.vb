@@ -50,15 +50,15 @@ Partial Public Class ReliefValveEditor
         currentScenario = FlareNetApplication.Instance.CurrentCase.CurrentScenario
 
         'PressureGroup
-        If CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Field.Index = 1 Then
+        If e.CellValuePresenter.Field.Index = 1 Then
             'deltaP
-            If CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Record.Index = 6 OrElse CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Record.Index = 7 Then
+            If e.CellValuePresenter.Record.Index = 6 OrElse e.CellValuePresenter.Record.Index = 7 Then
                 bHasProblem = UnitOp.SrcData.HasProblemDp
             End If
         End If
 
         If bHasProblem Then
-            CType(e.CellValuePresenter, Controls.Control).Foreground = Brushes.Red
+            e.CellValuePresenter.Foreground = Brushes.Red
         End If
     End Sub
 
@@ -74,28 +74,28 @@ Partial Public Class ReliefValveEditor
         currentScenario = FlareNetApplication.Instance.CurrentCase.CurrentScenario
 
         'EndSection
-        If CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Field.Index = 2 Then
+        If e.CellValuePresenter.Field.Index = 2 Then
             'Pressure
-            If CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Record.Index = 0 OrElse CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Record.Index = 1 Then
+            If e.CellValuePresenter.Record.Index = 0 OrElse e.CellValuePresenter.Record.Index = 1 Then
                 bHasProblem = UnitOp.SrcData.HasProblemPres
                 'Temperature
-            ElseIf CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Record.Index = 2 Then
+            ElseIf e.CellValuePresenter.Record.Index = 2 Then
                 bHasProblem = UnitOp.SrcData.HasProblemTemp
                 'Velocity
-            ElseIf CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Record.Index = 3 Then
+            ElseIf e.CellValuePresenter.Record.Index = 3 Then
                 bHasProblem = UnitOp.SrcData.HasProblemVel
                 'Mach Number and Chocked Flow
-            ElseIf CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Record.Index = 4 Then
+            ElseIf e.CellValuePresenter.Record.Index = 4 Then
                 ' The Mach row turns red when either the Mach or the choked flow flag is set.
                 bHasProblem = IIf(UnitOp.SrcData.HasProblemMach Or UnitOp.SrcData.HasProblemChoke, True, False)
                 'RhoV2
-            ElseIf CType(e.CellValuePresenter, Infragistics.Windows.DataPresenter.DataItemPresenter).Record.Index = 5 Then
+            ElseIf e.CellValuePresenter.Record.Index = 5 Then
                 bHasProblem = UnitOp.SrcData.HasProblemRhoV2
             End If
         End If
 
         If bHasProblem Then
-            CType(e.CellValuePresenter, Controls.Control).Foreground = Brushes.Red
+            e.CellValuePresenter.Foreground = Brushes.Red
         End If
     End Sub
 
@@ -153,7 +153,7 @@ Partial Public Class ReliefValveEditor
         Dim bnewComp As Boolean = False
         Dim _basis As Common.en_Basis = valve.SrcData.Composition.Basis.Value
         ' Switch the valve to the snapshot's basis so both fraction arrays are compared in the
-        ' same basis; the valve's own basis is put back at 383.
+        ' same basis; the valve's own basis is put back after the loop below.
         If _basis <> cloneSrc.Composition.Basis.Value Then
             valve.SrcData.Composition.Basis.Value = cloneSrc.Composition.Basis.Value
         End If
@@ -172,7 +172,7 @@ Partial Public Class ReliefValveEditor
         valve.SrcData.Composition.Basis.Value = _basis
 
         RefreshReliefCondition()
-        '-->Bug #5229:[Sizing] Rated flow does not change when chemical component is changed after relieving condition has converged. This is because the editor is reset after flow is rated.
+        ' The editor is reset after the flow is rated, so the rated flow is recalculated after a composition change.
         If Not FlarenetEditBoxRatedFlowAuto.Value Then
             RefreshRatedFlow()
         End If
@@ -280,7 +280,6 @@ Partial Public Class ReliefValveEditor
                 Next
             End If
         End If
-        'D-03609
         'For alays refresh the calculating relieving temperature again in case it is changed 
         'in block divert if 'auto combine vessel' check box is unchecked 
         RefreshCalcInletTemp()
@@ -391,7 +390,6 @@ Partial Public Class ReliefValveEditor
             ' change Area
             FlarenetEditBoxOrificeAreaPerValve.IsReadOnly = True
             FlarenetEditBoxOrificeAreaPerValve.ValueStatus = EditBoxValueStatus.ReadOnlyCalculatedValue
-            ' rev 11.0.3.pvcs7689
             ' sets UI area if known, recalcs area if not
             ' if not known, this will end up being "in progress"
             Dim area As Double
@@ -428,9 +426,9 @@ Partial Public Class ReliefValveEditor
             ' The MAWP box fires on LostFocus, not ValueChanged. Leaving it without changing the
             ' valve's MAWP must not trigger a re-rate.
             If editBox.Name = "FlarenetEditBoxMAWP" Then
-                Dim editBoxMAWP As ReliefValve = CType(editBox.DataContext, ReliefValve)
+                Dim contextValve As ReliefValve = CType(editBox.DataContext, ReliefValve)
                 Dim d As Double
-                If editBoxMAWP IsNot Nothing AndAlso Double.TryParse(editBox.Value, d) AndAlso CompareValue(d, editBoxMAWP.MAWP.Value) = 0 Then
+                If contextValve IsNot Nothing AndAlso Double.TryParse(editBox.Value, d) AndAlso CompareValue(d, contextValve.MAWP.Value) = 0 Then
                     Exit Sub
                 End If
             End If
@@ -523,7 +521,7 @@ Partial Public Class ReliefValveEditor
                 ' TempOldValue holds the method text before this change. Comparing it with the new
                 ' value gives the direction of the switch.
                 Dim oldRatingMethod As String = senderBox.TempOldValue
-                ' #Bug 5168 The Liquid Kd is automatically set to 0.65 after the user selects API Liquid-Certified and the sizing method is changed from System Designer to Standard 
+                ' Moving from another method to System Designer or None switches an exact Kd of 0.65 to 0.62.
                 If Not oldRatingMethod = FlarenetFramework.Common.en_PSVRatingMethod.SystemDesigner.ToString AndAlso Not oldRatingMethod = FlarenetFramework.Common.en_PSVRatingMethod.None.ToString Then
                     If senderBox.Value.ToString() = FlarenetFramework.Common.en_PSVRatingMethod.SystemDesigner.ToString() OrElse senderBox.Value.ToString() = FlarenetFramework.Common.en_PSVRatingMethod.None.ToString() Then
                         ' Exact Double comparison. Only the exact default 0.65 is switched, and

@@ -161,11 +161,11 @@ Partial Public Class ReliefValveEditor
 		Else
 			Me.PipeSegments.Clear()
 		End If
-		Dim SourceBase = DirectCast(Me.m_UnitOperationObject, SourceBase)
+		Dim sourceUnit = DirectCast(Me.m_UnitOperationObject, SourceBase)
 
-		For i = 0 To SourceBase.InletPipesCount - 1
+		For i = 0 To sourceUnit.InletPipesCount - 1
 
-			Dim inetPipe = SourceBase.GetInletPipe(i)
+			Dim inetPipe = sourceUnit.GetInletPipe(i)
 			Dim PipeSegment As New PipeSegment(inetPipe, _PipeSizeInfos, _AllPipeSizes, _NorminalDiameterDict, True)
 			PipeSegments.Add(PipeSegment)
 		Next
@@ -292,11 +292,11 @@ Partial Public Class ReliefValveEditor
 			Dim info As String = String.Empty
 			If strColName = "UsePipeClass" Then
 				If e.Editor.Value = Common.en_YesNo.en_Yes Then
-					Dim strMat As Common.en_Material = seg.Material
+					Dim material As Common.en_Material = seg.Material
 					' Pipe class can be turned on only when the class for the segment's material
 					' lists at least one nominal diameter. Otherwise the edit is rejected and a
 					' message is shown.
-					If _NorminalDiameterDict(GetDiameterSourcesID(True, strMat)).Count <= 0 Then
+					If _NorminalDiameterDict(GetDiameterSourcesID(True, material)).Count <= 0 Then
 						MessageBox.Show(FnetResources.ResourcesMessage.Message_Incomplete_PipeClass)
 						info = FnetResources.ResourcesMessage.Message_Incomplete_PipeClass
 					End If
@@ -342,10 +342,10 @@ Partial Public Class ReliefValveEditor
 			Exit Sub
 		End If
 
-		Dim m_FormatText As New System.Windows.Media.FormattedText(presenter.Value.ToString, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New System.Windows.Media.Typeface(presenter.FontFamily.ToString), presenter.FontSize, presenter.Foreground)
+		Dim formattedText As New System.Windows.Media.FormattedText(presenter.Value.ToString, Globalization.CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New System.Windows.Media.Typeface(presenter.FontFamily.ToString), presenter.FontSize, presenter.Foreground)
 		' A tooltip appears only when the text does not fit the cell, with a 5 px margin. For
 		' example, 120 px of text in a 122 px cell gets a tooltip.
-		If m_FormatText.Width < presenter.ActualWidth - 5 Then
+		If formattedText.Width < presenter.ActualWidth - 5 Then
 			presenter.ToolTip = Nothing
 		Else
 			presenter.ToolTip = presenter.Value.ToString

@@ -164,7 +164,7 @@ Partial Public Class ReliefValveEditor
 
         ' A MolWt basis locks the fraction column and lets the molecular weight be specified. Any
         ' other basis does the reverse.
-        If DirectCast(DirectCast(m_UnitOperationObject, ReliefValve).SrcData.Composition.Basis, SimVarBase(Of en_Basis)).Value = en_Basis.MolWt Then
+        If DirectCast(m_UnitOperationObject, ReliefValve).SrcData.Composition.Basis.Value = en_Basis.MolWt Then
             Me.EnableControls(False)
         Else
             Me.EnableControls(True)
