@@ -84,16 +84,16 @@ Partial Public Class LegendText
 
     Private Sub btOk_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs)
         ' Every child is cast to XamTextEditor. Only such editors are added in OnInitialized.
-        For Each precItem As XamTextEditor In stackP1.Children
+        For Each legendEditor As XamTextEditor In stackP1.Children
 
             'Data should now be upto date via update source
-            precItem.GetBindingExpression(ValueEditor.TextProperty).UpdateSource()
+            legendEditor.GetBindingExpression(ValueEditor.TextProperty).UpdateSource()
 
             ' And now raise the event
             Dim ev As New UpdatePlotLegendEventArgs
-            ev.OldValue = precItem.OriginalValue.ToString
+            ev.OldValue = legendEditor.OriginalValue.ToString
 
-            ev.NewValue = precItem.Value.ToString
+            ev.NewValue = legendEditor.Value.ToString
             ' One event is published per editor, even when its label was not changed.
             MainWindow.EventAggregator.GetEvent(Of UpdatePlotLegendEvent).Publish(ev)
         Next

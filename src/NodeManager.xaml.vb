@@ -26,8 +26,8 @@ Partial Public Class NodeManager
         For Each operation In operations
             ' Pipes are left out of the list and get no rename handler.
             If TypeOf (operation) Is Pipe Then Continue For
-            AddHandler DirectCast(operation, BaseObject).PropertyChanged, AddressOf UnitOperationChanged
-            dt.Add(New TextValuePair(DirectCast(operation, BaseObject).GetTypeDisplayName, operation))
+            AddHandler operation.PropertyChanged, AddressOf UnitOperationChanged
+            dt.Add(New TextValuePair(operation.GetTypeDisplayName, operation))
         Next
 
         UltraListViewNodes.DataSource = dt
@@ -41,7 +41,7 @@ Partial Public Class NodeManager
             UltraListViewNodes.DataSource = Nothing
             Dim uo = DirectCast(sender, UnitOperationBase)
             ' Single throws unless exactly one entry holds this node.
-            dt.Single(Function(pair) pair.Value Is uo).Text = DirectCast(uo, BaseObject).GetTypeDisplayName()
+            dt.Single(Function(pair) pair.Value Is uo).Text = uo.GetTypeDisplayName()
             UltraListViewNodes.DataSource = dt
         End If
     End Sub
@@ -100,7 +100,7 @@ Partial Public Class NodeManager
         For Each pair In pairs
             Dim uo As UnitOperationBase = CType(pair.Value, UnitOperationBase)
             FlarenetApplication.Instance.RemoveUnitOperationObject(Me, uo, False, False)
-            RemoveHandler DirectCast(uo, BaseObject).PropertyChanged, AddressOf UnitOperationChanged
+            RemoveHandler uo.PropertyChanged, AddressOf UnitOperationChanged
             dt.Remove(pair)
         Next
     End Sub

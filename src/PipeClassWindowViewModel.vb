@@ -20,7 +20,7 @@ Public Class PipeClassWindowViewModel
         _PipeSizeList = pipeSizeList
         PopulateDisplayPipesList(pipeSizeList.AllPipeSizes)
         SetScheduleValues(pipeSizeList.PipeClassList)
-        SelectedMaterial = CType(0, en_Material)
+        SelectedMaterial = en_Material.CarbonSteel
         ItemsSource = _ItemsSourceDict.Item(SelectedMaterial)
     End Sub
 
@@ -203,11 +203,11 @@ Public Class PipeClassWindowViewModel
         Implements IComparer(Of String)
 
         Public Function Compare(x As String, y As String) As Integer Implements IComparer(Of String).Compare
-            Dim xx As Double = GetDoubleValue(x)
-            Dim yy As Double = GetDoubleValue(y)
-            If xx < yy Then
+            Dim xValue As Double = GetDoubleValue(x)
+            Dim yValue As Double = GetDoubleValue(y)
+            If xValue < yValue Then
                 Return -1
-            ElseIf xx = yy Then
+            ElseIf xValue = yValue Then
                 Return 0
             Else
                 Return 1

@@ -345,15 +345,15 @@ Public Class PipeEditor
         ' the nominal text.
         Me._PipeSizeInfos = (From p In FlarenetFramework.FlarenetApplication.Instance.CurrentCase.PipeSizes.PipeClassList Where p.Value IsNot Nothing Select p.Value).OrderBy(Function(p) p.Nominal, New NominalComparer())
 
-        Dim scheduleListNonCS = (From p As DataRow In dataset.Tables(0).Rows Select p(0)).Cast(Of String)()
-        Dim nonCsList As List(Of String) = scheduleListNonCS.OrderBy(Function(p) p, New NominalComparer()).ToList()
-        nonCsList.Insert(0, "-")
-        _NorminalDiameterDict.Add(0, nonCsList)
+        Dim carbonSteelNominals = (From p As DataRow In dataset.Tables(0).Rows Select p(0)).Cast(Of String)()
+        Dim carbonSteelList As List(Of String) = carbonSteelNominals.OrderBy(Function(p) p, New NominalComparer()).ToList()
+        carbonSteelList.Insert(0, "-")
+        _NorminalDiameterDict.Add(0, carbonSteelList)
 
-        Dim scheduleListCS = (From p As DataRow In dataset.Tables(1).Rows Select p(0)).Cast(Of String)()
-        Dim csList As List(Of String) = scheduleListCS.OrderBy(Function(p) p, New NominalComparer()).ToList()
-        csList.Insert(0, "-")
-        _NorminalDiameterDict.Add(1, csList)
+        Dim stainlessNominals = (From p As DataRow In dataset.Tables(1).Rows Select p(0)).Cast(Of String)()
+        Dim stainlessList As List(Of String) = stainlessNominals.OrderBy(Function(p) p, New NominalComparer()).ToList()
+        stainlessList.Insert(0, "-")
+        _NorminalDiameterDict.Add(1, stainlessList)
 
         _NorminalDiameterDict.Add(2, From p In _PipeSizeInfos Where p.Material = FlarenetFramework.Common.en_Material.CarbonSteel Select p.Nominal)
         _NorminalDiameterDict.Add(3, From p In _PipeSizeInfos Where p.Material = FlarenetFramework.Common.en_Material.StainlessSteel Select p.Nominal)
@@ -767,13 +767,13 @@ Public Class PipeEditor
 
         ' Formatted with the current culture. For example, 0.7 with "0.00" shows as "0.70", or
         ' "0,70" where the comma is the decimal separator.
-        Dim V1 As String = Me.fittingLossOffset.ToString(XmlUtility.GetFormat("Pipe", "FittingsLossOffset"), System.Globalization.CultureInfo.CurrentCulture)
-        Dim V2 As String = Me.fittingLossMultipler.ToString(XmlUtility.GetFormat("Pipe", "FittingsLossMultiply"), System.Globalization.CultureInfo.CurrentCulture)
+        Dim offsetText As String = Me.fittingLossOffset.ToString(XmlUtility.GetFormat("Pipe", "FittingsLossOffset"), System.Globalization.CultureInfo.CurrentCulture)
+        Dim multiplierText As String = Me.fittingLossMultipler.ToString(XmlUtility.GetFormat("Pipe", "FittingsLossMultiply"), System.Globalization.CultureInfo.CurrentCulture)
 
-        Me.FlarenetEditBoxFittingsLossOffset.Value = V1
-        Me.FlarenetEditBoxFittingsLossMultiply.Value = V2
+        Me.FlarenetEditBoxFittingsLossOffset.Value = offsetText
+        Me.FlarenetEditBoxFittingsLossMultiply.Value = multiplierText
 
-        Me.FlarenetEditBoxFittingsLoss.Value = String.Format("{0} + {1} Ft", V1, V2)
+        Me.FlarenetEditBoxFittingsLoss.Value = String.Format("{0} + {1} Ft", offsetText, multiplierText)
     End Sub
 
     ''' <summary>

@@ -359,7 +359,6 @@ Public Class PipeSegment
     ''' 0 and 1 serve the pipe-size table. Any other material leaves key at its default of 0.
     ''' </summary>
     Private Function RefreshNDSources() As IEnumerable(Of String)
-        Dim source As List(Of String)
         Dim key As Integer
         If _usePipeClass Then
             If _pipeMaterial = en_Material.Cast_Iron Then
@@ -377,9 +376,7 @@ Public Class PipeSegment
         End If
 
         ' The indexer throws KeyNotFoundException if the dictionary lacks the key.
-        source = m_ndDict(key).ToList
-
-        Return source
+        Return m_ndDict(key).ToList()
     End Function
 
     ''' <summary>
@@ -478,8 +475,8 @@ Public Class PipeSegment
             Case "ID"
                 errorMessage = InletPipe.Validate("InternalDiameter", value, 0)
                 If String.IsNullOrEmpty(errorMessage) Then
-                    Dim k2value As Double = Double.Parse(value, Globalization.NumberStyles.Any, Globalization.CultureInfo.CurrentCulture)
-                    If (k2value < 0) Then
+                    Dim idValue As Double = Double.Parse(value, Globalization.NumberStyles.Any, Globalization.CultureInfo.CurrentCulture)
+                    If (idValue < 0) Then
                         errorMessage = "Invalid ID"
                     End If
                 End If

@@ -71,14 +71,12 @@ Public Class ScenarioManager
     ''' the first match. SaveData then writes that order back to the case.
     ''' </summary>
     Private Sub AfterSorted() Handles UltraListViewScenarios.Sorted
-        Dim itemSorted As TextValuePair
         Dim tmp As IList(Of TextValuePair) = New ObservableCollection(Of TextValuePair)
-        For Each index In UltraListViewScenarios.Records
-            Dim nombre = CType(DirectCast(index, DataRecord).Cells(0).Value, String)
+        For Each record In UltraListViewScenarios.Records
+            Dim rowName = CType(DirectCast(record, DataRecord).Cells(0).Value, String)
             For Each pair In dt
-                If (pair.Text.Equals(nombre)) Then
-                    itemSorted = pair
-                    tmp.Add(itemSorted)
+                If (pair.Text.Equals(rowName)) Then
+                    tmp.Add(pair)
                     Exit For
                 End If
             Next
