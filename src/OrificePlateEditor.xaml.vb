@@ -167,7 +167,7 @@ Partial Public Class OrificePlateEditor
         ' result.
         If chokes.Count = 0 Then Return Nothing
 
-        Dim flagForChangeFlag As Boolean = Me.m_UnitOperationObject.IsInEditMode
+        Dim wasInEditMode As Boolean = Me.m_UnitOperationObject.IsInEditMode
         Me.m_UnitOperationObject.IsInEditMode = False
 
         Dim tbl As DataTable
@@ -179,8 +179,7 @@ Partial Public Class OrificePlateEditor
         For j As Integer = 0 To chokes.Count - 1
             ' Column 0 holds the property label, so result i goes in column i + 1. One result
             ' gives a column named "Value"; three give "Value_1", "Value_2" and "Value_3".
-            Dim tempColumName As String = CStr(IIf(chokes.Count > 1, "Value_" & (j + 1).ToString(), "Value"))
-            columnLst.Add(tempColumName)
+            columnLst.Add(CStr(IIf(chokes.Count > 1, "Value_" & (j + 1).ToString(), "Value")))
         Next
 
         For Each col As String In columnLst
@@ -226,7 +225,7 @@ Partial Public Class OrificePlateEditor
             row.Item(i + 1) = FlarenetEditBox.ProcessValue((chokes(i)).FormatValue("ChokeRhoV2", chokes(i).ChokeRhoV2))
         Next
         tbl.Rows.Add(row)
-        Me.m_UnitOperationObject.IsInEditMode = flagForChangeFlag
+        Me.m_UnitOperationObject.IsInEditMode = wasInEditMode
         Return tbl
     End Function
 

@@ -214,18 +214,16 @@ Partial Public Class PreferenceEditor
         ' and then assigned, rather than edited in place.
         If (FlarenetApplication.Instance.IsCaseExists) Then
             Dim dataLoggers As ObservableCollection(Of FlarenetFramework.DataLoggerObject) = FlarenetApplication.Instance.GetSolver().Dynamic.ListDataLoggerObjects
-            Dim dataLogger As FlarenetFramework.VariableHistory
             For Each currentDataLogger As FlarenetFramework.DataLoggerObject In dataLoggers
                 For Each varHistory In currentDataLogger.VariableHistoryList
-                    dataLogger = varHistory
                     ' The conversion depends on each variable's own unit type; for example, a
                     ' temperature history converts differently from a pressure history.
-                    Dim unitType As FlarenetFramework.Common.en_UnitEnum = dataLogger.VariableReference.UnitType
+                    Dim unitType As FlarenetFramework.Common.en_UnitEnum = varHistory.VariableReference.UnitType
                     Dim convertedList As New FlarenetFramework.myListOfDouble
-                    For Each datum As Double In dataLogger.Histrory
+                    For Each datum As Double In varHistory.Histrory
                         convertedList.Add(FlarenetFramework.UnitConversion.ConvertValueBetweenTwoUnitSets(datum, unitType, oldUnits, CType(UnitsFlareNetEditBox.Value, en_Units)))
                     Next
-                    dataLogger.Histrory = convertedList
+                    varHistory.Histrory = convertedList
                 Next
             Next
         End If
@@ -340,14 +338,14 @@ Partial Public Class PreferenceEditor
         ' different parent type makes DirectCast throw.
         Dim foundTextBox As TextBox = DirectCast(DirectCast(sender, FrameworkElement).Parent, Panel).Children.OfType(Of TextBox)().FirstOrDefault()
             If foundTextBox IsNot Nothing Then
-                Dim saveDialog As Forms.OpenFileDialog = New Forms.OpenFileDialog
-                saveDialog.Title = "Select file"
-                saveDialog.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
-            saveDialog.Filter = "Database File(*.mdb)|*.mdb"
-            saveDialog.RestoreDirectory = True
-                Dim result As Forms.DialogResult = saveDialog.ShowDialog
+                Dim openDialog As Forms.OpenFileDialog = New Forms.OpenFileDialog
+                openDialog.Title = "Select file"
+                openDialog.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
+            openDialog.Filter = "Database File(*.mdb)|*.mdb"
+            openDialog.RestoreDirectory = True
+                Dim result As Forms.DialogResult = openDialog.ShowDialog
                 If result = Forms.DialogResult.OK Then
-                foundTextBox.Text = saveDialog.FileName
+                foundTextBox.Text = openDialog.FileName
                 ' Pushes the chosen path into the grid cell, which SaveData later reads.
                 foundTextBox.GetBindingExpression(TextBox.TextProperty).UpdateSource()
                 End If
@@ -357,14 +355,14 @@ Partial Public Class PreferenceEditor
     Private Sub ReportBrowse_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
         Dim foundTextBox As TextBox = DirectCast(DirectCast(sender, FrameworkElement).Parent, Panel).Children.OfType(Of TextBox)().FirstOrDefault()
         If foundTextBox IsNot Nothing Then
-            Dim saveDialog As Forms.OpenFileDialog = New Forms.OpenFileDialog
-            saveDialog.Title = "Select file"
-            saveDialog.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
-            saveDialog.Filter = "Report Format File(*.xml)|*.xml"
-            saveDialog.RestoreDirectory = True
-            Dim result As Forms.DialogResult = saveDialog.ShowDialog
+            Dim openDialog As Forms.OpenFileDialog = New Forms.OpenFileDialog
+            openDialog.Title = "Select file"
+            openDialog.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
+            openDialog.Filter = "Report Format File(*.xml)|*.xml"
+            openDialog.RestoreDirectory = True
+            Dim result As Forms.DialogResult = openDialog.ShowDialog
             If result = Forms.DialogResult.OK Then
-                foundTextBox.Text = saveDialog.FileName
+                foundTextBox.Text = openDialog.FileName
                 foundTextBox.GetBindingExpression(TextBox.TextProperty).UpdateSource()
             End If
         End If
@@ -374,20 +372,20 @@ Partial Public Class PreferenceEditor
         Dim senderButton As FrameworkElement = DirectCast(sender, FrameworkElement)
         Dim foundTextBox As TextBox = DirectCast(senderButton.Parent, Panel).Children.OfType(Of TextBox)().FirstOrDefault()
         If foundTextBox IsNot Nothing Then
-            Dim saveDialog As Forms.OpenFileDialog = New Forms.OpenFileDialog
-            saveDialog.Title = "Select file"
-            saveDialog.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
+            Dim openDialog As Forms.OpenFileDialog = New Forms.OpenFileDialog
+            openDialog.Title = "Select file"
+            openDialog.InitialDirectory = AppDomain.CurrentDomain.BaseDirectory
             ' Tag holds the row's IsImport value: import definitions are *.fni files, and export
             ' definitions are *.fne files.
             If senderButton.Tag = True Then
-                saveDialog.Filter = "Report Format File(*.fni)|*.fni"
+                openDialog.Filter = "Report Format File(*.fni)|*.fni"
             Else
-                saveDialog.Filter = "Report Format File(*.fne)|*.fne"
+                openDialog.Filter = "Report Format File(*.fne)|*.fne"
             End If
-            saveDialog.RestoreDirectory = True
-            Dim result As Forms.DialogResult = saveDialog.ShowDialog
+            openDialog.RestoreDirectory = True
+            Dim result As Forms.DialogResult = openDialog.ShowDialog
             If result = Forms.DialogResult.OK Then
-                foundTextBox.Text = saveDialog.FileName
+                foundTextBox.Text = openDialog.FileName
                 foundTextBox.GetBindingExpression(TextBox.TextProperty).UpdateSource()
             End If
         End If

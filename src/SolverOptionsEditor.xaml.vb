@@ -161,7 +161,7 @@ Public Class SolverOptionsEditor
 
             ' On first show the basis is read from the table's composition;
             ' comBoxTracking_SelectedItemChanged reads it from the edit box instead.
-            If CType(Me.m_PVTTable.BasisComposition.Basis.Value, Common.en_Basis) = Common.en_Basis.MolecularWeight Then
+            If Me.m_PVTTable.BasisComposition.Basis.Value = Common.en_Basis.MolecularWeight Then
                 Me.FlarenetEditBoxMolWt2.ValueStatus = EditBoxValueStatus.SpecifiedValue
                 Me.userComposition2.FieldLayouts(0).Fields(1).Settings.CellValuePresenterStyle = Me.styleCal
             Else
@@ -220,7 +220,7 @@ Public Class SolverOptionsEditor
             If m_composition Is Nothing Then m_composition = m_PVTTable.BasisComposition
             EnableBasisComboBox(True)
             EnableFluidTypeComboBox(True)
-            If CType(m_composition.Basis.Value, Common.en_Basis) = Common.en_Basis.MolecularWeight Then
+            If m_composition.Basis.Value = Common.en_Basis.MolecularWeight Then
                 EnableControls(False)
             Else
                 EnableControls(True)
@@ -230,7 +230,7 @@ Public Class SolverOptionsEditor
         If m_composition IsNot Nothing Then
             Me.FlarenetEditBoxBasis.Value = m_composition.Basis.Value
             Me.FlarenetEditBoxMolWt.Value = m_composition.MolWt.ToString(m_molwtFormat, Globalization.CultureInfo.CurrentCulture)
-            m_ismolwtBasis = IIf(CType(m_composition.Basis.Value, Common.en_Basis) = Common.en_Basis.MolecularWeight, True, False)
+            m_ismolwtBasis = IIf(m_composition.Basis.Value = Common.en_Basis.MolecularWeight, True, False)
         End If
         If Me.lstCompositionSource.SelectedIndex = 0 Then
             Me.FlarenetEditBoxBasis.ValueStatus = EditBoxValueStatus.ReadOnlyCalculatedValue
@@ -401,7 +401,7 @@ Public Class SolverOptionsEditor
         ' 1 is user defined. The rest of the dialog relies on that mapping.
         For i As Integer = 0 To 1
             listItem = New ListBoxItem
-            listItem.Content = ResourceHelper.GetString(CType(Common.EnumToString(CType(i, Common.en_PVTTableCompositionSource)), String))
+            listItem.Content = ResourceHelper.GetString(Common.EnumToString(CType(i, Common.en_PVTTableCompositionSource)))
             listItem.Tag = i
             Me.lstCompositionSource.Items.Add(listItem)
         Next

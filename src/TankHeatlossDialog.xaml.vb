@@ -326,7 +326,7 @@ Public Class TankHeatlossDialog
     ''' The default is the enum member with value 0 until InitializePropertyValue loads the
     ''' model's setting.
     ''' </summary>
-    Private m_heatlosscalType As Common.en_DynTankHeatLoss = 0
+    Private m_heatlosscalType As Common.en_DynTankHeatLoss = Common.en_DynTankHeatLoss.None
 
     Public Property AutoSelect As Boolean
         Get

@@ -45,7 +45,6 @@ Public Class TeeEditor
             InitializeControlsWhenMultipleEdit(GetAllEditBoxes())
         Else
 
-            ' [SMR #352830]
             ' Add extra 'check' handlers to the AssociatedConnectionObjectName FEB's to stop the 'reset associated id values' being called
             InitializeControls()
 
@@ -69,14 +68,13 @@ Public Class TeeEditor
     ''' </summary>
     Private Sub GeneratePartDefaultValue(ByVal p_Nodes As List(Of UnitOperationBase))
 
-        Dim m_ThetaDefault = FlarenetApplication.Instance.GetPreferences().DefaultTee.ToString()
-        DefaultValue.DefaultValueDictionary.Item("Tee").Item("Theta") = m_ThetaDefault
+        DefaultValue.DefaultValueDictionary.Item("Tee").Item("Theta") = FlarenetApplication.Instance.GetPreferences().DefaultTee.ToString()
     End Sub
 
     Private Sub CheckDynamicMode(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
 
         If FlarenetApplication.Instance.CurrentCase.IsDynamicMode Then
-            ' [SMR #492111] disable the ability of amending connections whilst in dynamics mode 
+            ' Connections cannot be amended in dynamic mode.
             MsgBox(FnetResources.ResourcesMessage.Message_Flowsheet_Dynamic_Ignore)
             ' Marking the preview event handled stops the mouse press from reaching the edit box,
             ' so the connection value cannot be opened or changed.
@@ -145,17 +143,17 @@ Public Class TeeEditor
         Me.CustomizeGrid(Me.UltraGridEndSummary)
 
         ' Initial Internal Choke Summary
-        Dim internalChoke As Tee = m_UnitOperationObject
+        Dim teeNode As Tee = m_UnitOperationObject
         ' The choke tab is shown, in red, only when the tee has choke results, so
         ' GetInternalChokeSummaryTable never gets an empty list from here.
-        If internalChoke.InternalChokeResObjs.Count > 0 Then
+        If teeNode.InternalChokeResObjs.Count > 0 Then
 
             ' Show the Internal Choke Tab when there's Internal Choke results
             Dim m_InternalChokeTab = tabControl.Items.OfType(Of TabItem)().SingleOrDefault(Function(n) n.Name = "InternalChokeTab")
             m_InternalChokeTab.Visibility = Visibility.Visible
             m_InternalChokeTab.Foreground = Brushes.Red
 
-            Me.UltraGridChokeSummary.DataSource = GetInternalChokeSummaryTable(internalChoke.InternalChokeResObjs).DefaultView
+            Me.UltraGridChokeSummary.DataSource = GetInternalChokeSummaryTable(teeNode.InternalChokeResObjs).DefaultView
             Me.CustomizeGrid(Me.UltraGridChokeSummary)
         Else
             Dim m_InternalChokeTab = tabControl.Items.OfType(Of TabItem)().SingleOrDefault(Function(n) n.Name = "InternalChokeTab")
@@ -205,8 +203,7 @@ Public Class TeeEditor
         For i = 0 To chokes.Count - 1
             ' One choke gives a single "Value" column; three give "Value_1", "Value_2" and
             ' "Value_3".
-            Dim m_Info = If(chokes.Count > 1, "Value_" + (i + 1).ToString, "Value")
-            listColumHeader.Add(m_Info)
+            listColumHeader.Add(If(chokes.Count > 1, "Value_" + (i + 1).ToString, "Value"))
         Next
 
         ' Create the Internal Choke Result 'table'
@@ -267,29 +264,29 @@ Public Class TeeEditor
     ''' it. If nothing matches, the generic internal choke label is returned.
     ''' </summary>
     Public Function GetChokeLocation(ByVal chokeres As ChokeResultData) As String
-        Dim internalChoke As Tee = m_UnitOperationObject
+        Dim teeNode As Tee = m_UnitOperationObject
 
-        If chokeres.OutletOpName.Equals(internalChoke.Name) Then
-            If chokeres.InletOpName.Equals(internalChoke.GetConnectionObjectByPosition(ConnectionPosition.Upstream).Name) Then
+        If chokeres.OutletOpName.Equals(teeNode.Name) Then
+            If chokeres.InletOpName.Equals(teeNode.GetConnectionObjectByPosition(ConnectionPosition.Upstream).Name) Then
                 Return FnetRes.ResourcesProperty.Property_Upstream2Body
 
-            ElseIf chokeres.InletOpName.Equals(internalChoke.GetConnectionObjectByPosition(ConnectionPosition.Downstream).Name) Then
+            ElseIf chokeres.InletOpName.Equals(teeNode.GetConnectionObjectByPosition(ConnectionPosition.Downstream).Name) Then
                 Return FnetRes.ResourcesProperty.Property_Downstream2Body
 
-            ElseIf chokeres.InletOpName.Equals(internalChoke.GetConnectionObjectByPosition(ConnectionPosition.Branch).Name) Then
+            ElseIf chokeres.InletOpName.Equals(teeNode.GetConnectionObjectByPosition(ConnectionPosition.Branch).Name) Then
                 Return FnetRes.ResourcesProperty.Property_Branch2Body
 
             End If
         End If
 
-        If chokeres.InletOpName.Equals(internalChoke.Name) Then
-            If chokeres.OutletOpName.Equals(internalChoke.GetConnectionObjectByPosition(ConnectionPosition.Upstream).Name) Then
+        If chokeres.InletOpName.Equals(teeNode.Name) Then
+            If chokeres.OutletOpName.Equals(teeNode.GetConnectionObjectByPosition(ConnectionPosition.Upstream).Name) Then
                 Return FnetRes.ResourcesProperty.Property_Body2Upstream
 
-            ElseIf chokeres.OutletOpName.Equals(internalChoke.GetConnectionObjectByPosition(ConnectionPosition.Downstream).Name) Then
+            ElseIf chokeres.OutletOpName.Equals(teeNode.GetConnectionObjectByPosition(ConnectionPosition.Downstream).Name) Then
                 Return FnetRes.ResourcesProperty.Property_Body2Downstream
 
-            ElseIf chokeres.OutletOpName.Equals(internalChoke.GetConnectionObjectByPosition(ConnectionPosition.Branch).Name) Then
+            ElseIf chokeres.OutletOpName.Equals(teeNode.GetConnectionObjectByPosition(ConnectionPosition.Branch).Name) Then
                 Return FnetRes.ResourcesProperty.Property_Body2Branch
 
             End If

@@ -54,13 +54,13 @@ Public Class VariablesNavigator
 
         ' Only these four types are offered, and their Type.Name values must match the names
         ' mapped to XML class nodes below.
-        Dim listType As List(Of Type) = New List(Of Type)
-        listType.Add(GetType(FlarenetFramework.Pipe))
-        listType.Add(GetType(FlarenetFramework.FlareTip))
-        listType.Add(GetType(FlarenetFramework.ControlValve))
-        listType.Add(GetType(FlarenetFramework.ReliefValve))
+        Dim offeredTypes As List(Of Type) = New List(Of Type)
+        offeredTypes.Add(GetType(FlarenetFramework.Pipe))
+        offeredTypes.Add(GetType(FlarenetFramework.FlareTip))
+        offeredTypes.Add(GetType(FlarenetFramework.ControlValve))
+        offeredTypes.Add(GetType(FlarenetFramework.ReliefValve))
 
-        Me.listType.ItemsSource = listType
+        Me.listType.ItemsSource = offeredTypes
         Me.listType.DisplayMemberPath = "Name"
 
         Me.CommandBindings.Add(New CommandBinding(OKCommand, AddressOf ExecutedOKCommand, AddressOf CanExecuteOKCommand))
@@ -284,7 +284,7 @@ Public Class VariablesNavigator
         For Each obj As UnitOperationBase In FlarenetFramework.FlarenetApplication.Instance.GetUnitOps()
             ' The runtime type must equal the selected Type exactly, so instances of derived types
             ' are not listed.
-            If (CType(obj, Object).GetType().Equals(Me.listType.SelectedItem)) Then
+            If (obj.GetType().Equals(Me.listType.SelectedItem)) Then
                 Dim unitVariable As Variable = New Variable
 
                 unitVariable.ObjectName = obj.Name
@@ -530,18 +530,18 @@ Public Class VariablesNavigator
         If (FlagAdd = True) Then
 
             'save selectedVariable list
-            For Each objList As Variable In Me.listObjects.SelectedItems
+            For Each selectedObject As Variable In Me.listObjects.SelectedItems
                 ' Every selected object is paired with every selected variable. listVariable is
                 ' single-select, so three pipes give three variables.
-                For Each VarList As TextValuePair In Me.listVariable.SelectedItems
-                    Dim objName As String = objList.ObjectName
-                    Dim objType As Type = objList.ObjectType
+                For Each variablePair As TextValuePair In Me.listVariable.SelectedItems
+                    Dim objName As String = selectedObject.ObjectName
+                    Dim objType As Type = selectedObject.ObjectType
                     Dim propClass As String = Nothing
                     'get proerty name des list déroulante Variable
-                    Dim indexPropertyFriendlyName = Me.listVarFriendlyName.IndexOf(VarList)
+                    Dim indexPropertyFriendlyName = Me.listVarFriendlyName.IndexOf(variablePair)
 
                     Dim propertyName As String = Me.listVar.Item(indexPropertyFriendlyName)
-                    Dim indexPropertyXML As String = VarList.Value
+                    Dim indexPropertyXML As String = variablePair.Value
 
                     Dim nodeName As String = Nothing
                     If objType.Name = "Pipe" Then
@@ -569,9 +569,9 @@ Public Class VariablesNavigator
                     ' chosen detail, for example "T(UpStream)(Vapour)". Edit mode cuts this at the
                     ' first "(", so the format must stay in step with OnContentRendered.
                     If (Me.listStream.SelectedItems.Count > 0) Then
-                        propertyFriendlyName = VarList.Text + "(" + Me.listStream.SelectedItem + ")"
+                        propertyFriendlyName = variablePair.Text + "(" + Me.listStream.SelectedItem + ")"
                     Else
-                        propertyFriendlyName = VarList.Text
+                        propertyFriendlyName = variablePair.Text
                     End If
 
                     If (Me.listVarSpe.SelectedItems.Count > 0) Then

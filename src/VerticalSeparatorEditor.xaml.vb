@@ -136,12 +136,12 @@ Partial Public Class VerticalSeparatorEditor
 
         ' Row i holds component i. UpdateComposition and LoadComposition both index rows by
         ' component position, so the row order must match GetComponents.
-        For iColumnCount As Integer = 0 To allComponents.Count - 1
+        For componentIndex As Integer = 0 To allComponents.Count - 1
             Dim row As DataRow = lTable.NewRow
-            row(0) = allComponents(iColumnCount).Name
+            row(0) = allComponents(componentIndex).Name
             ' Fractions are stored as strings formatted in the current culture. EditModeEnding
             ' parses edits back with the same culture.
-            row(1) = vsep.NoVaporComposition.Fraction(iColumnCount).ToString(formatPercentage, System.Globalization.CultureInfo.CurrentCulture)
+            row(1) = vsep.NoVaporComposition.Fraction(componentIndex).ToString(formatPercentage, System.Globalization.CultureInfo.CurrentCulture)
             lTable.Rows.Add(row)
         Next
         UltraGridComposition.DataSource = lTable.DefaultView
@@ -317,12 +317,12 @@ Partial Public Class VerticalSeparatorEditor
         Dim allComponents As List(Of Component) = FlarenetApplication.Instance.GetComponents
         Dim vsep As VerticalSeparator = m_UnitOperationObject
 
-        For iColumnCount As Integer = 0 To allComponents.Count - 1
+        For componentIndex As Integer = 0 To allComponents.Count - 1
             ' This reuses the rows built by InitialComposition. The table must already hold one
             ' row per component.
-            Dim row As DataRow = table.Rows(iColumnCount)
-            row(0) = allComponents(iColumnCount).Name
-            row(1) = vsep.NoVaporComposition.Fraction(iColumnCount).ToString(formatPercentage, System.Globalization.CultureInfo.CurrentCulture)
+            Dim row As DataRow = table.Rows(componentIndex)
+            row(0) = allComponents(componentIndex).Name
+            row(1) = vsep.NoVaporComposition.Fraction(componentIndex).ToString(formatPercentage, System.Globalization.CultureInfo.CurrentCulture)
         Next
     End Sub
     Private Sub UpdateComposition()
@@ -330,8 +330,8 @@ Partial Public Class VerticalSeparatorEditor
         Dim allComponents As List(Of Component) = FlarenetApplication.Instance.GetComponents
         Dim vsep As VerticalSeparator = m_UnitOperationObject
         Dim table As DataTable = CType(UltraGridComposition.DataSource, DataView).Table
-        For iColumnCount As Integer = 0 To table.Rows.Count - 1
-            vsep.NoVaporComposition.Fraction(iColumnCount) = CType(table.Rows(iColumnCount).Item(1), Double).ToString(formatPercentage, System.Globalization.CultureInfo.CurrentCulture)
+        For componentIndex As Integer = 0 To table.Rows.Count - 1
+            vsep.NoVaporComposition.Fraction(componentIndex) = CType(table.Rows(componentIndex).Item(1), Double).ToString(formatPercentage, System.Globalization.CultureInfo.CurrentCulture)
         Next
 
         ' Normalising runs once, after every fraction has been written back. This keeps partial
