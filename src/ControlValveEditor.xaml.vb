@@ -31,7 +31,6 @@ Partial Public Class ControlValveEditor
 
     Private _AllPipeSizes As IEnumerable(Of PipeSizeInfo)
     Private hasComponents As Boolean = True
-    Private m_saveSucceeded As Boolean = False
     Private m_PresPoints As New ObservableCollection(Of DynamicSourceCurvePoints)
     Private m_MassPoints As New ObservableCollection(Of DynamicSourceCurvePoints)
 
@@ -750,15 +749,14 @@ Partial Public Class ControlValveEditor
         Return b
     End Function
 
-    Private Sub SaveData()
+    Private Function SaveData() As Boolean
         Dim errorMsg As String = String.Empty
-        m_saveSucceeded = False
         If Me.IsMultipleEdit Then
             For Each entity As FlarenetFramework.BaseObject In m_Nodes
                 errorMsg.AppendLine(Me.SaveWhenMultipleEdit(entity, GetAllEditBoxes))
             Next
             If Not String.IsNullOrEmpty(errorMsg) Then
-                Exit Sub
+                Return False
             End If
             FlarenetApplication.Instance.CurrentCase.ScenManager.EnableDirty()
             FlarenetApplication.Instance.CurrentCase.ScenManager.EnableDirty()
@@ -770,7 +768,7 @@ Partial Public Class ControlValveEditor
 
 
             If Not String.IsNullOrEmpty(errorMsg) Then
-                Exit Sub
+                Return False
             Else
                 FlarenetApplication.Instance.CurrentCase.ScenManager.EnableDirty()
                 FlarenetApplication.Instance.CurrentCase.ScenManager.EnableDirty()
@@ -802,14 +800,13 @@ Partial Public Class ControlValveEditor
 
         Me.m_closeFromCancel = False
         FlarenetApplication.Instance.CurrentCase.IsDirty = True
-        m_saveSucceeded = True
+        Return True
 
-    End Sub
+    End Function
 
 
     Private Sub UltraButtonOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles UltraButtonOK.Click
-        SaveData()
-        If Not m_saveSucceeded Then
+        If Not SaveData() Then
             Exit Sub
         End If
         Me.DialogResult = True

@@ -16,7 +16,6 @@ Partial Public Class ReliefValveEditor
 
 #Region "Members"
     '--> Total of Constituents 
-    Private m_saveSucceeded As Boolean = False
 #End Region
 
     ''' <summary>
@@ -231,8 +230,7 @@ Partial Public Class ReliefValveEditor
 
     Private Sub UltraButtonOK_Click(sender As Object, e As EventArgs) Handles UltraButtonOK.Click
         ' OK saves through SaveData and, once the save went through, closes and marks the case dirty.
-        SaveData()
-        If Not m_saveSucceeded Then
+        If Not SaveData() Then
             Exit Sub
         End If
         m_closeFromCancel = False
@@ -243,9 +241,8 @@ Partial Public Class ReliefValveEditor
         FlareNetApplication.Instance.CurrentCase.IsDirty = True
     End Sub
 
-    Private Sub SaveData()
+    Private Function SaveData() As Boolean
         Dim msg As String = String.Empty
-        m_saveSucceeded = False
         ' In multi-edit, every node is saved. Any message stops the save before the dirty flag and
         ' the node update notifications.
         If IsMultipleEdit Then
@@ -253,14 +250,14 @@ Partial Public Class ReliefValveEditor
                 msg.AppendLine(SaveWhenMultipleEdit(ro, GetAllEditBoxes))
             Next
             If Not String.IsNullOrEmpty(msg) Then
-                Exit Sub
+                Return False
             End If
             FlareNetApplication.Instance.CurrentCase.ScenManager.EnableDirty()
             OnNodeUpdated(New List(Of UnitOperationBase)(m_Nodes.Cast(Of UnitOperationBase)()))
         Else
             msg.AppendLine(ValidateData(m_UnitOperationObject, GetAllEditBoxes()))
             If Not String.IsNullOrEmpty(msg) Then
-                Exit Sub
+                Return False
             End If
             FlareNetApplication.Instance.CurrentCase.ScenManager.EnableDirty()
             ' Leaves edit mode and commits connections before composition and values are saved.
@@ -284,8 +281,8 @@ Partial Public Class ReliefValveEditor
         'in block divert if 'auto combine vessel' check box is unchecked 
         RefreshCalcInletTemp()
         RefreshCalcInletTemp()
-        m_saveSucceeded = True
-    End Sub
+        Return True
+    End Function
 
     Private Sub RefreshOtherScenarioInputPresWhenMAWPChanged()
         Dim srcData As SourceData
