@@ -1038,7 +1038,7 @@ Public Class FormPrint
                                 hline1.Y2 = rect.Y + rect.Height
                                 hline1.Pen = New Infragistics.Documents.Reports.Graphics.Pen(cellBorderPen)
                             End If
-                            Dim value As String = CStr(table.Rows(i)(column.Ordinal))
+                            Dim value As String = table.Rows(i)(column.Ordinal).ToString()
                             Dim stringWidth As Integer = GetStringWidth(value, args)
                             Dim withRectLeft As Integer = rect.Left + 1
                             If alignType = 2 Then
@@ -1109,8 +1109,8 @@ Public Class FormPrint
                     ' GetTotalPageCount divides total width by page width, but columns are
                     ' never split across pages, so whole-column packing can need one more page
                     ' than it predicts. HorizontalPageCountFixFlag is set here and cleared
-                    ' nowhere in this class, so this extra page is added at most once in the
-                    ' dialog's lifetime, across all tables and exports.
+                    ' when the next table's paging state is reset, so this extra page is added
+                    ' at most once per table.
                     If Not HorizontalPageCountFixFlag AndAlso (CurrentHorizontalPageIndex = TotalHorizontalPageCount AndAlso j < table.Columns.Count - 1) Then
                         TotalHorizontalPageCount += 1
                         HorizontalPageCountFixFlag = True
@@ -1246,7 +1246,7 @@ Public Class FormPrint
                     para = pipe.ResObj.ProbSourcePres
 
                 ElseIf (String.Compare(datakey, "SPL") = 0) Then
-                    para = pipe.ResObj.ProbAIV <> en_ScreeningResult.NA AndAlso pipe.ResObj.ProbAIV <> en_ScreeningResult.Fail
+                    para = pipe.ResObj.ProbAIV = en_ScreeningResult.NA OrElse pipe.ResObj.ProbAIV = en_ScreeningResult.Fail
 
                 End If
 
@@ -1352,6 +1352,7 @@ Public Class FormPrint
         CurrentVerticalPageIndex = 1
         InitialColumnIndex = 0
         InitialRowIndex = 0
+        HorizontalPageCountFixFlag = False
     End Sub
     ''' <summary>
     ''' Both headers and rows are drawn from the same paging state. Once the last horizontal and
