@@ -20,7 +20,7 @@ Namespace FlarenetFramework
         End Sub
 
         ''' <summary>A label holding its own copy of the unit texts.</summary>
-        Friend Sub New(labelName As String, locked As Boolean, units As IEnumerable(Of String))
+        Public Sub New(labelName As String, locked As Boolean, units As IEnumerable(Of String))
             m_LabelName = labelName
             Me.Locked = locked
             m_LabelUnitList = New ObservableCollection(Of String)(units)

@@ -43,7 +43,7 @@ Partial Public Class LabelsEditor
         For Each label As CustomerLabel In FlarenetApplication.Instance.GetPreferences.CustomerLabelList
             ' The list and index are filled before InitializeComponent, because OnInitialized
             ' reads both.
-            _customLabelList.Add(label)
+            _customLabelList.Add(New CustomerLabel(label.LabelName, label.Locked, label.LabelUnitList))
         Next
         _currentIndex = index
         ' This call is needed by the designer.
