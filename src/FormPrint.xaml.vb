@@ -1848,7 +1848,8 @@ Public Class FormPrint
     Private DefaultGridHeaderHeight As Integer = 0
     Private DefaultPageBottomHeight As Integer = 0
     ''' <summary>
-    ''' Set once by DrawPDFRows; see its comment for why it limits the extra horizontal page.
+    ''' Set by DrawPDFRows and cleared for each table by ResetPrintingObjectIterator; see
+    ''' DrawPDFRows for why it limits the extra horizontal page.
     ''' </summary>
     Private HorizontalPageCountFixFlag As Boolean = False
     ''' <summary>
